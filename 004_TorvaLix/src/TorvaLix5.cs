@@ -20,6 +20,7 @@ namespace TorvaLix
 		// Summary:
 		//     Port is open and busy.
 		EFP_S_Busy = 2,
+		OPOS_FPTR_CS_BUSY = EFP_S_Busy,
 	}
 	
 	// Summary:
@@ -30,6 +31,7 @@ namespace TorvaLix
 		// Summary:
 		//     No error.
 		EFP_Success = 0,
+		IO_ERROR_NONE = EFP_Success,
 		//
 		// Summary:
 		//     COM port in use by other application.
@@ -97,6 +99,7 @@ namespace TorvaLix
 		// Summary:
 		//     Extended Command Set (MIVOLIX FIP).
 		protocol_Extended = 1,
+		FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO = protocol_Compatible,
 	}
 	
 	

@@ -42,18 +42,24 @@ namespace Drarara.Base.DefinicionError
     /// </summary>
     public enum TipoLogError
     {
+        Desactivado = 0,
+        EventLog = LogWindows, TextFile = Disco,
         LogWindows = 1, //Visor de eventos
         Disco = 2 //Disco
     }
 
     public enum TipoLogInfo
     {
+        Desactivado = 0,
+        EventLog = LogWindows, TextFile = Disco,
         LogWindows = 1, //Visor de eventos
         Disco = 2 //Disco
     }
 
     public enum TipoLogWarning
     {
+        Desactivado = 0,
+        EventLog = LogWindows, TextFile = Disco,
         LogWindows = 1, //Visor de eventos
         Disco = 2 //Disco
     }
