@@ -6,18 +6,18 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 Public Class dllcredicard
     ' ****REALIZAR UNA VENTA**************
-    Public Declare Function venta Lib "C:\pnp\dllcredicard.dll" (ByRef track1 As String, ByRef track2 As String, ByRef cedula As String, ByRef vcc As String, ByRef monto As String, ByRef tipo As String) As IntPtr
+    Public Declare Function venta Lib "C:\pnp\dllcredicard.dll" (<MarshalAs(UnmanagedType.VBByRefStr)> ByRef track1 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef track2 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef cedula As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef vcc As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef monto As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef tipo As String) As IntPtr
     ''' <summary>
     ''' Declare marshals these Strings as ANSI by default. ByRef lets the native code overwrite the
     ''' passed variable, but the wrappers pass only their own locals and ByVal copies, so no rewrite
     ''' reaches their callers.
     ''' </summary>
-    Public Declare Function ventac Lib "C:\pnp\dllcredicard.dll" (ByRef track1 As String, ByRef track2 As String, ByRef cedula As String, ByRef vcc As String, ByRef monto As String, ByRef tipo As String) As IntPtr
-    Public Declare Function ventad Lib "C:\pnp\dllcredicard.dll" (ByRef track1 As String, ByRef track2 As String, ByRef cedula As String, ByRef vcc As String, ByRef monto As String, ByRef tipo As String) As IntPtr
-    Public Declare Function ventaa Lib "C:\pnp\dllcredicard.dll" (ByRef track1 As String, ByRef track2 As String, ByRef cedula As String, ByRef vcc As String, ByRef monto As String, ByRef tipo As String) As IntPtr
-    Public Declare Function ventacr Lib "C:\pnp\dllcredicard.dll" (ByRef track1 As String, ByRef track2 As String, ByRef cedula As String, ByRef vcc As String, ByRef monto As String, ByRef tipo As String) As IntPtr
+    Public Declare Function ventac Lib "C:\pnp\dllcredicard.dll" (<MarshalAs(UnmanagedType.VBByRefStr)> ByRef track1 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef track2 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef cedula As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef vcc As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef monto As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef tipo As String) As IntPtr
+    Public Declare Function ventad Lib "C:\pnp\dllcredicard.dll" (<MarshalAs(UnmanagedType.VBByRefStr)> ByRef track1 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef track2 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef cedula As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef vcc As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef monto As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef tipo As String) As IntPtr
+    Public Declare Function ventaa Lib "C:\pnp\dllcredicard.dll" (<MarshalAs(UnmanagedType.VBByRefStr)> ByRef track1 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef track2 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef cedula As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef vcc As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef monto As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef tipo As String) As IntPtr
+    Public Declare Function ventacr Lib "C:\pnp\dllcredicard.dll" (<MarshalAs(UnmanagedType.VBByRefStr)> ByRef track1 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef track2 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef cedula As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef vcc As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef monto As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef tipo As String) As IntPtr
     'REALIZAR UNA ANULACION***********
-    Public Declare Function anulacion Lib "C:\pnp\dllcredicard.dll" (ByRef track1 As String, ByRef track2 As String, ByRef refrencia As String) As IntPtr
+    Public Declare Function anulacion Lib "C:\pnp\dllcredicard.dll" (<MarshalAs(UnmanagedType.VBByRefStr)> ByRef track1 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef track2 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef refrencia As String) As IntPtr
     ''' <summary>
     ''' The report, closing, last-transaction and copy calls take no input and return a pointer to
     ''' the terminal's ANSI text response.
