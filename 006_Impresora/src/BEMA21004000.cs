@@ -30,7 +30,7 @@ namespace Impresora
         }
 
 
-        public string Modelo3()
+        public override string Modelo2()
         {
             return "TEst";
         }
@@ -145,6 +145,115 @@ namespace Impresora
         public override string TotalFactEnCurso()
         {
             return "";
+        }
+
+        public override bool ReporteZ()
+        {
+            return false;
+        }
+
+        public override bool EncabezadoDevolucion(string cliente, string rif, string direccion, string telefono, string Nfact_profit, string fechafact, string serial, string Ndevol)
+        {
+            return false;
+        }
+
+        public override bool EncabezadoDevolucion(string cliente, string rif, string direccion, string telefono, string Nfact_profit, string fechafact, string serial, string Ndevol, string tipo, string ncf, string ncf_afec, string exonerado, string Nfac_afec)
+        {
+            return false;
+        }
+
+        public override bool RenglonesDevolucion(string tasa, decimal cantidad, decimal precio, string descripcion, string codigo, decimal descuento, Dictionary<string, string> ComandoAux)
+        {
+            return false;
+        }
+
+        public override bool CierreDevolucionParcial(decimal descuento, decimal recargo, decimal montoDescuento, decimal montoRecargo)
+        {
+            return true;
+        }
+
+        public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto)
+        {
+            return false;
+        }
+
+        public override bool AnularFactura()
+        {
+            return false;
+        }
+
+        public override bool LimpiaBuffer()
+        {
+            return false;
+        }
+
+        public override bool AbreDocumentoNOFiscal()
+        {
+            return false;
+        }
+
+        public override bool RenglonDocumentoNOFiscal(string linea)
+        {
+            return false;
+        }
+
+        public override bool CierreDocumentoNOFiscal(string linea)
+        {
+            return false;
+        }
+
+        public override bool RenglonesComentario(string linea)
+        {
+            return false;
+        }
+
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+        }
+
+        public override bool AbrirGaveta()
+        {
+            return false;
+        }
+
+        public override bool ProbarConexion()
+        {
+            return false;
+        }
+
+        public override string UltimoZ()
+        {
+            return "";
+        }
+
+        public override string UltimaFactura()
+        {
+            return "";
+        }
+
+        public override string UltimaNC()
+        {
+            return "";
+        }
+
+        public override string SerialImpre()
+        {
+            return "";
+        }
+
+        public override string ModoImpre()
+        {
+            return "";
+        }
+
+        public override bool ErrorEstatus()
+        {
+            return false;
+        }
+
+        public override string[] MensajeError()
+        {
+            return new string[0];
         }
         #endregion
     }

@@ -856,6 +856,26 @@ namespace Impresora
         {
             return "";
         }
+
+        public override bool LimpiaBuffer()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool ErrorEstatus()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
+        }
     }
 
     

@@ -7,6 +7,7 @@ namespace Impresora
     using System;
     using System.Runtime.InteropServices;
     using ImpresoraFiscalSS;
+    using System.Xml.Linq;
 
     #endregion
 
@@ -540,7 +541,7 @@ namespace Impresora
             string str = string.Empty;
             // The IGTF base is sent as the raw command "E|B|<amount>" with leading zeros removed.
             // This happens before any payment line is printed.
-            str = Impresora.DecimalToStringPrint(pBaseIGTF, 18, 2);
+            str = this.DecimalToStringPrint(pBaseIGTF, 18, 2);
             str = str.TrimStart('0');
             igtf = "E|B|" + str;
             PFComando(igtf);
@@ -697,7 +698,7 @@ namespace Impresora
 
             string igtf;
             string str = string.Empty;
-            str = Impresora.DecimalToStringPrint(biIGTF, 18, 2);
+            str = this.DecimalToStringPrint(biIGTF, 18, 2);
             str = str.TrimStart('0');
             igtf = "E|B|" + str;
             // The IGTF base must be sent before the closing text and total of the refund note.
@@ -1035,6 +1036,26 @@ namespace Impresora
             return "";
         }
 
+        public override bool LimpiaBuffer()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool ErrorEstatus()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
+        }
+
         public override bool manejaIGTF()
         {
             return true;
@@ -1070,7 +1091,7 @@ namespace Impresora
             {
                 // Each configured rate is compared as text formatted by DecimalToStringPrint with
                 // (2, 2). Keys other than G, R and A are ignored.
-                var valorTasa = Impresora.DecimalToStringPrint(keyValue.Value, 2, 2);
+                var valorTasa = this.DecimalToStringPrint(keyValue.Value, 2, 2);
                 if (keyValue.Key.Equals("G"))
                     if (!valorTasa.Equals(general))
                         return mensaje = "La tasa General de la impresora no coincide con el valor configurado en el sistema.";
