@@ -375,11 +375,7 @@ namespace Impresora
             telef = string.IsNullOrEmpty(telef) ? string.Empty : "Telefono: " + telef;
             direc = string.IsNullOrEmpty(direc) ? string.Empty : "Direcci\u00A2n : " + direc;
             totalItems = string.IsNullOrEmpty(totalItems) ? string.Empty : "Cantidad Items: " + totalItems;
-            // "Cantidad Items: " is 16 characters long. The change line therefore gets its
-            // "Cambio: " label only when the item count has more than 4 characters; otherwise
-            // vuelto prints as given.
-            if (totalItems.Length > 20)
-                vuelto = string.IsNullOrEmpty(vuelto) ? string.Empty : "Cambio: " + vuelto;
+            vuelto = string.IsNullOrEmpty(vuelto) ? string.Empty : "Cambio: " + vuelto;
             lcadena = string.Empty;
             // The footer lines print in this order before PFtotal closes the document.
             lcadena = PFTfiscal(num_fac);

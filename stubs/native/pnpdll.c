@@ -193,7 +193,7 @@ char *PFtotal(void)
     PUERTO0("PFtotal");
     if (doc != FACTURA && doc != NOTA_CREDITO)
         return R0("ER", "(sin documento fiscal abierto)", "PFtotal");
-    snprintf(nota, sizeof nota, "(%s %08ld cerrada, total %.2f)", doc == FACTURA ? "factura" : "nota de credito",
+    snprintf(nota, sizeof nota, "(%s %08ld cerrada, pago total %.2f)", doc == FACTURA ? "factura" : "nota de credito",
              estado_sumar(doc == FACTURA ? "pnpdll.factura" : "pnpdll.notacredito", 1),
              (double)((leer("total", 0) + 50) / 100) / 100.0);
     abrir(NINGUNO);
