@@ -185,7 +185,8 @@ char *PFPago(const char *descripcion, const char *monto)
     return R(doc == FACTURA ? "OK" : "ER", NULL, "PFPago", descripcion, monto);
 }
 
-/* Closes the open invoice or credit note, paid in full, and moves its counter. */
+/* Closes the open invoice or credit note, paid in full, and moves its counter; a document
+   without lines stays open. */
 char *PFtotal(void)
 {
     char nota[96];
@@ -193,6 +194,8 @@ char *PFtotal(void)
     PUERTO0("PFtotal");
     if (doc != FACTURA && doc != NOTA_CREDITO)
         return R0("ER", "(sin documento fiscal abierto)", "PFtotal");
+    if (leer("renglones", 0) == 0)
+        return R0("ER", "(documento sin renglones)", "PFtotal");
     snprintf(nota, sizeof nota, "(%s %08ld cerrada, pago total %.2f)", doc == FACTURA ? "factura" : "nota de credito",
              estado_sumar(doc == FACTURA ? "pnpdll.factura" : "pnpdll.notacredito", 1),
              (double)((leer("total", 0) + 50) / 100) / 100.0);

@@ -107,7 +107,7 @@ namespace PuntoDeVenta.Tests.Pnpdll
 
         [Theory]
         [MemberData(nameof(Modelos), MemberType = typeof(PnpdllTrabajosTests))]
-        public void RenglonSinDescripcionOSinCantidadLoRechazaElDispositivo(Type tipo)
+        public void RenglonSinDescripcionOSinCantidadLoRechazaElDispositivoYNoCierra(Type tipo)
         {
             using (var d = new DiarioDePrueba())
             {
@@ -117,6 +117,9 @@ namespace PuntoDeVenta.Tests.Pnpdll
                 Assert.True(imp.RenglonesFactura("16", 0, 1m, "Cafe", "", 0, 0, SinAux));
                 Enviado(d, "PFrenglon(\"\", \"1.000\", \"1.00\", \"1600\") = ER (renglon invalido)");
                 Enviado(d, "PFrenglon(\"Cafe\", \".000\", \"1.00\", \"1600\") = ER (renglon invalido)");
+                Assert.Equal(1, imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "2", "", 0, null));
+                Assert.Equal("pnpdll: PFtotal() = ER (documento sin renglones)", d.Lineas.Last());
+                Assert.Equal("00000000", imp.UltimaFactura());
             }
         }
 
