@@ -151,7 +151,7 @@ namespace Ejemplo
                         new Dictionary<string, decimal> { { "02", total } }));
                     break;
                 case "devolucion":
-                    Paso("EncabezadoDevolucion", () => imp.EncabezadoDevolucion(resto[1], resto[2], "", "", resto[0], DateTime.Now.ToString("dd/MM/yyyy HH:mm"), "", "1"));
+                    Paso("EncabezadoDevolucion", () => imp.EncabezadoDevolucion(resto[1], resto[2], "", "", resto[0], DateTime.Now.ToString("dd/MM/yyyy hh:mm tt", new CultureInfo("es-VE")), "", "1"));
                     foreach (Renglon r in resto.Skip(3).Select(Renglon.Leer))
                         Paso("RenglonesDevolucion " + r.Descripcion, () => imp.RenglonesDevolucion(r.TasaTexto, r.Cantidad, r.Precio, r.Descripcion, "", 0, sinAux));
                     Paso("CierreDevolucionParcial", () => imp.CierreDevolucionParcial(0, 0, 0, 0));
