@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Xml.Linq;
 using FPxControlCOM = FPtest.FPctrl;
 
 namespace Impresora
@@ -331,11 +332,11 @@ namespace Impresora
             decimal pruebadec = 0;
 
             pruebadec = cantidad * 1000;
-            // Quantity field: five integer digits plus three digits holding hundredths. Example:
-            // 1.25 becomes "00001025". The price field follows the same rule as in
+            // Quantity field: five integer digits plus three digits holding thousandths. Example:
+            // 1.25 becomes "00001250". The price field follows the same rule as in
             // DevuelveRenglon, and price is sent before quantity.
             int parteentera = (int)decimal.Truncate(cantidad);
-            int cantdec = (int)decimal.Truncate((cantidad - parteentera) * 100);
+            int cantdec = (int)decimal.Truncate((cantidad - parteentera) * 1000);
             string strporcDecuento = string.Format("{0:00000}", parteentera);
             strporcDecuento += string.Format("{0:000}", cantdec);
 
@@ -408,6 +409,13 @@ namespace Impresora
         public override string Modelo()
         {
             return "TFHKVENBMC_CAMEL";
+        }
+
+        public override string Modelo2()
+        {
+            lcadena = "201000000003000";
+            iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
+            return (iRet == 1).ToString();
         }
 
         public override bool EncabezadoDevolucion(string cliente, string rif, string direccion, string telefono, string Nfact_profit, string fechafact, string serial, string Ndevol)
@@ -603,6 +611,16 @@ namespace Impresora
             return false;
         }
 
+        public override bool AbreDocumentoNOFiscal()
+        {
+            lcadena = "800Documento No Fiscal";
+            iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
+            if (iRet == 1)
+                return true;
+            else
+                return false;
+        }
+
         public override bool RenglonDocumentoNOFiscal(string linea)
         {
             lcadena = "800" + linea;
@@ -770,6 +788,21 @@ namespace Impresora
             return line;
         }
 
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+            throw new NotImplementedException("imprimeComentarioFinal");
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException("mensajeError");
+        }
+
+        public override bool ErrorEstatus()
+        {
+            return true;
+        }
+
         public override short TipoComentarioRenglon()
         {
             return 1;
@@ -803,6 +836,11 @@ namespace Impresora
         public override int DecimalesCantidad()
         {
             return 2;
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
         }
 
         public override string TotalFactEnCurso()

@@ -86,6 +86,12 @@ namespace Impresora
             return iResultado == 0 ? true : false;
         }
 
+        public override bool ReporteZ()
+        {
+            int iResultado = Reporte(0x02, 0x05, 0, 0);
+            return iResultado == 0 ? true : false;
+        }
+
         public override bool EncabezadoFactura(string cliente, string rif, string direccion, string telefono, string Nfact_profit)
         {
             // Type 0 opens a final-consumer invoice; the referenced-document field is empty
@@ -204,6 +210,91 @@ namespace Impresora
             // Convert.ToInt32 strips leading zeros from the field, so a value like "0042" becomes
             // "42"; a non-numeric or empty answer throws FormatException here.
             return Convert.ToInt32(sUltimoZ).ToString();
+        }
+
+        public override bool DevuelveRenglon(string tasa, decimal cantidad, decimal precio, string descripcion, string codigo, decimal descuento)
+        {
+            int iCantidad = getCantidadE(cantidad);
+            int iPrecio = getPrecioE(precio);
+            int iTasa = getTasaE(tasa);
+            bool respuesta = ItemCF(1, descripcion, iCantidad, iPrecio, iTasa);
+            return respuesta;
+        }
+
+        public override bool LimpiaBuffer()
+        {
+            PurgeMessage();
+            return true;
+        }
+
+        public override bool AnularFactura()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool AbreDocumentoNOFiscal()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool RenglonDocumentoNOFiscal(string linea)
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool CierreDocumentoNOFiscal(string linea)
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool AbrirGaveta()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool RenglonesComentario(string linea)
+        {
+            throw new NotImplementedException();
+        }
+
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool ErrorEstatus()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool ManejaComentario()
+        {
+            return false;
+        }
+
+        public override bool ManejaComentarioFinal()
+        {
+            return false;
+        }
+
+        public override bool PermiteRecargoGlobal()
+        {
+            return false;
+        }
+
+        public override bool CapacidadDevuelveRparcial()
+        {
+            return false;
         }
         #endregion
 

@@ -33,6 +33,18 @@ namespace Impresora
         [DllImport("quorion.dll")]
         static public extern unsafe int GetVer(byte* ver);//permite recuperar información sobre la dll , aunqie no lo estamos usando
 
+        //Envía el comando (los 2 primeros caracteres) con su trama en un buffer de la pila, donde la dll deja la respuesta.
+        private unsafe int SendCommandStackalloc(string cmd, out string respuesta)
+        {
+            byte[] parametros = System.Text.Encoding.Default.GetBytes(cmd.Length > 2 ? cmd.Substring(cmd[2] == ';' ? 3 : 2) : "");
+            byte* trama = stackalloc byte[parametros.Length + 1024];
+            Marshal.Copy(parametros, 0, (IntPtr)trama, parametros.Length);
+            trama[parametros.Length] = 0;
+            int cod = SendCommand(cmd.Substring(0, 2), trama);
+            respuesta = Marshal.PtrToStringAnsi((IntPtr)trama);
+            return cod;
+        }
+
         /// <summary>
         /// This holds only the result of the most recent OpenIPPort call, because the close result
         /// is overwritten right away.
@@ -106,6 +118,11 @@ namespace Impresora
         public override string Modelo()
         {
             return "QPrint MF";
+        }
+
+        public override string Modelo2()
+        {
+            throw new NotImplementedException();
         }
 
         /// <summary>
@@ -668,6 +685,21 @@ namespace Impresora
         public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
         {
 
+        }
+
+        public override bool LimpiaBuffer()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
         }
 
         public override bool ErrorEstatus()
