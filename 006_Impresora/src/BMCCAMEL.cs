@@ -281,11 +281,10 @@ namespace Impresora
                 iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
                 if (direccion.Length > 29)
                 {
-                    // For an address longer than 29 characters, the second line starts at index
-                    // 30, so the character at index 29 never prints. Above 60 characters only 29
-                    // more are taken. Example: a 70-character address prints characters 0 to 28
-                    // and 30 to 58.
-                    lcadena = "i04" + ((direccion.Length > 60) ? direccion.Substring(30, 29) : direccion.Substring(30, direccion.Length - 30));
+                    // For an address longer than 29 characters, the second line goes on from index
+                    // 29. Above 60 characters only 29 more are taken. Example: a 70-character
+                    // address prints characters 0 to 28 and 29 to 57.
+                    lcadena = "i04" + ((direccion.Length > 60) ? direccion.Substring(29, 29) : direccion.Substring(29, direccion.Length - 29));
                     iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
                 }
                 lcadena = "i05Tlf: " + telefono;
@@ -434,7 +433,7 @@ namespace Impresora
                 iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
                 if (direccion.Length > 29)
                 {
-                    lcadena = "i04" + ((direccion.Length > 60) ? direccion.Substring(30, 29) : direccion.Substring(30, direccion.Length - 30));
+                    lcadena = "i04" + ((direccion.Length > 60) ? direccion.Substring(29, 29) : direccion.Substring(29, direccion.Length - 29));
                     iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
                 }
                 lcadena = "i05Tlf: " + telefono;
