@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Xml.Linq;
 using FPxControlCOM = FPtest.FPctrl;
 
 namespace Impresora
@@ -280,11 +281,10 @@ namespace Impresora
                 iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
                 if (direccion.Length > 29)
                 {
-                    // For an address longer than 29 characters, the second line starts at index
-                    // 30, so the character at index 29 never prints. Above 60 characters only 29
-                    // more are taken. Example: a 70-character address prints characters 0 to 28
-                    // and 30 to 58.
-                    lcadena = "i04" + ((direccion.Length > 60) ? direccion.Substring(30, 29) : direccion.Substring(30, direccion.Length - 30));
+                    // For an address longer than 29 characters, the second line goes on from index
+                    // 29. Above 60 characters only 29 more are taken. Example: a 70-character
+                    // address prints characters 0 to 28 and 29 to 57.
+                    lcadena = "i04" + ((direccion.Length > 60) ? direccion.Substring(29, 29) : direccion.Substring(29, direccion.Length - 29));
                     iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
                 }
                 lcadena = "i05Tlf: " + telefono;
@@ -331,11 +331,11 @@ namespace Impresora
             decimal pruebadec = 0;
 
             pruebadec = cantidad * 1000;
-            // Quantity field: five integer digits plus three digits holding hundredths. Example:
-            // 1.25 becomes "00001025". The price field follows the same rule as in
+            // Quantity field: five integer digits plus three digits holding thousandths. Example:
+            // 1.25 becomes "00001250". The price field follows the same rule as in
             // DevuelveRenglon, and price is sent before quantity.
             int parteentera = (int)decimal.Truncate(cantidad);
-            int cantdec = (int)decimal.Truncate((cantidad - parteentera) * 100);
+            int cantdec = (int)decimal.Truncate((cantidad - parteentera) * 1000);
             string strporcDecuento = string.Format("{0:00000}", parteentera);
             strporcDecuento += string.Format("{0:000}", cantdec);
 
@@ -410,6 +410,13 @@ namespace Impresora
             return "TFHKVENBMC_CAMEL";
         }
 
+        public override string Modelo2()
+        {
+            lcadena = "201000000003000";
+            iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
+            return (iRet == 1).ToString();
+        }
+
         public override bool EncabezadoDevolucion(string cliente, string rif, string direccion, string telefono, string Nfact_profit, string fechafact, string serial, string Ndevol)
         {
             if (!direccion.ToLower().Contains("<custom>".ToLower()))
@@ -426,7 +433,7 @@ namespace Impresora
                 iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
                 if (direccion.Length > 29)
                 {
-                    lcadena = "i04" + ((direccion.Length > 60) ? direccion.Substring(30, 29) : direccion.Substring(30, direccion.Length - 30));
+                    lcadena = "i04" + ((direccion.Length > 60) ? direccion.Substring(29, 29) : direccion.Substring(29, direccion.Length - 29));
                     iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
                 }
                 lcadena = "i05Tlf: " + telefono;
@@ -603,6 +610,16 @@ namespace Impresora
             return false;
         }
 
+        public override bool AbreDocumentoNOFiscal()
+        {
+            lcadena = "800Documento No Fiscal";
+            iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
+            if (iRet == 1)
+                return true;
+            else
+                return false;
+        }
+
         public override bool RenglonDocumentoNOFiscal(string linea)
         {
             lcadena = "800" + linea;
@@ -770,6 +787,21 @@ namespace Impresora
             return line;
         }
 
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+            throw new NotImplementedException("imprimeComentarioFinal");
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException("mensajeError");
+        }
+
+        public override bool ErrorEstatus()
+        {
+            return true;
+        }
+
         public override short TipoComentarioRenglon()
         {
             return 1;
@@ -803,6 +835,11 @@ namespace Impresora
         public override int DecimalesCantidad()
         {
             return 2;
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
         }
 
         public override string TotalFactEnCurso()
