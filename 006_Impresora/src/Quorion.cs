@@ -51,13 +51,16 @@ namespace Impresora
         /// </summary>
         private Int32 statusPuerto = 0;//si es cero hace conexion si es -1 no
 
+        //Dirección IP de la impresora: la clave "QuorionIP" del archivo de configuración del programa, o 192.168.0.10.
+        private static readonly int[] ip = Array.ConvertAll((System.Configuration.ConfigurationManager.AppSettings["QuorionIP"] ?? "192.168.0.10").Split('.'), int.Parse);
+
         //Constructor que pide cargar la impresora
         public Quorion()
         {
             //se cierra la conexión anterior
             statusPuerto = CloseIPPort();
             //se abre la conexión por ip (el puerto es dinámico y puede cambiar)
-            statusPuerto = OpenIPPort(192, 168, 0, 10, 1);
+            statusPuerto = OpenIPPort(ip[0], ip[1], ip[2], ip[3], 1);
 
         }
 
@@ -68,7 +71,7 @@ namespace Impresora
             //se cierra la conexión anterior
             statusPuerto = CloseIPPort();
             //se abre la conexión por ip (el puerto es dinámico y puede cambiar)
-            statusPuerto = OpenIPPort(192, 168, 0, 10, 1);
+            statusPuerto = OpenIPPort(ip[0], ip[1], ip[2], ip[3], 1);
         }
 
         //Retorna un string con el comando para imprimir.
