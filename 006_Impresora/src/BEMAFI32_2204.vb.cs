@@ -255,12 +255,12 @@ namespace Impresora
             string codigoFinal = string.Empty;
             string sDescuento;
 
-            string sPrecio = Impresora.DecimalToStringPrint(precio, BEMAFI32_2204.pEnteraMonto, BEMAFI32_2204.pDecimalMonto);
-            string sCantidad = Impresora.DecimalToStringPrint(cantidad, BEMAFI32_2204.pEnteraCantidad, BEMAFI32_2204.pDecimalCantidad);
+            string sPrecio = DecimalToStringPrint(precio, BEMAFI32_2204.pEnteraMonto, BEMAFI32_2204.pDecimalMonto);
+            string sCantidad = DecimalToStringPrint(cantidad, BEMAFI32_2204.pEnteraCantidad, BEMAFI32_2204.pDecimalCantidad);
 
             // A zero or negative discount is sent as "0000".
             if (descuento > 0)
-                sDescuento = Impresora.DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
+                sDescuento = DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
             else
                 sDescuento = "0000";
 
@@ -311,14 +311,14 @@ namespace Impresora
             if (descuento > recargo)
             {
                 descuento = descuento - recargo;
-                desc = Impresora.DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
+                desc = DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
                 valor = Bematech_FI_IniciaCierreCupon("D", "%", desc);
             }
             else
             {
                 descuento = recargo - descuento;
                 if (descuento > 0)
-                    desc = Impresora.DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
+                    desc = DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
                 else
                     desc = "0000";
                 // When both are equal nothing is sent and the method still reports success, since
@@ -344,14 +344,14 @@ namespace Impresora
             string sTotal2 = string.Empty;
             string sMontoPago = string.Empty;
             int valor = Bematech_FI_AbrePuertaSerial();
-            sTotal2 = Impresora.DecimalToStringPrint(totalPagado, BEMAFI32_2204.pEnteraMonto, BEMAFI32_2204.pDecimalMonto);
+            sTotal2 = DecimalToStringPrint(totalPagado, BEMAFI32_2204.pEnteraMonto, BEMAFI32_2204.pDecimalMonto);
             // Payment code "02" is the fallback when no breakdown is given. The indexer throws if
             // the shared table lacks that key.
             string pagoDefault = Impresora.dicformasDePago["02"];
 
             // The IGTF base is formatted with 12 integer and 2 decimal digits, regardless of the
             // configured amount widths.
-            valor = Bematech_FI_IniciaCierreCuponIGTF(BEMAFI32_2204.DecimalToStringPrint(pBaseIGTF, 12, 2));
+            valor = Bematech_FI_IniciaCierreCuponIGTF(DecimalToStringPrint(pBaseIGTF, 12, 2));
             if (formPago != null)
             {
                 // Payments are sent in the order of the shared table, not of formPago. Keys
@@ -362,7 +362,7 @@ namespace Impresora
                     {
                         if (formPago[dicformaPagoFDV.Key] > 0)
                         {
-                            sMontoPago = BEMAFI32_2204.DecimalToStringPrint(formPago[dicformaPagoFDV.Key], BEMAFI32_2204.pEnteraMonto, BEMAFI32_2204.pDecimalMonto);
+                            sMontoPago = DecimalToStringPrint(formPago[dicformaPagoFDV.Key], BEMAFI32_2204.pEnteraMonto, BEMAFI32_2204.pDecimalMonto);
                             valor = Bematech_FI_EfectuaFormaPago(dicformaPagoFDV.Value, sMontoPago);
                         }
                     }
@@ -389,7 +389,7 @@ namespace Impresora
         {
             int valor = Bematech_FI_AbrePuertaSerial();
             // The IGTF base must be started before the closing message, as in the invoice close.
-            valor = Bematech_FI_IniciaCierreCuponIGTF(BEMAFI32_2204.DecimalToStringPrint(pBaseIGTF, 12, 2));
+            valor = Bematech_FI_IniciaCierreCuponIGTF(DecimalToStringPrint(pBaseIGTF, 12, 2));
             valor = Bematech_FI_FinalizarCierreCupon("N° Documento: " + num_fac);
             valor = Bematech_FI_CierraPuertaSerial();
             return (valor == 1);
@@ -444,10 +444,10 @@ namespace Impresora
             string sPrecio = string.Empty;
             string sDescuento = string.Empty;
             string sCantidad = string.Empty;
-            sPrecio = Impresora.DecimalToStringPrint(precio, BEMAFI32_2204.pEnteraMonto, BEMAFI32_2204.pDecimalMonto);
-            sCantidad = Impresora.DecimalToStringPrint(cantidad, BEMAFI32_2204.pEnteraCantidad, BEMAFI32_2204.pDecimalCantidad);
+            sPrecio = DecimalToStringPrint(precio, BEMAFI32_2204.pEnteraMonto, BEMAFI32_2204.pDecimalMonto);
+            sCantidad = DecimalToStringPrint(cantidad, BEMAFI32_2204.pEnteraCantidad, BEMAFI32_2204.pDecimalCantidad);
             if (descuento > 0)
-                sDescuento = Impresora.DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
+                sDescuento = DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
             else
                 sDescuento = "0000";
             valor = Bematech_FI_AbrePuertaSerial();
@@ -473,10 +473,10 @@ namespace Impresora
             string coDigoFinal = string.Empty;
             string desc2 = string.Empty;
 
-            prec = Impresora.DecimalToStringPrint(precio, BEMAFI32_2204.pEnteraMonto, BEMAFI32_2204.pDecimalMonto);
-            canti = Impresora.DecimalToStringPrint(cantidad, BEMAFI32_2204.pEnteraCantidad, BEMAFI32_2204.pDecimalCantidad);
+            prec = DecimalToStringPrint(precio, BEMAFI32_2204.pEnteraMonto, BEMAFI32_2204.pDecimalMonto);
+            canti = DecimalToStringPrint(cantidad, BEMAFI32_2204.pEnteraCantidad, BEMAFI32_2204.pDecimalCantidad);
             if (descuento > 0)
-                desc2 = Impresora.DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
+                desc2 = DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
             else
                 desc2 = "0000";
             valor = Bematech_FI_AbrePuertaSerial();
@@ -629,14 +629,14 @@ namespace Impresora
             if (descuento > recargo)
             {
                 descuento = descuento - recargo;
-                desc = Impresora.DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
+                desc = DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
                 valor = Bematech_FI_IniciaCierreCupon("D", "%", desc);
             }
             else
             {
                 descuento = recargo - descuento;
                 if (descuento > 0)
-                    desc = Impresora.DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
+                    desc = DecimalToStringPrint(descuento, BEMAFI32_2204.pEnteraDescuento, BEMAFI32_2204.pDecimalDescuento);
                 else
                     desc = "0000";
                 // Same netting as the invoice close. Equal values skip the call and return true.
@@ -760,7 +760,7 @@ namespace Impresora
                 // Each system rate is formatted with 2 integer and 2 decimal digits so it compares
                 // as text against the printer's value. Only the keys "G", "R", "A" and "II" are
                 // checked, and the first mismatch returns its message at once.
-                string tmpValor = Impresora.DecimalToStringPrint(kVTasaFD.Value, 2, 2);
+                string tmpValor = DecimalToStringPrint(kVTasaFD.Value, 2, 2);
                 if (kVTasaFD.Key.Equals("G"))
                     if (!tmpValor.Equals(G_StrTemp))
                         return mensaje = "La tasa General de la impresora no coincide con el valor configurado en el sistema.";

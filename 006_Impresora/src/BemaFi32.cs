@@ -894,5 +894,41 @@ namespace Impresora
         {
             return "";
         }
+
+        public override bool CierreDocumentoNOFiscal(string linea)
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool LimpiaBuffer()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string Modelo2()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool RenglonesComentario(string linea)
+        {
+            throw new NotImplementedException();
+        }
+
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno,
+            string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+            throw new NotImplementedException();
+        }
     }
 }

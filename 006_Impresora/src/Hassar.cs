@@ -847,5 +847,30 @@ namespace Impresora
         {
             return "";
         }
+
+        public override bool ErrorEstatus()
+        {
+            throw new NotSupportedException();
+        }
+
+        public override bool LimpiaBuffer()
+        {
+            throw new NotSupportedException();
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotSupportedException();
+        }
+
+        public override string Modelo2()
+        {
+            throw new NotSupportedException();
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotSupportedException();
+        }
     }
 }
