@@ -266,12 +266,10 @@ namespace Impresora
 
             int valor = Bematech_FI_AbrePuertaSerial();
 
-            // The rate is rebuilt as a zero-padded text. For example, "8" becomes "08", "16.00"
-            // stays "16.00" and "8.00" becomes "08.00". decimal.Parse and ToString use the current
+            // The rate is rebuilt as a zero-padded text. For example, "8" becomes "08.00" and "16"
+            // becomes "16.00". decimal.Parse and ToString use the current
             // culture, so the separator follows the machine settings.
-            tasa = (decimal.Parse(tasa) < 10 ? "0" : "") + decimal.Round(decimal.Parse(tasa), 2).ToString();
-            // Any result shorter than five characters gets one trailing "0". For example, "16"
-            // becomes "160".
+            tasa = (decimal.Parse(tasa) < 10 ? "0" : "") + decimal.Round(decimal.Parse(tasa), 2).ToString("0.00");
             tasa = tasa.Length < 5 ? tasa + "0" : tasa;
 
             // Spaces are only removed from codes longer than 12 characters. Shorter codes keep
@@ -451,7 +449,7 @@ namespace Impresora
             else
                 sDescuento = "0000";
             valor = Bematech_FI_AbrePuertaSerial();
-            tasa = (decimal.Parse(tasa) < 10 ? "0" : "") + decimal.Round(decimal.Parse(tasa), 2).ToString();
+            tasa = (decimal.Parse(tasa) < 10 ? "0" : "") + decimal.Round(decimal.Parse(tasa), 2).ToString("0.00");
             tasa = tasa.Length < 5 ? tasa + "0" : tasa;
             // Here spaces are removed before the length check. A code that fits in 12 characters
             // only after removing spaces is still sent trimmed, with its spaces kept.
@@ -522,7 +520,7 @@ namespace Impresora
         }
         public override bool RenglonDocumentoNOFiscal(string linea)
         {
-            int valor = Bematech_FI_InformeGerencial("01"); //ImprimeLinea_nofiscal
+            int valor = Bematech_FI_InformeGerencial(linea); //ImprimeLinea_nofiscal
             return true;
         }
         public override bool CierreDocumentoNOFiscal(string linea)

@@ -339,9 +339,9 @@ namespace Impresora
             resp = Bematech_FI_AbrePuertaSerial();
 
             // The tax rate is sent with a leading zero below 10 and two decimals. For example
-            // "8.00" becomes "08.00" and "16.00" stays "16.00". A string of under five characters
-            // gets a trailing "0". A rate that parses to zero is sent as "II" instead.
-            tasa = (decimal.Parse(tasa) < 10 ? "0" : "") + decimal.Round(decimal.Parse(tasa), 2).ToString();
+            // "8" becomes "08.00" and "16" becomes "16.00". A rate that parses to zero is sent as
+            // "II" instead.
+            tasa = (decimal.Parse(tasa) < 10 ? "0" : "") + decimal.Round(decimal.Parse(tasa), 2).ToString("0.00");
             tasa = tasa.Length < 5 ? tasa + "0" : tasa;
 
 
@@ -542,7 +542,7 @@ namespace Impresora
 
             resp = Bematech_FI_AbrePuertaSerial();
             resp = Bematech_FI_AbrePuertaSerial();
-            tasa = (decimal.Parse(tasa) < 10 ? "0" : "") + decimal.Round(decimal.Parse(tasa), 2).ToString();
+            tasa = (decimal.Parse(tasa) < 10 ? "0" : "") + decimal.Round(decimal.Parse(tasa), 2).ToString("0.00");
             tasa = tasa.Length < 5 ? tasa + "0" : tasa;
 
             // Spaces are removed before the length test, so the cut to 12 characters applies to
@@ -661,7 +661,7 @@ namespace Impresora
 
         public override bool RenglonDocumentoNOFiscal(string linea)
         {
-            int resp = Bematech_FI_InformeGerencial("01");
+            int resp = Bematech_FI_InformeGerencial(linea);
             return true;
         }
 

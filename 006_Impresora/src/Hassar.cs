@@ -154,10 +154,9 @@ namespace Impresora
             iVa = Convert.ToDecimal(tasa);
             valorEntero = (int)decimal.Truncate(iVa);
             valorDecimal = (int)decimal.Truncate((iVa - valorEntero) * 100);
-            // The rate is formatted from the full decimal, so "{0:00}" rounds it rather than
-            // truncating. The two-digit fraction from valorDecimal is then appended, giving four
-            // digits such as "1600" for 16.
-            caImpu = string.Format("{0:00}", iVa);
+            // The integer part of the rate and its two-digit fraction give four digits, such as
+            // "1600" for 16.
+            caImpu = string.Format("{0:00}", valorEntero);
             caImpu += string.Format("{0:00}", valorDecimal);
 
             // Command layout: "B", description, quantity, price, rate, "M", each ending in lcar.
@@ -383,7 +382,7 @@ namespace Impresora
             iVa = Convert.ToDecimal(tasa);
             valorEntero = (int)decimal.Truncate(iVa);
             valorDecimal = (int)decimal.Truncate((iVa - valorEntero) * 100);
-            caImpu = string.Format("{0:00}", iVa);
+            caImpu = string.Format("{0:00}", valorEntero);
             caImpu += string.Format("{0:00}", valorDecimal);
 
             caImpu = "B" + lcar + descripcion + lcar + scantidad + lcar + sPrecion + lcar + caImpu + lcar + "M" + lcar; //Facturación en base a código - B
@@ -424,7 +423,7 @@ namespace Impresora
             iVa = Convert.ToDecimal(tasa);
             valorEntero = (int)decimal.Truncate(iVa);
             valorDecimal = (int)decimal.Truncate((iVa - valorEntero) * 100);
-            caImpu = string.Format("{0:00}", iVa);
+            caImpu = string.Format("{0:00}", valorEntero);
             caImpu += string.Format("{0:00}", valorDecimal);
 
             // Lowercase "m" is what separates this command from the "M" sent for normal invoice
