@@ -16,7 +16,8 @@
 
 static const long alicuotas_def[4] = { 1600, 800, 3100, 300 };
 
-/* Writes text into a VBByRefStr buffer, never past the length the caller gave it. */
+/* Writes text into a VBByRefStr buffer, never past the length the caller gave it; the rest of the
+   buffer is cleared with NULs. */
 static void escribe(char *buf, const char *texto)
 {
     size_t n, l;
@@ -27,7 +28,7 @@ static void escribe(char *buf, const char *texto)
     if (l > n)
         l = n;
     memcpy(buf, texto, l);
-    buf[l] = '\0';
+    memset(buf + l, '\0', n - l);
 }
 
 /* Writes a counter as digits zero-padded to the width of the caller's buffer. */
