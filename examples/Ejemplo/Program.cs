@@ -130,11 +130,10 @@ namespace Ejemplo
                 imp = (global::Impresora.Impresora)(puerto != null && tipo.GetConstructor(new[] { typeof(string) }) != null
                     ? Activator.CreateInstance(tipo, puerto) : Activator.CreateInstance(tipo));
                 imp.cargarConfiguracionImpresora();
-                return imp.Modelo();
+                return tipo.FullName;
             });
             if (imp == null)
                 return;
-            imp.cargarConfiguracionImpresora();
             var sinAux = new Dictionary<string, string>();
             switch (trabajo)
             {
