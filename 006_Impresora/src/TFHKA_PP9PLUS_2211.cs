@@ -896,6 +896,16 @@ namespace Impresora
 
         public override bool ManejaComentarioFinal() { return false; }
 
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+            throw new NotImplementedException("imprimeComentarioFinal");
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException("MensajeError");
+        }
+
         /// <summary>
         /// Same net discount or surcharge logic as CierreFacturaParcialInterno, but with no footer
         /// and no "w" command.
@@ -1056,6 +1066,11 @@ namespace Impresora
         public override string TotalFactEnCurso()
         {
             return "";
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
         }
 
         /// <summary>

@@ -940,6 +940,16 @@ namespace Impresora
             return false;
         }
 
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+            throw new NotImplementedException("imprimeComentarioFinal");
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException("MensajeError");
+        }
+
         /// <summary>
         /// Nets discount and surcharge the same way as CierreFacturaParcialInterno, but does not
         /// send "w".
@@ -1132,6 +1142,11 @@ namespace Impresora
         public override string TotalFactEnCurso()
         {
             return "";
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
         }
 
         /// <summary>

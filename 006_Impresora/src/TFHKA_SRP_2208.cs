@@ -949,6 +949,7 @@ namespace Impresora
                 }
                 counter++;
             }
+            sr.Close();
             return line;
         }
 
@@ -972,6 +973,7 @@ namespace Impresora
                 }
                 counter++;
             }
+            sr.Close();
             return line;
         }
 
@@ -994,6 +996,7 @@ namespace Impresora
                 }
                 counter++;
             }
+            sr.Close();
             return line;
         }
 
@@ -1016,6 +1019,7 @@ namespace Impresora
                 }
                 counter++;
             }
+            sr.Close();
             return line;
         }
                                 
@@ -1036,6 +1040,7 @@ namespace Impresora
                 }
                 counter++;
             }
+            sr.Close();
             return line;
         }
 
@@ -1106,6 +1111,11 @@ namespace Impresora
         public override bool ManejaComentarioFinal()
         {
             return true;
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException("MensajeError");
         }
 
         public override bool CierreDevolucionParcial(decimal descuento, decimal recargo, decimal montoDescuento, decimal montoRecargo)
@@ -1279,6 +1289,11 @@ namespace Impresora
         public override string TotalFactEnCurso()
         {
             return "";
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
         }
 
         public override string validarTasas(Dictionary<string, decimal> pTasasImpuestos)

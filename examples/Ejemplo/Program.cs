@@ -129,6 +129,7 @@ namespace Ejemplo
             {
                 imp = (global::Impresora.Impresora)(puerto != null && tipo.GetConstructor(new[] { typeof(string) }) != null
                     ? Activator.CreateInstance(tipo, puerto) : Activator.CreateInstance(tipo));
+                imp.cargarConfiguracionImpresora();
                 return imp.Modelo();
             });
             if (imp == null)
