@@ -8,7 +8,6 @@ namespace Impresora
     using System.Linq;
     using System.Resources;
     using System.Threading;
-    using Tau;
     using TfhkaNet;
     using TFHKADIR;
     using VmaxComVe;
@@ -279,7 +278,7 @@ namespace Impresora
             Aux = (int)decimal.Truncate(cantidad);
             aux = (int)decimal.Truncate((cantidad - Aux) * 1000);
             Cantidad = String.Format("{0:000000}", Aux);
-            Cantidad += String.Format("{0:00}", aux);
+            Cantidad += String.Format("{0:000}", aux);
 
             // The price is split into a whole part and two decimal digits, with extra decimals
             // truncated, not rounded. For example, 12.345 gives "00000012" + "34" = "0000001234".
@@ -1005,6 +1004,16 @@ namespace Impresora
         public override bool ManejaComentarioFinal()
         {
             return false;
+        }
+
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+            throw new NotImplementedException("imprimeComentarioFinal");
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException("MensajeError");
         }
 
         /// <summary>
