@@ -5,7 +5,8 @@
 // in the state file under "tfhkanet.*" and move when a document is closed or a Z report is done.
 // Commands are read in the layout the drivers build them: an item is a rate prefix, the price and
 // quantity digits (widths set by system flag 21) and the text; "2" + method + amount is a partial
-// payment; "1" + method pays the rest and closes the document.
+// payment; "1" + method pays the rest and closes the document. A command it can't take (unknown,
+// bad digits, a reprint of a document not printed yet) answers false and leaves error 80.
 using System;
 using System.Globalization;
 using System.IO;
@@ -88,7 +89,7 @@ namespace TfhkaNet.IF.VE
         {
             Dispositivo.Diario(Nombre, "SendCmd " + cmd);
             bool ok = abierto && Ejecutar(cmd);
-            error = ok ? "00" : abierto ? "92" : "128";
+            error = ok ? "00" : abierto ? "80" : "128";
             anterior = cmd;
             return ok;
         }
