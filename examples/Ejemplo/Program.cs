@@ -138,7 +138,11 @@ namespace Ejemplo
             switch (trabajo)
             {
                 case "factura":
-                    Paso("EncabezadoFactura", () => imp.EncabezadoFactura(resto[0], resto[1], "", "", "1"));
+                    // The Dominican models take the header with the fiscal receipt number (NCF).
+                    if (tipo.Name.EndsWith("Dom"))
+                        Paso("EncabezadoFactura (NCF)", () => imp.EncabezadoFactura(resto[0], resto[1], "", "", "1", "1", "", ""));
+                    else
+                        Paso("EncabezadoFactura", () => imp.EncabezadoFactura(resto[0], resto[1], "", "", "1"));
                     decimal total = 0;
                     foreach (Renglon r in resto.Skip(2).Select(Renglon.Leer))
                     {
@@ -151,7 +155,11 @@ namespace Ejemplo
                         new Dictionary<string, decimal> { { "02", total } }));
                     break;
                 case "devolucion":
-                    Paso("EncabezadoDevolucion", () => imp.EncabezadoDevolucion(resto[1], resto[2], "", "", resto[0], DateTime.Now.ToString("dd/MM/yyyy hh:mm tt", new CultureInfo("es-VE")), "", "1"));
+                    string fecha = DateTime.Now.ToString("dd/MM/yyyy hh:mm tt", new CultureInfo("es-VE"));
+                    if (tipo.Name.EndsWith("Dom"))
+                        Paso("EncabezadoDevolucion (NCF)", () => imp.EncabezadoDevolucion(resto[1], resto[2], "", "", resto[0], fecha, "", "1", "", "", "", "", resto[0]));
+                    else
+                        Paso("EncabezadoDevolucion", () => imp.EncabezadoDevolucion(resto[1], resto[2], "", "", resto[0], fecha, "", "1"));
                     foreach (Renglon r in resto.Skip(3).Select(Renglon.Leer))
                         Paso("RenglonesDevolucion " + r.Descripcion, () => imp.RenglonesDevolucion(r.TasaTexto, r.Cantidad, r.Precio, r.Descripcion, "", 0, sinAux));
                     Paso("CierreDevolucionParcial", () => imp.CierreDevolucionParcial(0, 0, 0, 0));
