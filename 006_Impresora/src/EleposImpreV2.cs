@@ -21,8 +21,13 @@ namespace Impresora
         /// <summary>
         /// With this constructor, the result of opening the port is not kept in retorno.
         /// </summary>
-        public EleposImpreV2() { objElepos.AbrirPuerto("COM!"); }
+        public EleposImpreV2() { objElepos.AbrirPuerto("COM1"); }
         public EleposImpreV2(string puerto) { retorno = objElepos.AbrirPuerto(puerto); }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
 
         public override string Modelo()
         {
@@ -493,6 +498,11 @@ namespace Impresora
             return 1; //El valor 1 corresponde con , El comentario al final de la factura por medio de Comentario De Renglon
         }
 
+        public override bool ErrorEstatus()
+        {
+            throw new NotImplementedException();
+        }
+
         public override bool AbreDocumentoNOFiscal()
         {
             retorno = objElepos.AbrirDNF();
@@ -728,6 +738,11 @@ namespace Impresora
             return 3;
         }
 
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
+        }
 
         public override string TotalFactEnCurso()
         {

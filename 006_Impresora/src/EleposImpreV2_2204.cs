@@ -59,6 +59,11 @@ namespace Impresora
             retorno = objElepos.AbrirPuerto(puerto);
         }
 
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
         public override string Modelo()
         {
             return "Elepos Vmax";
@@ -611,6 +616,11 @@ namespace Impresora
             return 1;
         }
 
+        public override bool ErrorEstatus()
+        {
+            throw new NotImplementedException();
+        }
+
         public override bool AbreDocumentoNOFiscal()
         {
             retorno = objElepos.AbrirDNF();
@@ -847,6 +857,11 @@ namespace Impresora
         public override int DecimalesCantidad()
         {
             return 3;
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
         }
 
         public override string TotalFactEnCurso()

@@ -58,6 +58,11 @@ namespace Impresora
             this.retorno = this.objElepos.AbrirPuerto(puerto); //Abrimos Puerto Serial
         }
 
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
         public override string Modelo()
         {
             return "Elepos Vmax";
@@ -808,6 +813,11 @@ namespace Impresora
             return 1;
         }
 
+        public override bool ErrorEstatus()
+        {
+            throw new NotImplementedException();
+        }
+
         public override bool AbreDocumentoNOFiscal()
         {
             this.retorno = this.objElepos.AbrirDNF();
@@ -1049,6 +1059,11 @@ namespace Impresora
         public override int DecimalesCantidad()
         {
             return 3;
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
         }
 
         public override string TotalFactEnCurso()

@@ -1492,7 +1492,7 @@ namespace VmaxComVe
 			uint length = 0U;
 			uint result;
 			byte[] buffer = new byte[17];
-			string sOutString = "";
+			string sOutString = Strings.Space(Strings.Len(sTexto));
 			// Called before the try, so an exception from the substitution reaches the COM caller
 			// instead of being turned into a status code.
 			VmaxComClass.CharSubstitution(ref sTexto, ref sOutString);
@@ -1626,7 +1626,7 @@ namespace VmaxComVe
 			uint length = 0U;
 			uint result;
 			byte[] buffer = new byte[17];
-			string sOutString = "";
+			string sOutString = Strings.Space(Strings.Len(sTexto));
 			VmaxComClass.CharSubstitution(ref sTexto, ref sOutString);
 			try
 			{

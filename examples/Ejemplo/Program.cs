@@ -133,6 +133,7 @@ namespace Ejemplo
             });
             if (imp == null)
                 return;
+            imp.cargarConfiguracionImpresora();
             var sinAux = new Dictionary<string, string>();
             switch (trabajo)
             {
