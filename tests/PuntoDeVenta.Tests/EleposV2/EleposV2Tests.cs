@@ -17,8 +17,10 @@ namespace PuntoDeVenta.Tests.EleposV2
         public static IEnumerable<object[]> Modelos = new[] { new object[] { typeof(EleposImpreV2) }, new object[] { typeof(EleposImpreV2_2204) }, new object[] { typeof(EleposImpreV2_2303) } };
         private static readonly Dictionary<string, string> SinAux = new Dictionary<string, string>();
 
+        /// <summary>The model as the example builds it, with the port closed before, so that it opens it itself.</summary>
         private static Modelo Nueva(Type tipo, params object[] puerto)
         {
+            new global::VmaxComVe.VmaxComClass().CerrarPuerto();
             var imp = (Modelo)Activator.CreateInstance(tipo, puerto);
             imp.cargarConfiguracionImpresora();
             return imp;
@@ -26,7 +28,7 @@ namespace PuntoDeVenta.Tests.EleposV2
 
         private static string[] Enviado(DiarioDePrueba d)
         {
-            return d.Lineas.Select(l => l.Substring("vmax3fpi: ".Length)).Where(l => !l.StartsWith("OpenSerialPort")).ToArray();
+            return d.Lineas.Select(l => l.Substring("vmax3fpi: ".Length)).Where(l => !l.EndsWith("SerialPort") && !l.Contains("SerialPort COM")).ToArray();
         }
 
         /// <summary>The lines expected appear in the journal in this order.</summary>
