@@ -134,7 +134,6 @@ namespace Ejemplo
             });
             if (imp == null)
                 return;
-            imp.cargarConfiguracionImpresora();
             var sinAux = new Dictionary<string, string>();
             switch (trabajo)
             {
