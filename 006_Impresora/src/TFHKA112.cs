@@ -801,6 +801,21 @@ namespace Impresora
             return false;
         }
 
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+            throw new NotImplementedException();
+        }
+
         /// <summary>
         /// Same netting as CierreFacturaParcialInterno, but it sends neither the footer nor "w".
         /// </summary>

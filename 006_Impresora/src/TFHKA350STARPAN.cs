@@ -730,6 +730,27 @@ namespace Impresora
             return false;
         }
 
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool RenglonesComentario(string linea)
+        {
+            port_status = Mi_Enlace.SendCmd("@" + linea);
+            return true;
+        }
+
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+            throw new NotImplementedException();
+        }
+
         public override bool CierreDevolucionParcial(decimal descuento, decimal recargo, decimal montoDescuento, decimal montoRecargo)
         {
             int iParteDecimal = 0;

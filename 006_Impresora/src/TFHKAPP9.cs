@@ -6,6 +6,7 @@ namespace Impresora
     using System.Text;
     using TFHKADIR;
     using System.Threading;
+    using System.Xml.Linq;
 
     /// <summary>
     /// Impresora TFHKA-VEN-CLA-SPP9

@@ -6,7 +6,6 @@ using System.Xml.Linq;
 using System.Text;
 using System.Windows.Forms;
 using System.Threading;
-using VmaxCOMSim;
 using TFHKADIR;
 
 namespace Impresora
@@ -1149,6 +1148,21 @@ namespace Impresora
         public override bool ManejaComentarioFinal()
         {
             return false;
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+            throw new NotImplementedException();
         }
 
 

@@ -798,6 +798,16 @@ namespace Impresora
             return false;
         }
 
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+            throw new NotImplementedException();
+        }
+
         public override bool CierreDevolucionParcial(decimal descuento, decimal recargo, decimal montoDescuento, decimal montoRecargo)
         {
             int Decimal, Entero;

@@ -1,0 +1,159 @@
+// Stand-in for TFHKADIR.Tfhka, the link class of The Factory HKA fiscal printers (not the vendor's
+// library): a healthy, idle printer. Every call goes to the journal; the counters (last invoice,
+// last credit note, last Z, serial) and the open document live in the state file (Stubs.Dispositivo)
+// and move when an invoice is paid ("1.." command), a credit note is paid ("f.."), or a Z is done.
+// The status reports (S1, S2, S3) are written to the file the driver names, one line, with the
+// fields at the places where the calling driver's model reads them.
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using Stubs;
+
+namespace TFHKADIR
+{
+    public class Tfhka
+    {
+        private const string D = "tfhka";
+        private const int Ninguno = 0, Factura = 1, NotaCredito = 2, NoFiscal = 3;
+
+        /// <summary>Places of the S1 fields per model: factura, nota de credito, Z (8 digits each),
+        /// serial and its width; a model whose driver strips the "S" gets a line that starts with it.</summary>
+        private class Formato
+        {
+            public int Factura, NC, Z, Serial, LargoSerial, TotalS2 = 50, ModoS3 = 92;
+            public bool ConS;
+        }
+
+        private static readonly Formato FormatoVe = new Formato { Factura = 20, Z = 42, Serial = 65, LargoSerial = 10, NC = 87 };
+        private static readonly Formato FormatoLargo = new Formato { Factura = 20, NC = 46, Z = 72, Serial = 91, LargoSerial = 10 };
+        private static readonly Formato FormatoPan = new Formato { Factura = 20, Z = 42, NC = 87, Serial = 102, LargoSerial = 13 };
+        private static readonly Formato FormatoDom = new Formato { ConS = true, NC = 46, Factura = 72, Z = 98, Serial = 117, LargoSerial = 6 };
+
+        private static readonly Dictionary<string, Formato> Modelos = new Dictionary<string, Formato>
+        {
+            { "TFHKA112", FormatoVe }, { "TFHKA350Star", FormatoVe }, { "TFHKAOKI", FormatoVe }, { "TFHKAOKI_MEDIA_CARTA", FormatoVe },
+            { "TFHKA350StarPan", FormatoPan },
+            { "TFHKADascom230", FormatoLargo }, { "TFHKAPP9", FormatoLargo }, { "Pantum", FormatoLargo },
+            { "TFHKA_SRP280", FormatoLargo }, { "TFHKA_TALLY1140", FormatoLargo },
+            { "TFHKA_SRP280Dom", FormatoDom },
+            { "TFHKA350StarDom", new Formato { ConS = true, NC = 46, Factura = 72, Z = 98, Serial = 117, LargoSerial = 6, TotalS2 = 52 } },
+        };
+
+        private readonly Formato formato;
+
+        /// <summary>The printer's model is the driver class that opens the link.</summary>
+        public Tfhka(string puerto)
+        {
+            Type driver = new StackTrace().GetFrames().Select(f => f.GetMethod().DeclaringType)
+                .First(t => t != typeof(Tfhka));
+            while (driver.DeclaringType != null)
+                driver = driver.DeclaringType;
+            if (!Modelos.TryGetValue(driver.Name, out formato))
+                formato = FormatoVe;
+            Dispositivo.Diario(D, "Tfhka " + puerto);
+            Status_Error = string.Empty;
+        }
+
+        /// <summary>Fiscal status (2 digits) and error code, as ReadFpStatus leaves them.</summary>
+        public string Status_Error { get; private set; }
+
+        public bool OpenFpctrl(string puerto)
+        {
+            Dispositivo.Diario(D, "OpenFpctrl " + puerto);
+            return true;
+        }
+
+        public bool CloseFpctrl()
+        {
+            Dispositivo.Diario(D, "CloseFpctrl");
+            return true;
+        }
+
+        public bool CheckFprinter()
+        {
+            Dispositivo.Diario(D, "CheckFprinter");
+            return true;
+        }
+
+        /// <summary>04 fiscal mode idle, 05 issuing a fiscal document, 06 a non-fiscal one; error 00.</summary>
+        public bool ReadFpStatus()
+        {
+            Dispositivo.Diario(D, "ReadFpStatus");
+            long documento = Dispositivo.Leer(D + ".documento", Ninguno);
+            int estado = documento == Ninguno ? 4 : documento == NoFiscal ? 6 : 5;
+            Status_Error = estado.ToString("00") + "  00";
+            return true;
+        }
+
+        public bool SendCmd(string cmd)
+        {
+            Dispositivo.Diario(D, "SendCmd " + cmd);
+            long documento = Dispositivo.Leer(D + ".documento", Ninguno);
+            if (EsRenglon(cmd, 1) && !char.IsLetterOrDigit(cmd[0]) && documento != NotaCredito)
+            {
+                // Sale line: rate code, price (8+2 digits), quantity (5+3 digits), description.
+                Dispositivo.Guardar(D + ".documento", Factura);
+                Dispositivo.Sumar(D + ".subtotal", long.Parse(cmd.Substring(1, 10)) * long.Parse(cmd.Substring(11, 8)) / 1000);
+            }
+            else if (cmd.StartsWith("d") && EsRenglon(cmd, 2) && char.IsDigit(cmd[1]))
+            {
+                Dispositivo.Guardar(D + ".documento", NotaCredito);
+                Dispositivo.Sumar(D + ".subtotal", long.Parse(cmd.Substring(2, 10)) * long.Parse(cmd.Substring(12, 8)) / 1000);
+            }
+            else if (cmd.Length >= 3 && cmd[0] == '1' && char.IsDigit(cmd[1]) && char.IsDigit(cmd[2]) && documento == Factura)
+                Cerrar(D + ".factura");
+            else if (cmd.Length >= 3 && cmd[0] == 'f' && char.IsDigit(cmd[1]) && char.IsDigit(cmd[2]) && documento == NotaCredito)
+                Cerrar(D + ".nc");
+            else if (cmd == "7")
+                Cerrar(null);
+            else if (cmd.StartsWith("80") && documento == Ninguno)
+                Dispositivo.Guardar(D + ".documento", NoFiscal);
+            else if (cmd.StartsWith("81") && documento == NoFiscal)
+                Cerrar(null);
+            else if (cmd == "I0Z")
+                Dispositivo.Sumar(D + ".z", 1);
+            return true;
+        }
+
+        private static bool EsRenglon(string cmd, int inicio)
+        {
+            return cmd.Length >= inicio + 18 && cmd.Skip(inicio).Take(18).All(char.IsDigit);
+        }
+
+        private static void Cerrar(string contador)
+        {
+            if (contador != null)
+                Dispositivo.Sumar(contador, 1);
+            Dispositivo.Guardar(D + ".documento", Ninguno);
+            Dispositivo.Guardar(D + ".subtotal", 0);
+        }
+
+        /// <summary>Writes the report asked for (S1 counters, S2 open document, S3 mode) to archivo.</summary>
+        public bool UploadReportCmd(string cmd, string archivo)
+        {
+            Dispositivo.Diario(D, "UploadReportCmd " + cmd + " " + archivo);
+            char[] linea = new string('0', 130).ToCharArray();
+            Action<int, string> poner = (pos, valor) => valor.CopyTo(0, linea, pos, valor.Length);
+            if (cmd == "S1")
+            {
+                poner(formato.Factura, Dispositivo.Leer(D + ".factura", 0).ToString("00000000"));
+                poner(formato.NC, Dispositivo.Leer(D + ".nc", 0).ToString("00000000"));
+                poner(formato.Z, Dispositivo.Leer(D + ".z", 0).ToString("00000000"));
+                string serial = Dispositivo.Leer(D + ".serial", 123456789).ToString().PadLeft(formato.LargoSerial - 1, '0');
+                poner(formato.Serial, "Z" + serial.Substring(serial.Length - (formato.LargoSerial - 1)));
+            }
+            else if (cmd == "S2")
+                poner(formato.TotalS2, Dispositivo.Leer(D + ".subtotal", 0).ToString("0000000000000"));
+            else if (cmd == "S3")
+                poner(formato.ModoS3, "04");
+            string texto = new string(linea);
+            if (formato.ConS)
+                texto = "S" + texto.Substring(1);
+            File.WriteAllText(archivo, texto + "\r\n");
+            return true;
+        }
+    }
+}
