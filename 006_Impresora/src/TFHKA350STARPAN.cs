@@ -648,9 +648,8 @@ namespace Impresora
                 lectura = null;
                 lectura = sr.ReadLine();
             }
-            // The last credit note is characters 39 to 45, which overlaps the range read by
-            // UltimoZ.
-            return lectura.Substring(39, 7);
+            // The last credit note is characters 87 to 94.
+            return lectura.Substring(87, 8);
         }
 
         /// <summary>

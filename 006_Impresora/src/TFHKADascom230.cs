@@ -1293,6 +1293,7 @@ namespace Impresora
             StreamReader archivo = new StreamReader("nombre.txt");
             string ultimo = null;
             ultimo = archivo.ReadLine();
+            archivo.Close();
 
             // The line must have at least 80 characters, or Substring throws.
             return ultimo.Substring(72, 8);
@@ -1310,6 +1311,7 @@ namespace Impresora
             StreamReader archivo = new StreamReader("nombre.txt");
             string ultimo = null;
             ultimo = archivo.ReadLine();
+            archivo.Close();
 
             return ultimo.Substring(20, 8);
 
@@ -1325,6 +1327,7 @@ namespace Impresora
             StreamReader archivo = new StreamReader("nombre.txt");
             string ultimo = null;
             ultimo = archivo.ReadLine();
+            archivo.Close();
 
             // The serial is taken from the 10 characters starting at offset 91.
             return ultimo.Substring(91, 10);
@@ -1503,6 +1506,7 @@ namespace Impresora
             StreamReader archivo = new StreamReader("nombre.txt");
             string ultimo = null;
             ultimo = archivo.ReadLine();
+            archivo.Close();
 
             // The last credit-note counter is the 8 characters starting at offset 46 of the S1
             // line.

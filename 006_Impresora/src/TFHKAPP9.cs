@@ -928,11 +928,11 @@ namespace Impresora
         {
             string data;
             // Each read-back uploads status "S1" into "nombre.txt" in the working directory and
-            // reads its first line by fixed offsets. A shorter line, or an empty file, throws. The
-            // reader is not closed here.
+            // reads its first line by fixed offsets. A shorter line, or an empty file, throws.
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
             System.IO.StreamReader file00 = new System.IO.StreamReader("nombre.txt");
             data = file00.ReadLine();
+            file00.Close();
             // Eight characters from offset 72 give the last Z number.
             return data.Substring(72, 8);
         }
@@ -943,6 +943,7 @@ namespace Impresora
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
             System.IO.StreamReader file00 = new System.IO.StreamReader("nombre.txt");
             data = file00.ReadLine();
+            file00.Close();
             // Eight characters from offset 20 give the last invoice number.
             return data.Substring(20, 8);
         }
@@ -955,6 +956,7 @@ namespace Impresora
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
             System.IO.StreamReader file00 = new System.IO.StreamReader("nombre.txt");
             data = file00.ReadLine();
+            file00.Close();
             // Ten characters from offset 91 give the printer serial.
             return data.Substring(91, 10);
         }
@@ -1078,6 +1080,7 @@ namespace Impresora
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
             System.IO.StreamReader file00 = new System.IO.StreamReader("nombre.txt");
             data = file00.ReadLine();
+            file00.Close();
             // Eight characters from offset 46 of the "S1" line give the last credit note number.
             return data.Substring(46, 8);
         }

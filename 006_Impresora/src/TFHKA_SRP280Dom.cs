@@ -603,7 +603,7 @@ namespace Impresora
 
         public override bool RenglonDocumentoNOFiscal(string linea)
         {
-            lcadena = linea;
+            lcadena = "800" + linea;
             port_status = Mi_Enlace.SendCmd(lcadena);
             return port_status;
         }

@@ -1102,7 +1102,7 @@ namespace Impresora
 
         /// <summary>
         /// The status report S1 is written to nombre.txt in the working directory, and each reader
-        /// below takes a fixed slice of its first line. The reader is not closed. The offsets apply
+        /// below takes a fixed slice of its first line. The offsets apply
         /// after every "S" is removed.
         /// </summary>
         public override string UltimoZ()
@@ -1113,6 +1113,7 @@ namespace Impresora
             // The "S" characters are removed before Substring, so the offset 76 counts positions
             // in the line without them.
             line = l_Lectura.ReadLine().Replace("S", "");
+            l_Lectura.Close();
 
             return line.Substring(76, 4);
         }
@@ -1123,6 +1124,7 @@ namespace Impresora
             System.IO.StreamReader l_Lectura = new System.IO.StreamReader("nombre.txt");
             string line = null;
             line = l_Lectura.ReadLine().Replace("S", "");
+            l_Lectura.Close();
             return line.Substring(20, 8);
         }
 
@@ -1132,6 +1134,7 @@ namespace Impresora
             System.IO.StreamReader l_Lectura = new System.IO.StreamReader("nombre.txt");
             string line = null;
             line = l_Lectura.ReadLine();
+            l_Lectura.Close();
             // Here the slice is taken first and "S" is removed afterwards, so offset 46 counts
             // positions in the raw line.
             return line.Substring(46, 8).Replace("S", "");
@@ -1143,6 +1146,7 @@ namespace Impresora
             System.IO.StreamReader l_Lectura = new System.IO.StreamReader("nombre.txt");
             string line = null;
             line = l_Lectura.ReadLine().Replace("S", "");
+            l_Lectura.Close();
 
             return line.Substring(91, 10);
         }

@@ -1,7 +1,8 @@
 // Stand-in for TFHKADIR.Tfhka, the link class of The Factory HKA fiscal printers (not the vendor's
 // library): a healthy, idle printer. Every call goes to the journal; the counters (last invoice,
 // last credit note, last Z, serial) and the open document live in the state file (Stubs.Dispositivo)
-// and move when an invoice is paid ("1.." command), a credit note is paid ("f.."), or a Z is done.
+// and move when the open invoice or credit note is paid in full ("1.." or "f.." command, or "2.."
+// partial payments reaching its total), or a Z is done.
 // The status reports (S1, S2, S3) are written to the file the driver names, one line, with the
 // fields at the places where the calling driver's model reads them.
 using System;
@@ -25,11 +26,12 @@ namespace TFHKADIR
         {
             public int Factura, NC, Z, Serial, LargoSerial, TotalS2 = 50, ModoS3 = 92;
             public bool ConS;
+            public decimal[] Tasas = { 16, 8, 22 };
         }
 
         private static readonly Formato FormatoVe = new Formato { Factura = 20, Z = 42, Serial = 65, LargoSerial = 10, NC = 87 };
         private static readonly Formato FormatoLargo = new Formato { Factura = 20, NC = 46, Z = 72, Serial = 91, LargoSerial = 10 };
-        private static readonly Formato FormatoPan = new Formato { Factura = 20, Z = 42, NC = 87, Serial = 102, LargoSerial = 13 };
+        private static readonly Formato FormatoPan = new Formato { Factura = 20, Z = 42, NC = 87, Serial = 102, LargoSerial = 13, Tasas = new decimal[] { 7, 10, 15 } };
         private static readonly Formato FormatoDom = new Formato { ConS = true, NC = 46, Factura = 72, Z = 98, Serial = 117, LargoSerial = 6 };
 
         private static readonly Dictionary<string, Formato> Modelos = new Dictionary<string, Formato>
@@ -92,28 +94,33 @@ namespace TFHKADIR
         {
             Dispositivo.Diario(D, "SendCmd " + cmd);
             long documento = Dispositivo.Leer(D + ".documento", Ninguno);
-            if (EsRenglon(cmd, 1) && !char.IsLetterOrDigit(cmd[0]) && documento != NotaCredito)
+            if (EsRenglon(cmd, 1) && !char.IsLetterOrDigit(cmd[0]))
             {
-                // Sale line: rate code, price (8+2 digits), quantity (5+3 digits), description.
-                Dispositivo.Guardar(D + ".documento", Factura);
-                Dispositivo.Sumar(D + ".subtotal", long.Parse(cmd.Substring(1, 10)) * long.Parse(cmd.Substring(11, 8)) / 1000);
+                // Sale line: rate code, price (8+2 digits), quantity (5+3 digits), description;
+                // after the header of a credit note ("iF": the invoice it refers to), a line of it.
+                if (documento == Ninguno)
+                    Dispositivo.Guardar(D + ".documento", Factura);
+                Sumar(cmd.Substring(1), "!\"#".IndexOf(cmd[0]));
             }
             else if (cmd.StartsWith("d") && EsRenglon(cmd, 2) && char.IsDigit(cmd[1]))
             {
                 Dispositivo.Guardar(D + ".documento", NotaCredito);
-                Dispositivo.Sumar(D + ".subtotal", long.Parse(cmd.Substring(2, 10)) * long.Parse(cmd.Substring(12, 8)) / 1000);
+                Sumar(cmd.Substring(2), cmd[1] - '1');
             }
-            else if (cmd.Length >= 3 && cmd[0] == '1' && char.IsDigit(cmd[1]) && char.IsDigit(cmd[2]) && documento == Factura)
-                Cerrar(D + ".factura");
-            else if (cmd.Length >= 3 && cmd[0] == 'f' && char.IsDigit(cmd[1]) && char.IsDigit(cmd[2]) && documento == NotaCredito)
-                Cerrar(D + ".nc");
+            else if (cmd.Length >= 3 && (cmd[0] == '1' || cmd[0] == 'f') && char.IsDigit(cmd[1]) && char.IsDigit(cmd[2]))
+                Cerrar(documento);
+            else if (cmd.Length == 15 && cmd[0] == '2' && cmd.All(char.IsDigit) &&
+                     Dispositivo.Sumar(D + ".pagado", long.Parse(cmd.Substring(3))) >= Dispositivo.Leer(D + ".total", 0))
+                Cerrar(documento);
             else if (cmd == "7")
-                Cerrar(null);
+                Cerrar(Ninguno);
             else if (cmd.StartsWith("80") && documento == Ninguno)
                 Dispositivo.Guardar(D + ".documento", NoFiscal);
             else if (cmd.StartsWith("81") && documento == NoFiscal)
-                Cerrar(null);
-            else if (cmd == "I0Z")
+                Cerrar(Ninguno);
+            else if (cmd.StartsWith("iF") && documento == Ninguno)
+                Dispositivo.Guardar(D + ".documento", NotaCredito);
+            else if (cmd.StartsWith("I0Z"))
                 Dispositivo.Sumar(D + ".z", 1);
             return true;
         }
@@ -123,12 +130,25 @@ namespace TFHKADIR
             return cmd.Length >= inicio + 18 && cmd.Skip(inicio).Take(18).All(char.IsDigit);
         }
 
-        private static void Cerrar(string contador)
+        /// <summary>Adds a line (price and quantity digits) with its rate to the document's total, in cents.</summary>
+        private void Sumar(string digitos, int tasa)
         {
-            if (contador != null)
-                Dispositivo.Sumar(contador, 1);
+            decimal monto = long.Parse(digitos.Substring(0, 10)) / 100m * long.Parse(digitos.Substring(10, 8)) / 1000m;
+            if (tasa >= 0 && tasa < formato.Tasas.Length)
+                monto *= 1 + formato.Tasas[tasa] / 100;
+            Dispositivo.Sumar(D + ".total", (long)Math.Round(monto * 100));
+        }
+
+        /// <summary>Ends the open document; a paid invoice or credit note moves its counter.</summary>
+        private static void Cerrar(long documento)
+        {
+            if (documento == Factura)
+                Dispositivo.Sumar(D + ".factura", 1);
+            else if (documento == NotaCredito)
+                Dispositivo.Sumar(D + ".nc", 1);
             Dispositivo.Guardar(D + ".documento", Ninguno);
-            Dispositivo.Guardar(D + ".subtotal", 0);
+            Dispositivo.Guardar(D + ".total", 0);
+            Dispositivo.Guardar(D + ".pagado", 0);
         }
 
         /// <summary>Writes the report asked for (S1 counters, S2 open document, S3 mode) to archivo.</summary>
@@ -146,7 +166,7 @@ namespace TFHKADIR
                 poner(formato.Serial, "Z" + serial.Substring(serial.Length - (formato.LargoSerial - 1)));
             }
             else if (cmd == "S2")
-                poner(formato.TotalS2, Dispositivo.Leer(D + ".subtotal", 0).ToString("0000000000000"));
+                poner(formato.TotalS2, Dispositivo.Leer(D + ".total", 0).ToString("0000000000000"));
             else if (cmd == "S3")
                 poner(formato.ModoS3, "04");
             string texto = new string(linea);
