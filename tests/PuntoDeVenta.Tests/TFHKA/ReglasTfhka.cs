@@ -1,0 +1,112 @@
+using System.Collections.Generic;
+using System.Linq;
+using Xunit;
+using static PuntoDeVenta.Tests.TFHKA.TrabajosTfhka;
+
+namespace PuntoDeVenta.Tests.TFHKA
+{
+    /// <summary>The rules the TFHKA jobs rest on: fields, rate codes, discounts, status, the device's answers.</summary>
+    public class ReglasTfhka
+    {
+        private static string[] Renglon(string clase, string tasa, decimal cantidad, decimal precio, decimal descuento)
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                Crear(clase).RenglonesFactura(tasa, cantidad, precio, "Cafe", "", descuento, 0, new Dictionary<string, string>());
+                return Enviados(d);
+            }
+        }
+
+        [Theory]
+        [InlineData("TFHKA112")]
+        [InlineData("TFHKA350Star")]
+        [InlineData("TFHKAOKI")]
+        [InlineData("Pantum")]
+        [InlineData("TFHKA_SRP280")]
+        public void CantidadYPrecioSeTruncanEnSusCampos(string clase)
+        {
+            // Quantity 5+3 digits, price 8+2 digits, both truncated.
+            Assert.StartsWith("!000000123400002500Cafe", Renglon(clase, "!", 2.5m, 12.345m, 0)[0]);
+        }
+
+        [Theory]
+        [InlineData("TFHKA112", "16", '!')]
+        [InlineData("TFHKA112", "12", '!')]
+        [InlineData("TFHKA112", "8", '"')]
+        [InlineData("TFHKA112", "22", '#')]
+        [InlineData("TFHKA112", "0", ' ')]
+        [InlineData("TFHKA112", "#", '#')]
+        [InlineData("TFHKA350StarPan", "7", '!')]
+        [InlineData("TFHKA350StarPan", "10", '"')]
+        [InlineData("TFHKA350StarPan", "15", '#')]
+        [InlineData("TFHKA350StarPan", "16", ' ')]
+        [InlineData("TFHKA_TALLY1140", "16", ' ')]
+        [InlineData("TFHKA_TALLY1140", "\"", '"')]
+        public void CodigoDeTasa(string clase, string tasa, char codigo)
+        {
+            Assert.Equal(codigo, Renglon(clase, tasa, 1, 1, 0)[0][0]);
+        }
+
+        [Fact]
+        public void DescuentoDeRenglonEnPorcentaje()
+        {
+            Assert.Equal("p-1050", Renglon("TFHKA112", "!", 1, 1, 10.5m)[1]);
+            Assert.Single(Renglon("TFHKA112", "!", 1, 1, 0));
+        }
+
+        [Theory]
+        [InlineData(5, 2, new[] { "3", "p-0300", "w" })]
+        [InlineData(2, 5, new[] { "3", "p+0300", "w" })]
+        [InlineData(0, 0, new[] { "w" })]
+        public void DescuentoYRecargoGlobalSeNetean(int descuento, int recargo, string[] esperado)
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                Assert.Equal(descuento + recargo > 0, Crear("TFHKA112").CierreFacturaParcial(descuento, recargo, 0, 0));
+                Assert.Equal(esperado, Enviados(d));
+            }
+        }
+
+        [Theory]
+        [InlineData("TFHKA112")]
+        [InlineData("TFHKA350Star")]
+        [InlineData("TFHKA350StarPan")]
+        [InlineData("TFHKA_SRP280")]
+        [InlineData("TFHKA_SRP280Dom")]
+        [InlineData("TFHKA_TALLY1140")]
+        public void EstatusSanoNoEsError(string clase)
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                Assert.True(Crear(clase).ErrorEstatus());
+                Assert.Contains("tfhka: ReadFpStatus", d.Lineas);
+            }
+        }
+
+        [Fact]
+        public void PagoParcialQueCubreElTotalCierraLaFactura()
+        {
+            using (new DiarioDePrueba())
+            {
+                var imp = Crear("TFHKA350StarPan");
+                imp.RenglonesFactura("7", 1, 10, "Cafe", "", 0, 0, new Dictionary<string, string>());
+                imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "1", "0", 10, new Dictionary<string, decimal> { { "02", 10 } });
+                Assert.Equal("00000000", imp.UltimaFactura());
+                imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "1", "0", 0.70m, new Dictionary<string, decimal> { { "02", 0.70m } });
+                Assert.Equal("00000001", imp.UltimaFactura());
+            }
+        }
+
+        [Fact]
+        public void TotalEnCursoYModoSeLeenDeS2YS3()
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                var imp = Crear("TFHKA_SRP280Dom");
+                Assert.Equal("0000000000000", imp.TotalFactEnCurso());
+                Assert.Equal("04", imp.ModoImpre());
+                Assert.Contains("tfhka: UploadReportCmd S3 nombreS3.txt", d.Lineas);
+            }
+        }
+    }
+}
