@@ -648,9 +648,8 @@ namespace Impresora
                 lectura = null;
                 lectura = sr.ReadLine();
             }
-            // The last credit note is characters 39 to 45, which overlaps the range read by
-            // UltimoZ.
-            return lectura.Substring(39, 7);
+            // The last credit note is characters 87 to 94.
+            return lectura.Substring(87, 8);
         }
 
         /// <summary>
@@ -728,6 +727,27 @@ namespace Impresora
         public override bool ManejaComentarioFinal()
         {
             return false;
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool RenglonesComentario(string linea)
+        {
+            port_status = Mi_Enlace.SendCmd("@" + linea);
+            return true;
+        }
+
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+            throw new NotImplementedException();
         }
 
         public override bool CierreDevolucionParcial(decimal descuento, decimal recargo, decimal montoDescuento, decimal montoRecargo)

@@ -603,7 +603,7 @@ namespace Impresora
 
         public override bool RenglonDocumentoNOFiscal(string linea)
         {
-            lcadena = linea;
+            lcadena = "800" + linea;
             port_status = Mi_Enlace.SendCmd(lcadena);
             return port_status;
         }
@@ -796,6 +796,16 @@ namespace Impresora
         public override bool ManejaComentarioFinal()
         {
             return false;
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override void imprimeComentarioFinal(string comentario, string vendedor, string turno, string num_fac, string caja, string sucursal, string supervisor, string items)
+        {
+            throw new NotImplementedException();
         }
 
         public override bool CierreDevolucionParcial(decimal descuento, decimal recargo, decimal montoDescuento, decimal montoRecargo)
