@@ -28,14 +28,22 @@ namespace Ejemplo
                 return 1;
             }
             long inicioDiario = LargoDiario();
-            switch (args[0])
+            try
             {
-                case "impresora": Impresora(args.Skip(1).ToArray()); break;
-                case "vpos": Vpos(args.Skip(1).ToArray()); break;
-                case "gzip": Gzip(string.Join(" ", args.Skip(1))); break;
-                case "log": Log(string.Join(" ", args.Skip(1))); break;
-                case "licencia": Licencia(args[1], args.Length > 2 ? args[2] : "PVTA"); break;
-                default: Console.WriteLine("verbo desconocido: " + args[0]); return 1;
+                switch (args[0])
+                {
+                    case "impresora": Impresora(args.Skip(1).ToArray()); break;
+                    case "vpos": Vpos(args.Skip(1).ToArray()); break;
+                    case "gzip": Gzip(string.Join(" ", args.Skip(1))); break;
+                    case "log": Log(string.Join(" ", args.Skip(1))); break;
+                    case "licencia": Licencia(args[1], args.Length > 2 ? args[2] : "PVTA"); break;
+                    default: Console.WriteLine("verbo desconocido: " + args[0]); return 1;
+                }
+            }
+            catch (Exception ex) when (ex is IndexOutOfRangeException || ex is FormatException || ex is ArgumentException)
+            {
+                Console.WriteLine("argumentos incompletos o mal escritos: " + ex.Message);
+                return 1;
             }
             MostrarDiario(inicioDiario);
             return 0;
