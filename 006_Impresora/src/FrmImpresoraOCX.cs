@@ -17,6 +17,7 @@ namespace Impresora
 			// Necesario para admitir el Diseñador de Windows Forms   
 			//      
 			InitializeComponent();
+			axMivolixFPHostControl = axMivolixFPHostControl1;
 		}
         public bool EncabezadoFactura(string cliente, string rif, string direccion, string telefono,
            string Nfact_profit)

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Xml.Linq;
 using AxTM_FISCAL;
 namespace Impresora{
     public class MivolixPF220ocx: Impresora {
@@ -517,6 +518,22 @@ namespace Impresora{
 
         public override string TotalFactEnCurso() {
             return "";
+        }
+
+        public override bool LimpiaBuffer() {
+            return true;
+        }
+
+        public override string[] MensajeError() {
+            throw new NotImplementedException();
+        }
+
+        public override bool ErrorEstatus() {
+            throw new NotImplementedException();
+        }
+
+        public override string ModoImpre() {
+            throw new NotImplementedException();
         }
         #endregion
         #region Metodos

@@ -1850,5 +1850,30 @@ namespace Impresora
             return "";
         }
 
+        public override string Modelo2()
+        {
+            return string.Empty;
+        }
+
+        public override bool LimpiaBuffer()
+        {
+            return true;
+        }
+
+        public override string[] MensajeError()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override bool ErrorEstatus()
+        {
+            throw new NotImplementedException();
+        }
+
+        public override string ModoImpre()
+        {
+            throw new NotImplementedException();
+        }
+
     }
 }

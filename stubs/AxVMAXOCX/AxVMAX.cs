@@ -1,0 +1,137 @@
+// Stand-in (not the vendor's code) for AxVMAXOCX.AxVMAX, the AxHost wrapper of the VMAX ActiveX
+// control that drives the Elepos Vmax fiscal printer for EleposImpre and FrmImpresoraOCX.
+// Mono's AxHost creates no ActiveX object, so this class answers as a healthy, idle printer itself:
+// one journal line per command, counters in the state file through Stubs.Dispositivo.
+using System.Windows.Forms;
+using Stubs;
+
+namespace AxVMAXOCX
+{
+    public class AxVMAX : AxHost
+    {
+        private const string D = "vmax";
+        private string documento = "";
+
+        public AxVMAX() : base("00000000-0000-0000-0000-000000000000")
+        {
+        }
+
+        private bool Orden(string texto)
+        {
+            Dispositivo.Diario(D, texto);
+            return true;
+        }
+
+        private short nPuerto;
+        public short NPuerto
+        {
+            get { return nPuerto; }
+            set { nPuerto = value; Orden("NPuerto " + value); }
+        }
+
+        public bool AbrirPuerto()
+        {
+            return Orden("AbrirPuerto COM" + nPuerto);
+        }
+
+        public bool LeeDatosFiscales()
+        {
+            return Orden("LeeDatosFiscales");
+        }
+
+        public string Serial
+        {
+            get { Orden("Serial"); return "VMX" + Dispositivo.Leer(D + ".serial", 1000001).ToString("D7"); }
+        }
+
+        public string UltimoCFAbierto
+        {
+            get { Orden("UltimoCFAbierto"); return Dispositivo.Leer(D + ".factura", 0).ToString("D8"); }
+        }
+
+        public string UltimaNCAbierta
+        {
+            get { Orden("UltimaNCAbierta"); return Dispositivo.Leer(D + ".notacredito", 0).ToString("D8"); }
+        }
+
+        /// <summary>Number of the last Z report, as the last LeeZ read it.</summary>
+        public string rNumZ { get; private set; }
+
+        public bool LeeZ(ref string numero)
+        {
+            numero = rNumZ = Dispositivo.Leer(D + ".z", 0).ToString("D4");
+            return Orden("LeeZ");
+        }
+
+        public bool AbrirCF(ref string cliente, ref string rif, ref string tipo, ref string factura, ref string serial, ref string fecha, ref string hora)
+        {
+            documento = tipo;
+            return Orden("AbrirCF " + string.Join("|", cliente, rif, tipo, factura, serial, fecha, hora));
+        }
+
+        public bool Item(ref string descripcion, ref string cantidad, ref string precio, ref string tasa, ref short imprime)
+        {
+            return Orden("Item " + string.Join("|", descripcion, cantidad, precio, tasa, imprime));
+        }
+
+        public bool ItemDev(ref string descripcion, ref string cantidad, ref string precio, ref string tasa, ref short imprime)
+        {
+            return Orden("ItemDev " + string.Join("|", descripcion, cantidad, precio, tasa, imprime));
+        }
+
+        public bool ItemDesc(ref string descripcion, ref string monto, ref string tasa, ref short anula)
+        {
+            return Orden("ItemDesc " + string.Join("|", descripcion, monto, tasa, anula));
+        }
+
+        public bool DescuentoCF(ref string descripcion, ref string montoE, ref string montoG, ref string montoR, ref string montoA)
+        {
+            return Orden("DescuentoCF " + string.Join("|", descripcion, montoE, montoG, montoR, montoA));
+        }
+
+        public bool SubTotal()
+        {
+            return Orden("SubTotal");
+        }
+
+        public bool PagoCF(ref string descripcion, ref string monto, ref short tipo)
+        {
+            return Orden("PagoCF " + string.Join("|", descripcion, monto, tipo));
+        }
+
+        public bool CerrarCF()
+        {
+            if (documento == "1") Dispositivo.Sumar(D + ".factura", 1);
+            if (documento == "D") Dispositivo.Sumar(D + ".notacredito", 1);
+            documento = "";
+            return Orden("CerrarCF");
+        }
+
+        public bool CancelaCF()
+        {
+            documento = "";
+            return Orden("CancelaCF");
+        }
+
+        public bool AbrirDNF()
+        {
+            return Orden("AbrirDNF");
+        }
+
+        public bool TextoDNF(ref string texto)
+        {
+            return Orden("TextoDNF " + texto);
+        }
+
+        public bool CerrarDNF()
+        {
+            return Orden("CerrarDNF");
+        }
+
+        public bool CierreDiario(ref string tipo)
+        {
+            if (tipo == "Z") Dispositivo.Sumar(D + ".z", 1);
+            return Orden("CierreDiario " + tipo);
+        }
+    }
+}
