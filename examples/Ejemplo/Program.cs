@@ -215,6 +215,10 @@ namespace Ejemplo
             {
                 Console.WriteLine(nombre + ": no soportado por este modelo");
             }
+            catch (System.Reflection.TargetInvocationException ex) when (ex.InnerException != null)
+            {
+                Paso(nombre, () => { throw ex.InnerException; });
+            }
             catch (Exception ex)
             {
                 Console.WriteLine(nombre + ": error " + ex.GetType().Name + ": " + ex.Message);
