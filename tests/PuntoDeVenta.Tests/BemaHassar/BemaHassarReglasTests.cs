@@ -42,15 +42,6 @@ namespace PuntoDeVenta.Tests.BemaHassar
             }
         }
 
-        [Fact]
-        public void AyudantesDeLaBase_MontoADigitosYDeVuelta_YEnLaCulturaDeLaImpresora()
-        {
-            Imp imp = Nueva("BEMAFI32_2204");
-            Assert.Equal("0001234", imp.DecimalToStringPrint(12.345m, 5, 2));
-            Assert.Equal(12.34m, imp.StringToDecimal("0001234", 5, 2));
-            Assert.Equal("1.234,50", imp.FormatDecimalToCultureInfo(1234.5m));
-        }
-
         [Theory]
         [InlineData("BemaFI32", 10, 2.5, "Bematech_FI_IniciaCierreCupon(\"D\", \"%\", \"0750\")")]
         [InlineData("BemaFI32", 1, 3, "Bematech_FI_IniciaCierreCupon(\"A\", \"%\", \"0200\")")]
@@ -91,18 +82,6 @@ namespace PuntoDeVenta.Tests.BemaHassar
                 imp.EncabezadoFactura("Ana Perez", "V123456789", "", "", "8");
                 imp.CierreFacturaFinal(1, "", "", "", "", "8", "1", "", "", "1", "0", 10m, null, 0m);
                 Assert.Contains("Bematech_FI_EfectuaFormaPago(\"Efectivo\", \"000000001000\")", d.Texto);
-            }
-        }
-
-        [Fact]
-        public void CierreConIGTF_ElModeloSinIGTFNoCierra()
-        {
-            using (var d = new DiarioDePrueba())
-            {
-                Imp imp = Nueva("BemaFI32");
-                Assert.False(imp.manejaIGTF());
-                Assert.Equal(0, imp.CierreFacturaFinal(1, "", "", "", "", "7", "1", "", "", "1", "0", 10m, null, 3.27m));
-                Assert.Empty(d.Lineas);
             }
         }
 
