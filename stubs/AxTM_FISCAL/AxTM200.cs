@@ -2,31 +2,14 @@
 // ActiveX control that drives the PNP PF220 fiscal printer for MivolixPF220ocx and FrmImpresoraOCX.
 // Mono's AxHost creates no ActiveX object, so this class answers as a healthy, idle printer itself:
 // one journal line per command, counters in the state file through Stubs.Dispositivo.
-using System.Windows.Forms;
 using Stubs;
 
 namespace AxTM_FISCAL
 {
-    public class AxTM200 : AxHost
+    public class AxTM200 : ControlFiscal
     {
-        private const string D = "tm200";
-        private string documento = "";
-
-        public AxTM200() : base("00000000-0000-0000-0000-000000000000")
+        public AxTM200() : base("tm200", "FACT")
         {
-        }
-
-        private bool Orden(string texto)
-        {
-            Dispositivo.Diario(D, texto);
-            return true;
-        }
-
-        private short nPuerto;
-        public short NPuerto
-        {
-            get { return nPuerto; }
-            set { nPuerto = value; Orden("NPuerto " + value); }
         }
 
         /// <summary>Replies of the last ObtenerSerial (Resp_3, the serial) and Status "N"
@@ -74,26 +57,6 @@ namespace AxTM_FISCAL
         public bool CerrarCF_Parcial()
         {
             return Orden("CerrarCF_Parcial");
-        }
-
-        public bool CerrarCF()
-        {
-            if (documento == "FACT") Dispositivo.Sumar(D + ".factura", 1);
-            if (documento == "D") Dispositivo.Sumar(D + ".notacredito", 1);
-            documento = "";
-            return Orden("CerrarCF");
-        }
-
-        public bool CancelaCF()
-        {
-            documento = "";
-            return Orden("CancelaCF");
-        }
-
-        public bool CierreDiario(ref string tipo)
-        {
-            if (tipo == "Z") Dispositivo.Sumar(D + ".z", 1);
-            return Orden("CierreDiario " + tipo);
         }
     }
 }

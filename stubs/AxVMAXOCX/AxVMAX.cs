@@ -2,36 +2,19 @@
 // control that drives the Elepos Vmax fiscal printer for EleposImpre and FrmImpresoraOCX.
 // Mono's AxHost creates no ActiveX object, so this class answers as a healthy, idle printer itself:
 // one journal line per command, counters in the state file through Stubs.Dispositivo.
-using System.Windows.Forms;
 using Stubs;
 
 namespace AxVMAXOCX
 {
-    public class AxVMAX : AxHost
+    public class AxVMAX : ControlFiscal
     {
-        private const string D = "vmax";
-        private string documento = "";
-
-        public AxVMAX() : base("00000000-0000-0000-0000-000000000000")
+        public AxVMAX() : base("vmax", "1")
         {
-        }
-
-        private bool Orden(string texto)
-        {
-            Dispositivo.Diario(D, texto);
-            return true;
-        }
-
-        private short nPuerto;
-        public short NPuerto
-        {
-            get { return nPuerto; }
-            set { nPuerto = value; Orden("NPuerto " + value); }
         }
 
         public bool AbrirPuerto()
         {
-            return Orden("AbrirPuerto COM" + nPuerto);
+            return Orden("AbrirPuerto COM" + NPuerto);
         }
 
         public bool LeeDatosFiscales()
@@ -99,20 +82,6 @@ namespace AxVMAXOCX
             return Orden("PagoCF " + string.Join("|", descripcion, monto, tipo));
         }
 
-        public bool CerrarCF()
-        {
-            if (documento == "1") Dispositivo.Sumar(D + ".factura", 1);
-            if (documento == "D") Dispositivo.Sumar(D + ".notacredito", 1);
-            documento = "";
-            return Orden("CerrarCF");
-        }
-
-        public bool CancelaCF()
-        {
-            documento = "";
-            return Orden("CancelaCF");
-        }
-
         public bool AbrirDNF()
         {
             return Orden("AbrirDNF");
@@ -126,12 +95,6 @@ namespace AxVMAXOCX
         public bool CerrarDNF()
         {
             return Orden("CerrarDNF");
-        }
-
-        public bool CierreDiario(ref string tipo)
-        {
-            if (tipo == "Z") Dispositivo.Sumar(D + ".z", 1);
-            return Orden("CierreDiario " + tipo);
         }
     }
 }
