@@ -227,12 +227,12 @@ namespace Impresora
             //casillas son para ls decimales de modo que tenemos 8=8.000 2=2.000 4.12=4.012
 
             int IntCantidad = (int)decimal.Truncate(cantidad);
-            // Quantity field: six zero-padded integer digits, then the thousandths truncated and
-            // formatted with "00", so 3.5 gives "000003" + "500" and 2.05 gives "000002" + "50". A
+            // Quantity field: six zero-padded integer digits, then the thousandths truncated to
+            // three digits, so 3.5 gives "000003" + "500" and 2.05 gives "000002" + "050". A
             // quantity of one million or more widens the field past six digits.
             decim = (int)decimal.Truncate((cantidad - IntCantidad) * 1000);
             cantidades = string.Format("{0:000000}", IntCantidad);
-            cantidades += decim.ToString("00");
+            cantidades += decim.ToString("000");
 
             //Para el precio: a partir de la primera casilla tenemos el entero, la decima casilla es un punto y las siguientes casillas 
             //son para los decimales

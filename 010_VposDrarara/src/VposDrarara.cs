@@ -112,9 +112,8 @@ namespace VposDrarara
             try
             {
                 string retorno = string.Empty;
-                // Digits are produced by stripping separators from the culture-formatted decimal,
-                // so the result depends on the scale held by the value: 12.5m becomes "125" while
-                // 12.50m becomes "1250".
+                // Whole cents, as in procesoVenta: 12.5 becomes 1250.
+                monto = decimal.Truncate(monto * 100);
                 string montoFinal = Convert.ToString(monto);
                 montoFinal = montoFinal.Replace(",", "");
                 montoFinal = montoFinal.Replace(".", "");
@@ -133,6 +132,7 @@ namespace VposDrarara
             try
             {
                 string retorno = string.Empty;
+                monto = decimal.Truncate(monto * 100);
                 string montoFinal = Convert.ToString(monto);
                 montoFinal = montoFinal.Replace(",", "");
                 montoFinal = montoFinal.Replace(".", "");
@@ -150,6 +150,7 @@ namespace VposDrarara
             try
             {
                 string retorno = string.Empty;
+                monto = decimal.Truncate(monto * 100);
                 string montoFinal = Convert.ToString(monto);
                 montoFinal = montoFinal.Replace(",", "");
                 montoFinal = montoFinal.Replace(".", "");

@@ -24,13 +24,12 @@ namespace PuntoDeVenta.Tests.Vpos
             return (Func<string>)Delegate.CreateDelegate(typeof(Func<string>), vpos, nombre);
         }
 
-        // procesoVenta truncates to whole cents; the others strip the separators of the amount as
-        // written, so its scale counts (12.5 -> 125, 12.50 -> 1250).
+        // Every sale kind sends the amount in whole cents, whatever decimals the value carries.
         [Theory]
         [InlineData("venta", "12.345", "venta", "1234")]
-        [InlineData("debito", "12.5", "ventad", "125")]
-        [InlineData("credito", "12.50", "ventac", "1250")]
-        [InlineData("amex", "1234.56", "ventaa", "123456")]
+        [InlineData("debito", "12.5", "ventad", "1250")]
+        [InlineData("credito", "7.5", "ventac", "750")]
+        [InlineData("amex", "100", "ventaa", "10000")]
         public void CadaVentaEnviaSuMontoYRenombraElComprobanteConLaFactura(string tipo, string monto, string funcion, string enviado)
         {
             using (var d = new DiarioDePrueba())
