@@ -132,6 +132,16 @@ namespace Ejemplo
                 puerto = resto[resto.Length - 1];
                 resto = resto.Take(resto.Length - 1).ToArray();
             }
+            // The job's arguments are read before the model is created, so that a missing or badly
+            // written one stops the run before anything reaches the printer.
+            string cliente = null, rif = null, afectada = null, numero = null;
+            Renglon[] renglones = null;
+            switch (trabajo)
+            {
+                case "factura": cliente = resto[0]; rif = resto[1]; renglones = resto.Skip(2).Select(Renglon.Leer).ToArray(); break;
+                case "devolucion": afectada = resto[0]; cliente = resto[1]; rif = resto[2]; renglones = resto.Skip(3).Select(Renglon.Leer).ToArray(); break;
+                case "reimprimir": numero = resto[0]; break;
+            }
             global::Impresora.Impresora imp = null;
             Paso("new " + tipo.Name, () =>
             {
@@ -148,11 +158,11 @@ namespace Ejemplo
                 case "factura":
                     // The Dominican models take the header with the fiscal receipt number (NCF).
                     if (tipo.Name.EndsWith("Dom"))
-                        Paso("EncabezadoFactura (NCF)", () => imp.EncabezadoFactura(resto[0], resto[1], "", "", "1", "1", "", ""));
+                        Paso("EncabezadoFactura (NCF)", () => imp.EncabezadoFactura(cliente, rif, "", "", "1", "1", "", ""));
                     else
-                        Paso("EncabezadoFactura", () => imp.EncabezadoFactura(resto[0], resto[1], "", "", "1"));
+                        Paso("EncabezadoFactura", () => imp.EncabezadoFactura(cliente, rif, "", "", "1"));
                     decimal total = 0;
-                    foreach (Renglon r in resto.Skip(2).Select(Renglon.Leer))
+                    foreach (Renglon r in renglones)
                     {
                         total += r.Cantidad * r.Precio * (1 + r.Tasa / 100m);
                         Paso("RenglonesFactura " + r.Descripcion, () => imp.RenglonesFactura(r.TasaTexto, r.Cantidad, r.Precio, r.Descripcion, "", 0, 0, sinAux));
@@ -165,13 +175,13 @@ namespace Ejemplo
                 case "devolucion":
                     string fecha = DateTime.Now.ToString("dd/MM/yyyy hh:mm tt", new CultureInfo("es-VE"));
                     if (tipo.Name.EndsWith("Dom"))
-                        Paso("EncabezadoDevolucion (NCF)", () => imp.EncabezadoDevolucion(resto[1], resto[2], "", "", resto[0], fecha, "", "1", "", "", "", "", resto[0]));
+                        Paso("EncabezadoDevolucion (NCF)", () => imp.EncabezadoDevolucion(cliente, rif, "", "", afectada, fecha, "", "1", "", "", "", "", afectada));
                     else
-                        Paso("EncabezadoDevolucion", () => imp.EncabezadoDevolucion(resto[1], resto[2], "", "", resto[0], fecha, "", "1"));
-                    foreach (Renglon r in resto.Skip(3).Select(Renglon.Leer))
+                        Paso("EncabezadoDevolucion", () => imp.EncabezadoDevolucion(cliente, rif, "", "", afectada, fecha, "", "1"));
+                    foreach (Renglon r in renglones)
                         Paso("RenglonesDevolucion " + r.Descripcion, () => imp.RenglonesDevolucion(r.TasaTexto, r.Cantidad, r.Precio, r.Descripcion, "", 0, sinAux));
                     Paso("CierreDevolucionParcial", () => imp.CierreDevolucionParcial(0, 0, 0, 0));
-                    Paso("CierreDevolucion", () => imp.CierreDevolucion(1, "", "", "", "", resto[0], "1", "", "", resto.Length - 3 + "", "0"));
+                    Paso("CierreDevolucion", () => imp.CierreDevolucion(1, "", "", "", "", afectada, "1", "", "", resto.Length - 3 + "", "0"));
                     break;
                 case "x": Paso("ReporteX", () => imp.ReporteX()); break;
                 case "z": Paso("ReporteZ", () => imp.ReporteZ()); break;
@@ -191,8 +201,8 @@ namespace Ejemplo
                     Paso("UltimoZ", () => imp.UltimoZ());
                     break;
                 case "reimprimir":
-                    Paso("ReimprimirFactura", () => imp.ReimprimirFactura(resto[0]));
-                    Paso("ReimprimirNotaDeCredito", () => imp.ReimprimirNotaDeCredito(resto[0]));
+                    Paso("ReimprimirFactura", () => imp.ReimprimirFactura(numero));
+                    Paso("ReimprimirNotaDeCredito", () => imp.ReimprimirNotaDeCredito(numero));
                     break;
                 default:
                     Console.WriteLine("trabajos: factura, devolucion, x, z, nofiscal, anular, gaveta, consultas, reimprimir");
@@ -200,7 +210,10 @@ namespace Ejemplo
             }
         }
 
-        /// <summary>A line "descripcion:cantidad:precio:tasa", tasa being the percentage.</summary>
+        /// <summary>
+        /// A line "descripcion:cantidad:precio:tasa[:marca]", tasa being the percentage; the optional
+        /// marca (the printer's rate mark, such as ! " #) goes to the model in its place.
+        /// </summary>
         private class Renglon
         {
             public string Descripcion, TasaTexto;
@@ -214,7 +227,7 @@ namespace Ejemplo
                     Descripcion = p[0],
                     Cantidad = decimal.Parse(p[1], Inv),
                     Precio = decimal.Parse(p[2], Inv),
-                    TasaTexto = p[3],
+                    TasaTexto = p.Length > 4 ? p[4] : p[3],
                     Tasa = decimal.Parse(p[3], Inv),
                 };
             }
