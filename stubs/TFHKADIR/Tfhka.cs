@@ -2,7 +2,9 @@
 // library): a healthy, idle printer. Every call goes to the journal; the counters (last invoice,
 // last credit note, last Z, serial) and the open document live in the state file (Stubs.Dispositivo)
 // and move when the open invoice or credit note is paid in full ("1.." or "f.." command, or "2.."
-// partial payments reaching its total), or a Z is done.
+// partial payments reaching its total), or a Z is done. Sale lines are read in the calling model's
+// layout; a percentage discount or surcharge ("p-"/"p+" on the last line, or on the subtotal after
+// "3"; "p*"/"p#" on the subtotal) changes the open document's total.
 // The status reports (S1, S2, S3) are written to the file the driver names, one line, with the
 // fields at the places where the calling driver's model reads them.
 using System;
@@ -20,10 +22,11 @@ namespace TFHKADIR
         private const int Ninguno = 0, Factura = 1, NotaCredito = 2, NoFiscal = 3;
 
         /// <summary>Places of the S1 fields per model: factura, nota de credito, Z (8 digits each),
-        /// serial and its width; a model whose driver strips the "S" gets a line that starts with it.</summary>
+        /// serial and its width; a model whose driver strips the "S" gets a line that starts with it.
+        /// Sale lines carry a quantity of LargoCantidad digits, the last three the thousandths.</summary>
         private class Formato
         {
-            public int Factura, NC, Z, Serial, LargoSerial, TotalS2 = 50, ModoS3 = 92;
+            public int Factura, NC, Z, Serial, LargoSerial, TotalS2 = 50, ModoS3 = 92, LargoCantidad = 8;
             public bool ConS;
             public decimal[] Tasas = { 16, 8, 22 };
         }
@@ -31,7 +34,7 @@ namespace TFHKADIR
         private static readonly Formato FormatoVe = new Formato { Factura = 20, Z = 42, Serial = 65, LargoSerial = 10, NC = 87 };
         private static readonly Formato FormatoLargo = new Formato { Factura = 20, NC = 46, Z = 72, Serial = 91, LargoSerial = 10 };
         private static readonly Formato FormatoPan = new Formato { Factura = 20, Z = 42, NC = 87, Serial = 102, LargoSerial = 13, Tasas = new decimal[] { 7, 10, 15 } };
-        private static readonly Formato FormatoDom = new Formato { ConS = true, NC = 46, Factura = 72, Z = 98, Serial = 117, LargoSerial = 6 };
+        private static readonly Formato FormatoDom = new Formato { ConS = true, NC = 46, Factura = 72, Z = 98, Serial = 117, LargoSerial = 6, LargoCantidad = 9 };
 
         private static readonly Dictionary<string, Formato> Modelos = new Dictionary<string, Formato>
         {
@@ -40,7 +43,7 @@ namespace TFHKADIR
             { "TFHKADascom230", FormatoLargo }, { "TFHKAPP9", FormatoLargo }, { "Pantum", FormatoLargo },
             { "TFHKA_SRP280", FormatoLargo }, { "TFHKA_TALLY1140", FormatoLargo },
             { "TFHKA_SRP280Dom", FormatoDom },
-            { "TFHKA350StarDom", new Formato { ConS = true, NC = 46, Factura = 72, Z = 98, Serial = 117, LargoSerial = 6, TotalS2 = 52 } },
+            { "TFHKA350StarDom", new Formato { ConS = true, NC = 46, Factura = 72, Z = 98, Serial = 117, LargoSerial = 6, TotalS2 = 52, LargoCantidad = 9 } },
         };
 
         private readonly Formato formato;
@@ -95,7 +98,8 @@ namespace TFHKADIR
             long documento = Dispositivo.Leer(D + ".documento", Ninguno);
             if (EsRenglon(cmd, 1) && !char.IsLetterOrDigit(cmd[0]))
             {
-                // Sale line: rate code, price (8+2 digits), quantity (5+3 digits), description;
+                // Sale line: rate code, price (8+2 digits), quantity (5+3 digits; 6+3 and a "|code|"
+                // field in the Dominican models), description;
                 // after the header of a credit note ("iF": the invoice it refers to), a line of it.
                 if (documento == Ninguno)
                     Dispositivo.Guardar(D + ".documento", Factura);
@@ -111,6 +115,10 @@ namespace TFHKADIR
             else if (cmd.Length == 15 && cmd[0] == '2' && cmd.All(char.IsDigit) &&
                      Dispositivo.Sumar(D + ".pagado", long.Parse(cmd.Substring(3))) >= Dispositivo.Leer(D + ".total", 0))
                 Cerrar(documento);
+            else if (cmd == "3")
+                Dispositivo.Guardar(D + ".base", Dispositivo.Leer(D + ".total", 0));
+            else if (cmd.Length > 2 && cmd[0] == 'p' && "-+*#".IndexOf(cmd[1]) >= 0 && cmd.Skip(2).All(char.IsDigit))
+                Ajustar(cmd[1], long.Parse(cmd.Substring(2)));
             else if (cmd == "7")
                 Cerrar(Ninguno);
             else if (cmd.StartsWith("80") && documento == Ninguno)
@@ -124,18 +132,31 @@ namespace TFHKADIR
             return true;
         }
 
-        private static bool EsRenglon(string cmd, int inicio)
+        private bool EsRenglon(string cmd, int inicio)
         {
-            return cmd.Length >= inicio + 18 && cmd.Skip(inicio).Take(18).All(char.IsDigit);
+            int largo = 10 + formato.LargoCantidad;
+            return cmd.Length >= inicio + largo && cmd.Skip(inicio).Take(largo).All(char.IsDigit);
         }
 
-        /// <summary>Adds a line (price and quantity digits) with its rate to the document's total, in cents.</summary>
+        /// <summary>Adds a line (price and quantity digits) with its rate to the document's total, in cents;
+        /// the line is what a following "p-"/"p+" applies to.</summary>
         private void Sumar(string digitos, int tasa)
         {
-            decimal monto = long.Parse(digitos.Substring(0, 10)) / 100m * long.Parse(digitos.Substring(10, 8)) / 1000m;
+            decimal monto = long.Parse(digitos.Substring(0, 10)) / 100m * long.Parse(digitos.Substring(10, formato.LargoCantidad)) / 1000m;
             if (tasa >= 0 && tasa < formato.Tasas.Length)
                 monto *= 1 + formato.Tasas[tasa] / 100;
-            Dispositivo.Sumar(D + ".total", (long)Math.Round(monto * 100));
+            long centavos = (long)Math.Round(monto * 100);
+            Dispositivo.Sumar(D + ".total", centavos);
+            Dispositivo.Guardar(D + ".base", centavos);
+        }
+
+        /// <summary>Takes a percentage (2 decimals) off ('-', '*') or adds it ('+', '#') to the document's
+        /// total, worked out on the last line or the subtotal ("p-"/"p+"), or on the subtotal ("p*"/"p#").</summary>
+        private static void Ajustar(char signo, long porcentaje)
+        {
+            long sobre = Dispositivo.Leer(D + ("-+".IndexOf(signo) >= 0 ? ".base" : ".total"), 0);
+            long monto = (long)Math.Round(sobre * porcentaje / 10000m);
+            Dispositivo.Sumar(D + ".total", "-*".IndexOf(signo) >= 0 ? -monto : monto);
         }
 
         /// <summary>Ends the open document; a paid invoice or credit note moves its counter.</summary>

@@ -83,27 +83,48 @@ namespace PuntoDeVenta.Tests.TFHKA
             }
         }
 
-        [Fact]
-        public void PagoParcialQueCubreElTotalCierraLaFactura()
+        // 10.00 at 7% (10.70, or 9.63 with a 10% line discount), paid in two parts (in cents).
+        [Theory]
+        [InlineData(0, 1000, 70)]
+        [InlineData(10, 953, 10)]
+        public void PagoParcialQueCubreElTotalCierraLaFactura(int descuento, int pago, int resto)
         {
             using (new DiarioDePrueba())
             {
                 var imp = Crear("TFHKA350StarPan");
-                imp.RenglonesFactura("7", 1, 10, "Cafe", "", 0, 0, new Dictionary<string, string>());
-                imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "1", "0", 10, new Dictionary<string, decimal> { { "02", 10 } });
+                imp.RenglonesFactura("7", 1, 10, "Cafe", "", descuento, 0, new Dictionary<string, string>());
+                imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "1", "0", pago / 100m, new Dictionary<string, decimal> { { "02", pago / 100m } });
                 Assert.Equal("00000000", imp.UltimaFactura());
-                imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "1", "0", 0.70m, new Dictionary<string, decimal> { { "02", 0.70m } });
+                imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "1", "0", resto / 100m, new Dictionary<string, decimal> { { "02", resto / 100m } });
                 Assert.Equal("00000001", imp.UltimaFactura());
             }
         }
 
+        // 3 x 2.10 at 16% (7.31), with a line discount or surcharge ("p-", "p+") or a global one
+        // ("3" and "p-"/"p+", or "p*"/"p#"), all 10%.
+        [Theory]
+        [InlineData("TFHKA_SRP280Dom", 0, 0, 0, "0000000000731")]
+        [InlineData("TFHKA350StarDom", 10, 0, 0, "0000000000658")]
+        [InlineData("TFHKA_SRP280Dom", -10, 0, 0, "0000000000804")]
+        [InlineData("TFHKA350StarDom", 0, 0, 10, "0000000000804")]
+        [InlineData("TFHKA_SRP280Dom", 0, 10, 0, "0000000000658")]
+        public void TotalEnCursoDeLaFacturaDominicana(string clase, int descuentoRenglon, int descuento, int recargo, string total)
+        {
+            using (new DiarioDePrueba())
+            {
+                var imp = Crear(clase);
+                imp.RenglonesFactura("!", 3, 2.10m, "Cafe", "C1", descuentoRenglon, 0, new Dictionary<string, string>());
+                imp.CierreFacturaParcial(descuento, recargo, 0, 0);
+                Assert.Equal(total, imp.TotalFactEnCurso());
+            }
+        }
+
         [Fact]
-        public void TotalEnCursoYModoSeLeenDeS2YS3()
+        public void ModoSeLeeDeS3()
         {
             using (var d = new DiarioDePrueba())
             {
                 var imp = Crear("TFHKA_SRP280Dom");
-                Assert.Equal("0000000000000", imp.TotalFactEnCurso());
                 Assert.Equal("04", imp.ModoImpre());
                 Assert.Contains("tfhka: UploadReportCmd S3 nombreS3.txt", d.Lineas);
             }

@@ -45,7 +45,7 @@ namespace PuntoDeVenta.Tests.TFHKA
         [InlineData("TFHKAPP9", "16", "!000000015000002000Cafe", "101")]
         [InlineData("Pantum", "16", "!000000015000002000Cafe", "f01000000000000")]
         [InlineData("TFHKA_SRP280", "!", "!000000015000002000Cafe", "202000000000673")]
-        [InlineData("TFHKA_SRP280Dom", "!", "!000000015000000200||Cafe", "202000000000673")]
+        [InlineData("TFHKA_SRP280Dom", "!", "!0000000150000002000||Cafe", "202000000000673")]
         [InlineData("TFHKA_TALLY1140", "!", "!000000015000002000Cafe", "202000000000673")]
         public void Factura(string clase, string tasa, string renglon, string pago)
         {
@@ -67,7 +67,7 @@ namespace PuntoDeVenta.Tests.TFHKA
                 Assert.Contains(enviados, c => c.Contains("Ana Perez"));
                 Assert.Contains(enviados, c => c.Contains("V123456789"));
                 Assert.Contains(enviados, c => c.StartsWith(renglon));
-                Assert.Contains(enviados, c => c.StartsWith(" 000000032500001000Pan") || c.StartsWith(" 000000032500000100||Pan"));
+                Assert.Contains(enviados, c => c.StartsWith(" 000000032500001000Pan") || c.StartsWith(" 0000000325000001000||Pan"));
                 Assert.Contains(pago, enviados);
             }
         }
@@ -91,7 +91,7 @@ namespace PuntoDeVenta.Tests.TFHKA
 
                 string[] enviados = Enviados(d);
                 Assert.Contains(enviados, c => c.Contains("Ana Perez"));
-                Assert.Contains(enviados, c => dom ? c.StartsWith("!000000015000000100||Cafe") : c.StartsWith("d") && c.Substring(2).StartsWith("000000015000001000Cafe"));
+                Assert.Contains(enviados, c => dom ? c.StartsWith("!0000000150000001000||Cafe") : c.StartsWith("d") && c.Substring(2).StartsWith("000000015000001000Cafe"));
             }
         }
 
