@@ -2739,7 +2739,7 @@ namespace VmaxComVe
 
 		/// <summary>
 		/// Sends the byte 196 followed by "T" and the payment amount, then reads the itemized
-		/// totals from response fields 1-7 and 9-11. Field 8 is skipped.
+		/// totals from response fields 1-11.
 		/// </summary>
 		public uint SubtotalT(string sMontoPago)
 		{
@@ -2815,6 +2815,9 @@ namespace VmaxComVe
 					Array.Clear(buffer, 0, 1024);
 					VmaxComClass.GetResponseField(buffer, ref length, 7U);
 					this.pRetornoSubtotalIT.llTotVenta_A = Convert.ToDouble(Encoding.ASCII.GetString(buffer).Trim(new char[1]));
+					Array.Clear(buffer, 0, 1024);
+					VmaxComClass.GetResponseField(buffer, ref length, 8U);
+					this.pRetornoSubtotalIT.llTotAlicuotaA = Convert.ToDouble(Encoding.ASCII.GetString(buffer).Trim(new char[1]));
 					Array.Clear(buffer, 0, 1024);
 					VmaxComClass.GetResponseField(buffer, ref length, 9U);
 					this.pRetornoSubtotalIT.llTotVenta_P = Convert.ToDouble(Encoding.ASCII.GetString(buffer).Trim(new char[1]));

@@ -5,8 +5,10 @@
 // in the state file under "tfhkanet.*" and move when a document is closed or a Z report is done.
 // Commands are read in the layout the drivers build them: an item is a rate prefix, the price and
 // quantity digits (widths set by system flag 21) and the text; "2" + method + amount is a partial
-// payment; "1" + method pays the rest and closes the document. A command it can't take (unknown,
-// bad digits, a reprint of a document not printed yet) answers false and leaves error 80.
+// payment (on methods 20 to 24, foreign currency, the amount due grows by the IGTF at the rate S3
+// reports, on the part of the payment that goes to the sale); "1" + method pays the rest and closes
+// the document. A command it can't take (unknown, bad digits, a reprint of a document not printed
+// yet) answers false and leaves error 80.
 using System;
 using System.Globalization;
 using System.IO;
@@ -48,7 +50,7 @@ namespace TfhkaNet.IF.VE
         private bool abierto;
         // 'F' invoice, 'C' credit note, 'N' non-fiscal document, ' ' none.
         private char documento = ' ';
-        private decimal porPagar, ultimoRenglon;
+        private decimal porPagar, ultimoRenglon, igtf;
         private string anterior = string.Empty;
         private string error = "00";
 
@@ -121,7 +123,7 @@ namespace TfhkaNet.IF.VE
             return new S3PrinterData
             {
                 Tax1 = (double)Tasa('!'), Tax2 = (double)Tasa('"'), Tax3 = (double)Tasa('#'),
-                TaxIGTF = Dispositivo.Leer(Nombre + ".tasaigtf", 300) / 100.0,
+                TaxIGTF = (double)TasaIgtf(),
                 TypeTax1 = 2, TypeTax2 = 2, TypeTax3 = 2, TypeTaxIGTF = 2,
                 AllSystemFlags = banderas,
             };
@@ -158,7 +160,7 @@ namespace TfhkaNet.IF.VE
             if (cmd == "7")
             {
                 documento = ' ';
-                porPagar = 0;
+                porPagar = igtf = 0;
                 return true;
             }
             if (cmd.StartsWith("800") || cmd.StartsWith("810"))
@@ -182,7 +184,15 @@ namespace TfhkaNet.IF.VE
                 if (!Digitos(cmd.Substring(3), Ancho(2).Item1, Ancho(2).Item2, out monto))
                     return false;
                 if (documento == 'F' || documento == 'C')
+                {
+                    if (cmd[1] == '2' && cmd[2] >= '0' && cmd[2] <= '4')
+                    {
+                        decimal impuesto = Math.Round(Math.Min(monto, Math.Max(porPagar - igtf, 0)) * TasaIgtf() / 100m, 2, MidpointRounding.AwayFromZero);
+                        igtf += impuesto;
+                        porPagar += impuesto;
+                    }
                     porPagar -= monto;
+                }
                 return true;
             }
             if (cmd[0] == '1' && cmd.Length == 3)
@@ -194,7 +204,7 @@ namespace TfhkaNet.IF.VE
                 if (documento != 'N')
                 {
                     documento = ' ';
-                    porPagar = 0;
+                    porPagar = igtf = 0;
                 }
                 return true;
             }
@@ -248,6 +258,11 @@ namespace TfhkaNet.IF.VE
                 case '#': return Dispositivo.Leer(Nombre + ".tasa3", 2200) / 100m;
                 default: return 0;
             }
+        }
+
+        private static decimal TasaIgtf()
+        {
+            return Dispositivo.Leer(Nombre + ".tasaigtf", 300) / 100m;
         }
 
         /// <summary>Integer and decimal digits of the price (0), quantity (1) and payment (2)

@@ -310,6 +310,18 @@ char *PFcambiatasa(const char *t1, const char *t2, const char *t3)
     return R("OK", NULL, "PFcambiatasa", t1, t2, t3);
 }
 
+/* "E|B|<base>": the IGTF base in cents, on which the open invoice or credit note's total grows by
+   the IGTF at the rate kept as pnpdll.tasaigtf (hundredths of a percent, 3% unless set), rounded to
+   the cent; any other command is taken as sent. */
+char *PFComando(const char *c)
+{
+    int doc = documento();
+    PUERTO("PFComando", c);
+    if (!strncmp(texto(c), "E|B|", 4) && (doc == FACTURA || doc == NOTA_CREDITO))
+        guardar("total", leer("total", 0) + (atol(texto(c) + 4) * leer("tasaigtf", 300) + 5000) / 10000 * 100);
+    return R("OK", NULL, "PFComando", c);
+}
+
 /* Commands that change no counter: taken as sent. */
 char *PFGaveta(void) { PUERTO0("PFGaveta"); return R0("OK", NULL, "PFGaveta"); }
 char *PFCortar(void) { PUERTO0("PFCortar"); return R0("OK", NULL, "PFCortar"); }
@@ -320,7 +332,6 @@ char *PFVoltea(void) { PUERTO0("PFVoltea"); return R0("OK", NULL, "PFVoltea"); }
 char *PFtoteconomico(void) { PUERTO0("PFtoteconomico"); return R0("OK", NULL, "PFtoteconomico"); }
 char *PFDisplay950(const char *l) { PUERTO("PFDisplay950", l); return R("OK", NULL, "PFDisplay950", l); }
 char *PFBarra(const char *b) { PUERTO("PFBarra", b); return R("OK", NULL, "PFBarra", b); }
-char *PFComando(const char *c) { PUERTO("PFComando", c); return R("OK", NULL, "PFComando", c); }
 char *PFCambtipoContrib(const char *t) { PUERTO("PFCambtipoContrib", t); return R("OK", NULL, "PFCambtipoContrib", t); }
 char *PFcambiofecha(const char *f, const char *h) { PUERTO("PFcambiofecha", f, h); return R("OK", NULL, "PFcambiofecha", f, h); }
 char *PFrepMemNF(const char *d, const char *h, const char *m) { PUERTO("PFrepMemNF", d, h, m); return R("OK", NULL, "PFrepMemNF", d, h, m); }

@@ -8,7 +8,8 @@
    command, its extension, two status fields, then the data from field 5. Under Mono a field is cut
    at its first NUL, so an extension "\0" + byte arrives as two zeros (see the document kinds below). Its journal has one line
    per port call and per message; the state file keeps the counters (invoices, credit notes, Z
-   reports, the day's sales) and the open document with its subtotal and payments. */
+   reports, the day's sales) and the open document with its subtotal (each line with its tax) and
+   payments. */
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
@@ -106,10 +107,11 @@ static int ejecutar(int x, int y, int tipo)
         return 0;
     }
     if (x == 0x0A && y == 0x02) {
-        long cantidad = campo_numero(12), precio = campo_numero(13);
+        long cantidad = campo_numero(12), precio = campo_numero(13), tasa = campo_numero(14);
         if (documento == 0 || cantidad == 0)
             return 1;
-        estado_sumar("vmaxfpi.subtotal", (tipo == 1 ? -1 : 1) * cantidad * precio / 1000);
+        /* Thousandths by hundredths, plus the line's tax (the rate is the percentage), to the cent. */
+        estado_sumar("vmaxfpi.subtotal", (tipo == 1 ? -1 : 1) * ((cantidad * precio * (100 + tasa) + 50000) / 100000));
         return 0;
     }
     if (x == 0x0A && y == 0x03) {

@@ -203,8 +203,12 @@ namespace PuntoDeVenta.Tests.Pnpdll
                 if (resultado == 0)
                     Assert.Empty(enviados);
                 else
+                {
                     Assert.Equal(new[] { "pnpdll: PFComando(\"E|B|1050\") = OK", "pnpdll: PFTfiscal(\"Efectivo 6.60\") = OK",
                         "pnpdll: PFTfiscal(\"Divisas 5.00\") = OK" }, enviados.Take(3));
+                    // 11.60 of lines and the IGTF, 3% of the base 10.50.
+                    Assert.EndsWith("pago total 11.92)", enviados.Last());
+                }
             }
         }
 

@@ -43,7 +43,7 @@ namespace PuntoDeVenta.Tests.QuorionOkiBmc
         [InlineData("OkiDominicana", 0, "vmaxfpi: SendSerialMessage 0a01 0000 \"00\" \"\" \"00000001\" \"0001\" \"1\" \"Ana Perez\" \"V123456789\" \"\"",
             "vmaxfpi: SendSerialMessage 0a02 0000 \"\" \"\" \"\" \"\" \"\" \"\" \"\" \"\" \"\" \"Cafe\" \"2000\" \"150\" \"16\"",
             "vmaxfpi: SendSerialMessage 0a02 0000 \"\" \"\" \"\" \"\" \"\" \"\" \"\" \"\" \"\" \"Pan\" \"1000\" \"325\" \"0\"",
-            "vmaxfpi: SendSerialMessage 0a03 0000", "vmaxfpi: SendSerialMessage 0a05 0000 \"001\" \"625\" \"\" \"\" \"\"",
+            "vmaxfpi: SendSerialMessage 0a03 0000", "vmaxfpi: SendSerialMessage 0a05 0000 \"001\" \"673\" \"\" \"\" \"\"",
             "vmaxfpi: SendSerialMessage 0a06 0000 \"1\" \"\" \"2\" \"\" \"3\" \"\"")]
         [InlineData("BMCCAMEL", 1, "FPctrl: SendCmd i01Cliente: Ana Perez", "FPctrl: SendCmd i02C.I./R.I.F. : V123456789", "FPctrl: SendCmd i06Numero: 1",
             "FPctrl: SendCmd !000000015000002000Cafe", "FPctrl: SendCmd  000000032500001000Pan", "FPctrl: SendCmd 3", "FPctrl: SendCmd 101")]
@@ -60,7 +60,7 @@ namespace PuntoDeVenta.Tests.QuorionOkiBmc
         [InlineData("Quorion", "00000001", "quorion: SendCommand F2 12;0;3;\"RIF: V123456789\";\"Nombre: Ana Perez\";\"Factura Afectada: 00000007\";\"Fecha factura: 01/12/2026\";\"Serial: \";\"Num. Devolucion: 3\";\"Direccion: \";\"Telefono: \"",
             "quorion: SendCommand F2 3;\"Cafe\";150;1;1", "quorion: SendCommand F2 13")]
         [InlineData("OkiDominicana", "", "vmaxfpi: SendSerialMessage 0a01 0000 \"00\" \"\" \"00000001\" \"0001\" \"3\" \"Ana Perez\" \"V123456789\" \"00000007\"",
-            "vmaxfpi: SendSerialMessage 0a02 0000 \"\" \"\" \"\" \"\" \"\" \"\" \"\" \"\" \"\" \"Cafe\" \"1000\" \"150\" \"16\"", "vmaxfpi: SendSerialMessage 0a05 0000 \"001\" \"150\" \"\" \"\" \"\"")]
+            "vmaxfpi: SendSerialMessage 0a02 0000 \"\" \"\" \"\" \"\" \"\" \"\" \"\" \"\" \"\" \"Cafe\" \"1000\" \"150\" \"16\"", "vmaxfpi: SendSerialMessage 0a05 0000 \"001\" \"174\" \"\" \"\" \"\"")]
         [InlineData("BMCCAMEL", "", "FPctrl: SendCmd i01Cliente: Ana Perez", "FPctrl: SendCmd i07Serial:  Fact: 00000007", "FPctrl: SendCmd i08Dev: 3",
             "FPctrl: SendCmd d1000000015000001000Cafe", "FPctrl: SendCmd 3", "FPctrl: SendCmd f01000000000000")]
         public void Devolucion(string clase, string ultimaNC, params string[] esperado)

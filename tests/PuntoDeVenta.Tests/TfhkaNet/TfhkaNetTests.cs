@@ -381,23 +381,25 @@ namespace PuntoDeVenta.Tests.TfhkaNetDrivers
         }
 
         /// <summary>The IGTF close pays off the rest ("101") only while the printer reports an
-        /// amount payable; foreign-currency payments above the IGTF base go apart as "220".</summary>
+        /// amount payable, which the IGTF (3% of the foreign-currency payment that goes to the sale)
+        /// adds to; foreign-currency payments above the IGTF base go apart as "220".</summary>
         [Theory]
-        [InlineData(Pp9, 4, true)]
-        [InlineData(Pp9, 12, false)]
-        [InlineData(Srp2208, 4, true)]
-        [InlineData(Srp2208, 12, false)]
-        public void CierreConIgtf(string clase, int divisas, bool pagaResto)
+        [InlineData(Pp9, "10", true)]
+        [InlineData(Pp9, "10.30", false)]
+        [InlineData(Srp2208, "10", true)]
+        [InlineData(Srp2208, "10.30", false)]
+        public void CierreConIgtf(string clase, string monto, bool pagaResto)
         {
             using (var d = new DiarioDePrueba())
             {
                 Imp imp = Crear(clase);
                 imp.RenglonesFactura(" ", 1, 10, "Pan", "", 0, 0, SinAux);
+                decimal divisas = decimal.Parse(monto, System.Globalization.CultureInfo.InvariantCulture);
                 Assert.Equal(1, imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "1", "0", divisas, new Dictionary<string, decimal> { { "20", divisas } }, 10));
                 List<string> cmds = Enviados(d);
                 Assert.Equal(pagaResto, cmds.Contains("101"));
                 if (!pagaResto)
-                    Assert.Equal(new[] { "220000000001000", "220000000000200" }, cmds.Where(c => c.StartsWith("220")));
+                    Assert.Equal(new[] { "220000000001000", "220000000000030" }, cmds.Where(c => c.StartsWith("220")));
                 Assert.Equal("199", cmds.Last());
                 Assert.Equal("00000001", imp.UltimaFactura());
             }

@@ -192,6 +192,20 @@ namespace PuntoDeVenta.Tests.VmaxComVe
             }
         }
 
+        [Fact]
+        public void SubtotalTDaLaBaseYElImpuestoDeLaTasaA()
+        {
+            using (new DiarioDePrueba())
+            {
+                var v = Abierta();
+                v.AbrirCF("Ana", "V1", "1", "", "", "", "");
+                v.Item("Vino", "1000", "1520", "3", "1");
+                Assert.Equal(0u, v.SubtotalT("0"));
+                var it = v.RetornoSubtotalIT;
+                Assert.Equal(new[] { 1991.0, 1520.0, 471.0 }, new[] { it.llSubtotal, it.llTotVenta_A, it.llTotAlicuotaA });
+            }
+        }
+
         [Theory]
         [InlineData("Item", "1500", "250", "N|1|1,500xBs2,50        |0000000375|1")]
         [InlineData("Item", "500", "7", "N|1|0,500xBs0,07        |0000000003|1")]
