@@ -554,8 +554,8 @@ namespace Impresora
                 return (bool)Formaocx.EndInvoke(Formaocx.BeginInvoke(new Func<bool>(() => this.DevuelveRenglon(tasa, cantidad, precio, descripcion, codigo, descuento))));
             }
 
-            // Passes the caller's tasa string as-is, without mapping it to a rate letter, and does
-            // not update the running totals.
+            tasa = devolverTasa(tasa);
+            // Does not update the running totals.
             resp = objElepos.Item(ref descripcion, ref Cantidad, ref Precio, ref tasa, ref Imprime);
             return resp;
         }

@@ -353,9 +353,8 @@ namespace Impresora
             string Sprecio = devolverCantidadEnString(precio, 2);
             string S1 = "0";
 
-            // Unlike the other item methods, the tasa argument is passed to the printer unchanged,
-            // without devolverTasa, and descriptions are cut to 20 characters rather than 19.
-            retorno = objElepos.Item(descripcion.Length > 20 ? descripcion.Substring(0, 20) : descripcion, Scantidad, Sprecio, tasa, S1, 40);
+            // Unlike the other item methods, descriptions are cut to 20 characters rather than 19.
+            retorno = objElepos.Item(descripcion.Length > 20 ? descripcion.Substring(0, 20) : descripcion, Scantidad, Sprecio, devolverTasa(tasa), S1, 40);
 
             return (retorno == 0 ? true : false);//retorno igual a cero la operación se realizó con éxito
         }

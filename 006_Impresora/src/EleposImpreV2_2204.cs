@@ -431,9 +431,9 @@ namespace Impresora
             string pPrecio = DecimalToStringPrint(precio, pEnteraPrecio, pDecimalPrecio);
             string signo = "0";
 
-            // This uses Item, not ItemDev. It cuts to 20 characters, passes tasa to the printer
-            // unmapped, and does not update the group totals.
-            retorno = objElepos.Item(descripcion.Length > 20 ? descripcion.Substring(0, 20) : descripcion, pCantidad, pPrecio, tasa, signo, 40);
+            // This uses Item, not ItemDev. It cuts to 20 characters and does not update the group
+            // totals.
+            retorno = objElepos.Item(descripcion.Length > 20 ? descripcion.Substring(0, 20) : descripcion, pCantidad, pPrecio, devolverTasa(tasa), signo, 40);
 
             return retorno == 0;
         }

@@ -599,9 +599,8 @@ namespace Impresora
             //Asignamos tipo de venta Predeterminado en Factura
             string tipoVenta = "0"; //Identificador 0 - Fiscal según normativa 6079
 
-            // Unlike the other item methods, this one cuts descriptions to 20 characters and
-            // passes tasa straight to the printer without going through devolverTasa.
-            this.retorno = this.objElepos.Item(descripcion.Length >= 20 ? descripcion.Substring(0, 20) : descripcion, cantidadFormat, precioFormat, tasa, tipoVenta, 40);
+            // Unlike the other item methods, this one cuts descriptions to 20 characters.
+            this.retorno = this.objElepos.Item(descripcion.Length >= 20 ? descripcion.Substring(0, 20) : descripcion, cantidadFormat, precioFormat, devolverTasa(tasa), tipoVenta, 40);
 
             return this.retorno == 0 ? true : false;
         }

@@ -423,7 +423,7 @@ namespace Impresora
             lcadena = string.Empty;
             decimal precioDesc = precio - (precio * descuento / 100);
             lcadena = Mi_enlace.Item_Fiscal("m", descripcion,
-                tasa, (double)cantidad, (double)precioDesc);
+                devolverTasa(tasa), (double)cantidad, (double)precioDesc);
             return true;
         }
         /// <summary>

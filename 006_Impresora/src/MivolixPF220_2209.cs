@@ -785,7 +785,7 @@ namespace Impresora
             // The price is made net of the percentage discount before sending. For example, 100
             // with a 10 discount gives 100 - 10 = 90.
             decimal precioTmp = precio - (precio * descuento / 100);
-            lcadena = Mi_enlace.Item_Fiscal("m", descripcion, tasa, (double)cantidad, (double)precioTmp);
+            lcadena = Mi_enlace.Item_Fiscal("m", descripcion, devolverTasa(tasa), (double)cantidad, (double)precioTmp);
             return true;
         }
 

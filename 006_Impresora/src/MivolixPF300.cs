@@ -572,7 +572,7 @@ namespace Impresora
                 descripcion = descripcion.Substring(0, 39);
             lcadena = string.Empty;
             decimal pasoValor = (precio - (precio * descuento / 100));
-            lcadena = Mi_enlace.Item_Fiscal("m", descripcion, tasa, (double)cantidad, (double)pasoValor);
+            lcadena = Mi_enlace.Item_Fiscal("m", descripcion, devolverTasa(tasa), (double)cantidad, (double)pasoValor);
             return true;
         }
 

@@ -766,7 +766,7 @@ namespace Impresora
             // The price is reduced by the percentage discount, e.g. 100 with 10 gives 90. The line
             // goes through Mi_enlace, not the pnpdll functions.
             decimal precioDesc = precio - ((precio * descuento) / 100);
-            lcadena = Mi_enlace.Item_Fiscal("m", descripcion, tasa, (double)cantidad, (double)precioDesc);
+            lcadena = Mi_enlace.Item_Fiscal("m", descripcion, this.devolverTasa(tasa), (double)cantidad, (double)precioDesc);
             return true;
         }
 

@@ -1,7 +1,10 @@
 // Stand-in (not the vendor's code) for AxTM_FISCAL.AxTM200, the AxHost wrapper of the TM_FISCAL
 // ActiveX control that drives the PNP PF220 fiscal printer for MivolixPF220ocx and FrmImpresoraOCX.
 // Mono's AxHost creates no ActiveX object, so this class answers as a healthy, idle printer itself:
-// one journal line per command, counters in the state file through Stubs.Dispositivo.
+// one journal line per command, counters in the state file through Stubs.Dispositivo. Quantities,
+// prices and the discount factor come in the host's culture, rates in percent; a line with ajuste
+// -1 is one taken back, and comes off the document's total.
+using System;
 using Stubs;
 
 namespace AxTM_FISCAL
@@ -41,7 +44,9 @@ namespace AxTM_FISCAL
 
         public bool Item(ref string descripcion, ref short operacion, ref string cantidad, ref string monto, ref string tasa, ref short ajuste)
         {
-            return Orden("Item " + string.Join("|", descripcion, operacion, cantidad, monto, tasa, ajuste));
+            decimal iva;
+            return Renglon("Item " + string.Join("|", descripcion, operacion, cantidad, monto, tasa, ajuste),
+                (ajuste == -1 ? -1 : 1) * decimal.Parse(cantidad) * decimal.Parse(monto), decimal.TryParse(tasa, out iva) ? iva : -1);
         }
 
         public bool ExtraItem(ref string linea, ref short bloque)
@@ -51,6 +56,7 @@ namespace AxTM_FISCAL
 
         public bool DescuentoCF(ref string factor)
         {
+            total = Math.Round(total * decimal.Parse(factor), 2, MidpointRounding.AwayFromZero);
             return Orden("DescuentoCF " + factor);
         }
 

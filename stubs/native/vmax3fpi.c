@@ -236,7 +236,8 @@ static uint32_t item(char cmd)
         sumar_ranura("doc.base", r, -monto);
         sumar_ranura("doc.des", r, monto);
     } else {
-        sumar_ranura("doc.base", r, monto);
+        /* A line of kind '0' is one taken back: it comes off the document at its rate. */
+        sumar_ranura("doc.base", r, pieza(1)[0] == '0' ? -monto : monto);
         sumar("doc.items", 1);
     }
     return 0;

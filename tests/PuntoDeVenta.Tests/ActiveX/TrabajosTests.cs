@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Windows.Forms;
 using Xunit;
 using static PuntoDeVenta.Tests.ActiveX.Conductor;
@@ -13,9 +14,9 @@ namespace PuntoDeVenta.Tests.ActiveX
 
         [Theory]
         [InlineData("MivolixPF220ocx", 1, "00000001", "tm200: NPuerto 1", "tm200: ObtenerSerial", "tm200: AbrirCF Ana Perez|V123456789|FACT||||",
-            "tm200: Item Cafe|0|2|1,50|16|0", "tm200: Item Pan|0|1|3,25|00|0", "tm200: DescuentoCF 1", "tm200: CerrarCF_Parcial", "tm200: CerrarCF")]
+            "tm200: Item Cafe|0|2|1,50|16|0", "tm200: Item Pan|0|1|3,25|00|0", "tm200: DescuentoCF 1", "tm200: CerrarCF_Parcial", "tm200: CerrarCF (total 6.73)")]
         [InlineData("EleposImpre", 0, "00000001", "vmax: AbrirCF Ana Perez|V123456789|1||||", "vmax: Item Cafe|2000|150|G|1", "vmax: Item Pan|1000|325|E|1",
-            "vmax: SubTotal", "vmax: PagoCF Efectivo|673|1", "vmax: CerrarCF", "vmax: TextoDNF 1", "vmax: TextoDNF ", "vmax: TextoDNF ", "vmax: CerrarDNF")]
+            "vmax: SubTotal", "vmax: PagoCF Efectivo|673|1", "vmax: CerrarCF (total 6.73)", "vmax: TextoDNF 1", "vmax: TextoDNF ", "vmax: TextoDNF ", "vmax: CerrarDNF")]
         public void Factura(string clase, int cierre, string ultima, params string[] diario)
         {
             Probar(clase, (imp, enviado) =>
@@ -31,10 +32,31 @@ namespace PuntoDeVenta.Tests.ActiveX
         }
 
         [Theory]
-        [InlineData("MivolixPF220ocx", "1", "tm200: AbrirCF Ana Perez|V123456789|D|00000001||15122026|1030", "tm200: Item Cafe|0|2|1,50|16|0", "tm200: CerrarCF")]
+        [InlineData("MivolixPF220ocx", 1, "tm200: Item Jugo|0|2,5|3,00|16|0", "tm200: Item Galleta|0|2|4,00|08|0", "tm200: Item Jugo|0|1,5|3,00|16|-1",
+            "tm200: Item Galleta|0|1|4,00|08|-1", "tm200: CerrarCF (total 7.80)")]
+        [InlineData("EleposImpre", 0, "vmax: Item Jugo|2500|300|G|1", "vmax: Item Galleta|2000|400|R|1", "vmax: Item Jugo|1500|300|G|0",
+            "vmax: Item Galleta|1000|400|R|0", "vmax: CerrarCF (total 7.80)")]
+        public void RenglonesDevueltosDentroDeLaFactura(string clase, int cierre, params string[] diario)
+        {
+            Probar(clase, (imp, enviado) =>
+            {
+                Assert.True(imp.EncabezadoFactura("Ana Perez", "V123456789", "", "", "1"));
+                Assert.True(imp.RenglonesFactura("16", 2.5m, 3.00m, "Jugo", "", 0, 0, SinAux));
+                Assert.True(imp.RenglonesFactura("8", 2, 4.00m, "Galleta", "", 0, 0, SinAux));
+                Assert.True(imp.DevuelveRenglon("16", 1.5m, 3.00m, "Jugo", "", 0));
+                Assert.True(imp.DevuelveRenglon("8", 1, 4.00m, "Galleta", "", 0));
+                Assert.True(imp.CierreFacturaParcial(0, 0, 0, 0));
+                Assert.Equal(cierre, imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "2", "0", 7.80m, new Dictionary<string, decimal> { { "02", 7.80m } }));
+                Assert.Equal(diario, enviado().Where(l => l.Contains(": Item ") || l.Contains(": CerrarCF ")));
+                Assert.Equal("00000001", imp.UltimaFactura());
+            });
+        }
+
+        [Theory]
+        [InlineData("MivolixPF220ocx", "1", "tm200: AbrirCF Ana Perez|V123456789|D|00000001||15122026|1030", "tm200: Item Cafe|0|2|1,50|16|0", "tm200: CerrarCF (total 3.48)")]
         [InlineData("EleposImpre", "00000001", "vmax: AbrirCF Ana Perez|V123456789|D|00000001||15/12/2026|10:30", "vmax: TextoDNF Fact. Orig: 00000001",
             "vmax: TextoDNF ----------------------------------------", "vmax: ItemDev Cafe|2000|150|G|1", "vmax: SubTotal",
-            "vmax: TextoDNF ", "vmax: TextoDNF ", "vmax: TextoDNF 00000001", "vmax: CerrarCF")]
+            "vmax: TextoDNF ", "vmax: TextoDNF ", "vmax: TextoDNF 00000001", "vmax: CerrarCF (total 3.48)")]
         public void NotaDeCredito(string clase, string ultima, params string[] diario)
         {
             Probar(clase, (imp, enviado) =>

@@ -65,6 +65,27 @@ namespace PuntoDeVenta.Tests.EleposV2
         }
 
         [Theory, MemberData(nameof(Modelos))]
+        public void RenglonesDevueltosDentroDeLaFactura(Type tipo)
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                var imp = Nueva(tipo);
+                Assert.True(imp.EncabezadoFactura("Ana Perez", "V123456789", "", "", "1"));
+                Assert.True(imp.RenglonesFactura("16", 2.5m, 3.00m, "Jugo", "", 0, 0, SinAux));
+                Assert.True(imp.RenglonesFactura("8", 2, 4.00m, "Galleta", "", 0, 0, SinAux));
+                Assert.True(imp.DevuelveRenglon("16", 1.5m, 3.00m, "Jugo", "", 0));
+                Assert.True(imp.DevuelveRenglon("8", 1, 4.00m, "Galleta", "", 0));
+                Assert.True(imp.CierreFacturaParcial(0, 0, 0, 0));
+                Assert.Equal(1, imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "2", "0", 7.80m, new Dictionary<string, decimal> { { "02", 7.80m } }));
+                Assert.Equal(1, int.Parse(imp.UltimaFactura()));
+                EnOrden(d, "N|1|2,500xBs3,00        |0000000750|1", "N|1|2,000xBs4,00        |0000000800|2", "N|0|1,500xBs3,00        |0000000450|1",
+                    "N|0|1,000xBs4,00        |0000000400|2", "P|1|Efectivo            |000000000780", "M");
+                // The invoice's bases at 16% and 8%, 3.00 and 4.00, make 7.80 with their tax.
+                Assert.Equal(780, Stubs.Dispositivo.Leer("vmax3fpi.venta1", 0) * 116 / 100 + Stubs.Dispositivo.Leer("vmax3fpi.venta2", 0) * 108 / 100);
+            }
+        }
+
+        [Theory, MemberData(nameof(Modelos))]
         public void NotaDeCreditoSobreUnaFactura(Type tipo)
         {
             using (var d = new DiarioDePrueba())

@@ -180,7 +180,7 @@ namespace PuntoDeVenta.Tests.Pnpdll
             {
                 string descripcion = "Cafe molido de altura tostado oscuro 500 g";
                 Assert.True(Nueva(tipo).DevuelveRenglon("16", -2, 100m, descripcion, "", 10));
-                Assert.StartsWith("ImpresoraFiscalSS: Item_Fiscal m|" + descripcion.Substring(0, largo) + "|16|2.000|90.00 = Item_Fiscal,", d.Lineas.Last());
+                Assert.StartsWith("ImpresoraFiscalSS: Item_Fiscal m|" + descripcion.Substring(0, largo) + "|1600|2.000|90.00 = Item_Fiscal,", d.Lineas.Last());
                 Assert.EndsWith(",200", d.Lineas.Last());
             }
         }
