@@ -478,9 +478,9 @@ namespace Impresora
             else
                 desc2 = "0000";
             valor = Bematech_FI_AbrePuertaSerial();
-            // Only the first two characters of the rate are kept, so the input must be at least
-            // two characters long.
-            tasa = tasa.Substring(0, 2);
+            // At most the first two characters of the rate are kept; a one-digit rate gets its
+            // leading zero below.
+            tasa = tasa.Length > 2 ? tasa.Substring(0, 2) : tasa;
             if (codigo.Trim().Replace(" ", "").Length > 12)
                 coDigoFinal = codigo.Trim().Replace(" ", "").Substring(0, 12);
             else

@@ -599,7 +599,7 @@ namespace Impresora
 
             result = Bematech_FI_AbrePuertaSerial();
             /*Preparando la alicuota para el envio*/
-            tasa = tasa.Substring(0, 2);
+            tasa = tasa.Length > 2 ? tasa.Substring(0, 2) : tasa;
 
             string codigo2 = string.Empty;
             // The length test uses the raw code, but the cut uses the compacted one. A

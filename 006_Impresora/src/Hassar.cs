@@ -407,9 +407,9 @@ namespace Impresora
                 descripcion = descripcion.Substring(0, 20);
 
             int valorEntero = (int)decimal.Truncate(cantidad);
-            // The fraction is scaled by 100 but padded to three digits. Example: 1.5 gives
-            // "0001050".
-            int valorDecimal = (int)decimal.Truncate((cantidad - valorEntero) * 100);
+            // Quantity carries three implied decimals, as in RenglonesFactura. Example: 1.5 gives
+            // "0001500".
+            int valorDecimal = (int)decimal.Truncate((cantidad - valorEntero) * 1000);
             decimal iVa;
             string caImpu;
             string scantidad = string.Format("{0:0000}", valorEntero);

@@ -369,7 +369,7 @@ namespace Impresora
             parteDecimal = (int)decimal.Truncate((cantidad - parteEntera) * 100);
 
             string cant = String.Format("{0:0000}", parteEntera);
-            cant += String.Format("{0:000}", parteDecimal);
+            cant += String.Format("{0:00}", parteDecimal) + "0";
 
             //Precio Integer
             parteEntera = (int)decimal.Truncate(precio);

@@ -4,6 +4,8 @@
    drivers read back live in the state file (keys "bemafi32.*"):
      bemafi32.documento  open document: 0 none, 1 sale receipt, 2 credit note
      bemafi32.coo        last fiscal document (receipt or credit note), moved when one is closed
+     bemafi32.total      the open document's total in hundredths: items sold less items returned, at
+                         their rates (global discounts not kept); the close's journal line ends with it
      bemafi32.reducciones, bemafi32.anulados, bemafi32.serie, bemafi32.sensores,
      bemafi32.alicuota1..4 (rates in hundredths: general, reduced, additional, IGTF). */
 #include <stdio.h>
@@ -41,19 +43,24 @@ static void escribe_numero(char *buf, long valor)
     escribe(buf, texto);
 }
 
+static char nota[48];
+
 static int abre(long tipo)
 {
     estado_guardar("bemafi32.documento", tipo);
+    estado_guardar("bemafi32.total", 0);
     return 1;
 }
 
-/* Closes the open fiscal document: the document counter moves. */
+/* Closes the open fiscal document: the document counter moves and nota tells its total. */
 static int cierra(void)
 {
+    nota[0] = '\0';
     if (estado_leer("bemafi32.documento", 0) == 0)
         return 0;
     estado_guardar("bemafi32.documento", 0);
     estado_sumar("bemafi32.coo", 1);
+    snprintf(nota, sizeof nota, " (total %.2f)", estado_leer("bemafi32.total", 0) / 100.0);
     return 1;
 }
 
@@ -67,6 +74,24 @@ static int articulo(const char *descripcion, const char *cantidad)
 {
     if (!abierto() || !descripcion || !*descripcion || !cantidad || strtod(cantidad, NULL) == 0)
         return 0;
+    return 1;
+}
+
+/* Adds an item to the open document's total, or with signo -1 takes a returned one off: the
+   quantity (three decimals) times the unit price (CasasDecimales decimals) less its percentage
+   discount, plus its rate. Discount and rate are hundredths of a percent with any separator
+   skipped ("16.00" and "1600" are 16%); "II" is exempt. */
+static int suma(int signo, const char *alicuota, const char *cantidad, int decimales, const char *valor, const char *descuento)
+{
+    double base = strtod(cantidad, NULL) / 1000 * strtod(S(valor), NULL) * (1 - strtod(S(descuento), NULL) / 10000);
+    long tasa = 0, centavos;
+    for (; decimales > 0; decimales--)
+        base /= 10;
+    centavos = (long)(base * 100 + 0.5);
+    for (alicuota = S(alicuota); *alicuota; alicuota++)
+        if (*alicuota >= '0' && *alicuota <= '9')
+            tasa = tasa * 10 + *alicuota - '0';
+    estado_sumar("bemafi32.total", signo * (centavos + (centavos * tasa + 5000) / 10000));
     return 1;
 }
 
@@ -109,7 +134,7 @@ int Bematech_FI_VendeArticulo(const char *Codigo, const char *Descripcion, const
 {
     diario(D, "Bematech_FI_VendeArticulo(\"%s\", \"%s\", \"%s\", \"%s\", \"%s\", %d, \"%s\", \"%s\", \"%s\")", S(Codigo), S(Descripcion),
         S(Alicuota), S(TipoCantidad), S(Cantidad), CasasDecimales, S(ValorUnitario), S(TipoDescuento), S(Descuento));
-    return articulo(Descripcion, Cantidad);
+    return articulo(Descripcion, Cantidad) && suma(1, Alicuota, Cantidad, CasasDecimales, ValorUnitario, Descuento);
 }
 
 int Bematech_FI_AnulaArticuloAnterior(void) { diario(D, "Bematech_FI_AnulaArticuloAnterior()"); return abierto(); }
@@ -128,9 +153,10 @@ int Bematech_FI_AnulaCupon(void)
 int Bematech_FI_CierraCupon(const char *FormaPago, const char *IncrementoDescuento, const char *TipoIncrementoDescuento,
     const char *ValorIncrementoDescuento, const char *ValorPago, const char *Mensaje)
 {
-    diario(D, "Bematech_FI_CierraCupon(\"%s\", \"%s\", \"%s\", \"%s\", \"%s\", \"%s\")", S(FormaPago), S(IncrementoDescuento),
-        S(TipoIncrementoDescuento), S(ValorIncrementoDescuento), S(ValorPago), S(Mensaje));
-    return cierra();
+    int r = cierra();
+    diario(D, "Bematech_FI_CierraCupon(\"%s\", \"%s\", \"%s\", \"%s\", \"%s\", \"%s\")%s", S(FormaPago), S(IncrementoDescuento),
+        S(TipoIncrementoDescuento), S(ValorIncrementoDescuento), S(ValorPago), S(Mensaje), nota);
+    return r;
 }
 
 int Bematech_FI_IniciaCierreCupon(const char *IncrementoDescuento, const char *TipoIncrementoDescuento, const char *ValorIncrementoDescuento)
@@ -153,8 +179,9 @@ int Bematech_FI_EfectuaFormaPago(const char *FormaPago, const char *ValorFormaPa
 
 int Bematech_FI_FinalizarCierreCupon(const char *Mensaje)
 {
-    diario(D, "Bematech_FI_FinalizarCierreCupon(\"%s\")", S(Mensaje));
-    return cierra();
+    int r = cierra();
+    diario(D, "Bematech_FI_FinalizarCierreCupon(\"%s\")%s", S(Mensaje), nota);
+    return r;
 }
 
 int Bematech_FI_DevolucionArticulo(const char *Codigo, const char *Descripcion, const char *Alicuota, const char *TipoCantidad,
@@ -162,7 +189,7 @@ int Bematech_FI_DevolucionArticulo(const char *Codigo, const char *Descripcion, 
 {
     diario(D, "Bematech_FI_DevolucionArticulo(\"%s\", \"%s\", \"%s\", \"%s\", \"%s\", %d, \"%s\", \"%s\", \"%s\")", S(Codigo), S(Descripcion),
         S(Alicuota), S(TipoCantidad), S(Cantidad), CasasDecimales, S(ValorUnit), S(TipoDescuento), S(ValorDesc));
-    return articulo(Descripcion, Cantidad);
+    return articulo(Descripcion, Cantidad) && suma(-1, Alicuota, Cantidad, CasasDecimales, ValorUnit, ValorDesc);
 }
 
 int Bematech_FI_AbreNotaDeCredito(const char *Nombre, const char *NumeroSerie, const char *RIF, const char *Dia, const char *Mes,

@@ -6,7 +6,9 @@
    Counters in the state file (keys "winfis32.*"):
      winfis32.documento  open document: 0 none, 1 invoice, 2 credit note, 3 non-fiscal
      winfis32.factura, winfis32.nc, winfis32.z, winfis32.nofiscal  last numbers, moved when the
-     document is closed or the Z report is done; winfis32.serie  the printer's serial. */
+     document is closed or the Z report is done; winfis32.serie  the printer's serial;
+     winfis32.total  the open document's total in hundredths: lines "M" less lines "m", at their
+     rates (global discounts not kept); the journal line of "E E" ends with it. */
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
@@ -17,6 +19,7 @@
 #define MAX_CAMPOS 16
 
 static char respuesta[512] = "";
+static char nota[48];
 
 /* Splits a command on 0x1C; returns the number of fields. */
 static int campos(const char *comando, char *copia, size_t largo, char **campo)
@@ -67,6 +70,20 @@ int CloseComFiscal(int nhandler)
     return 0;
 }
 
+/* Adds a line to the open document's total, or with signo -1 takes a returned one off: the
+   quantity (three decimals) times the price, plus its rate (hundredths of a percent). The price
+   has its decimals after a comma, else two implied ones. */
+static void suma(const char *cantidad, const char *precio, const char *tasa, int signo)
+{
+    char copia[32], *coma;
+    long centavos;
+    snprintf(copia, sizeof copia, "%s", precio);
+    if ((coma = strchr(copia, ',')) != NULL)
+        *coma = '.';
+    centavos = (long)(strtod(cantidad, NULL) / 1000 * strtod(copia, NULL) * (coma ? 100 : 1) + 0.5);
+    estado_sumar("winfis32.total", signo * (centavos + (centavos * strtol(tasa, NULL, 10) + 5000) / 10000));
+}
+
 static int ejecuta(int n, char **c)
 {
     char fac[16], nc[16], z[16], nf[16], serie[24];
@@ -85,10 +102,12 @@ static int ejecuta(int n, char **c)
         if (doc != 0)
             return -1;
         estado_guardar("winfis32.documento", strcmp(c[n - 1], "D") == 0 ? 2 : 1);
+        estado_guardar("winfis32.total", 0);
         return 0;
-    case 'B': /* item: description, quantity, price, rate, kind */
+    case 'B': /* item: description, quantity, price, rate, kind ("m" a returned item) */
         if ((doc != 1 && doc != 2) || n < 5 || !*c[1] || strtol(c[2], NULL, 10) == 0)
             return -1;
+        suma(c[2], c[3], c[4], n > 5 && strcmp(c[5], "m") == 0 ? -1 : 1);
         return 0;
     case 'D': /* global discount; with "C" in its fourth field, cancels the open document */
         if (n > 3 && strcmp(c[3], "C") == 0) {
@@ -103,6 +122,7 @@ static int ejecuta(int n, char **c)
             return -1;
         if (n > 1 && strcmp(c[1], "E") == 0) {
             estado_sumar(doc == 1 ? "winfis32.factura" : "winfis32.nc", 1);
+            snprintf(nota, sizeof nota, " (total %.2f)", estado_leer("winfis32.total", 0) / 100.0);
             estado_guardar("winfis32.documento", 0);
         }
         return 0;
@@ -154,16 +174,16 @@ int MandaPaqueteFiscal(int nhandler, const char *comando)
 {
     char copia[512], visto[512], *c[MAX_CAMPOS];
     size_t i;
-    int n;
+    int r = -1;
     snprintf(visto, sizeof visto, "%s", comando ? comando : "");
     for (i = 0; visto[i]; i++)
         if (visto[i] == SEP)
             visto[i] = '|';
-    diario(D, "MandaPaqueteFiscal(%d, \"%s\")", nhandler, visto);
-    if (!comando || !*comando)
-        return -1;
-    n = campos(comando, copia, sizeof copia, c);
-    return ejecuta(n, c);
+    nota[0] = '\0';
+    if (comando && *comando)
+        r = ejecuta(campos(comando, copia, sizeof copia, c), c);
+    diario(D, "MandaPaqueteFiscal(%d, \"%s\")%s", nhandler, visto, nota);
+    return r;
 }
 
 int UltimaRespuesta(int nhandler, unsigned char *comando)
