@@ -322,9 +322,7 @@ namespace Impresora
             parteDecimal = (int)decimal.Truncate((cantidad -parteEntera) * 100);
 
             string cant = String.Format("{0:0000}", parteEntera);
-            // In refunds the quantity's decimals are padded to 3 digits, unlike the 2+1 layout
-            // used for sales. Example: 1.5 gives "0001050".
-            cant += String.Format("{0:000}", parteDecimal);
+            cant += String.Format("{0:00}", parteDecimal) + "0";
            
             //Precio Integer
             parteEntera = (int)decimal.Truncate(precio);

@@ -88,7 +88,7 @@ namespace PuntoDeVenta.Tests.BemaHassar
         [InlineData("BEMAFI32_2204", "Bematech_FI_AbreNotaDeCredito(\"Ana Perez\", \"\", \"V123456789\", \"15\", \"12\", \"26\", \"02\", \"25\", \"12\", \"7\", \"\")",
             "Bematech_FI_VendeArticulo(\"\", \"Cafe\", \"08.00\", \"F\", \"00001500\", 2, \"000000000200\", \"%\", \"0000\")", "Bematech_FI_FinalizarCierreCupon(\"N° Documento: 9\")", "000001")]
         [InlineData("Hassar", "\"@|Ana Perez|V123456789|7||15/12/2026|", "\"B|Cafe|0001500|000000200|0800|M|\"", "\"A|Dev: 9\"", "00000001")]
-        [InlineData("HassarPanama", "\"@|Ana Perez|V123456789|7||15/12/2026|", "\"B|Cafe|0001050|000000200|0800|M|\"", "\"E|E\"", "")]
+        [InlineData("HassarPanama", "\"@|Ana Perez|V123456789|7||15/12/2026|", "\"B|Cafe|0001500|000000200|0800|M|\"", "\"E|E\"", "")]
         public void Devolucion_EnviaFacturaAfectadaRenglonYCierre(string clase, string encabezado, string renglon, string cierre, string ultimaNC)
         {
             using (var d = new DiarioDePrueba())
