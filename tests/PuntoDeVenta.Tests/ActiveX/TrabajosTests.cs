@@ -40,13 +40,7 @@ namespace PuntoDeVenta.Tests.ActiveX
         {
             Probar(clase, (imp, enviado) =>
             {
-                Assert.True(imp.EncabezadoFactura("Ana Perez", "V123456789", "", "", "1"));
-                Assert.True(imp.RenglonesFactura("16", 2.5m, 3.00m, "Jugo", "", 0, 0, SinAux));
-                Assert.True(imp.RenglonesFactura("8", 2, 4.00m, "Galleta", "", 0, 0, SinAux));
-                Assert.True(imp.DevuelveRenglon("16", 1.5m, 3.00m, "Jugo", "", 0));
-                Assert.True(imp.DevuelveRenglon("8", 1, 4.00m, "Galleta", "", 0));
-                Assert.True(imp.CierreFacturaParcial(0, 0, 0, 0));
-                Assert.Equal(cierre, imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "2", "0", 7.80m, new Dictionary<string, decimal> { { "02", 7.80m } }));
+                Assert.Equal(cierre, FacturaConDevueltos.Correr(imp, "1"));
                 Assert.Equal(diario, enviado().Where(l => l.Contains(": Item ") || l.Contains(": CerrarCF ")));
                 Assert.Equal("00000001", imp.UltimaFactura());
             });

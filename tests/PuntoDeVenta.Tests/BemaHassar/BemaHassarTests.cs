@@ -63,19 +63,13 @@ namespace PuntoDeVenta.Tests.BemaHassar
             "Bematech_FI_DevolucionArticulo(\"\", \"Galleta\", \"0800\", \"F\", \"00001000\", 2, \"000000000400\", \"%\", \"0000\")")]
         [InlineData("Hassar", "\"B|Jugo|0001500|000000300|1600|m|\"", "\"B|Galleta|0001000|000000400|0800|m|\"")]
         [InlineData("HassarPanama", "\"B|Jugo|0001500|000000300|1600|m|\"", "\"B|Galleta|0001000|000000400|0800|m|\"")]
-        public void DevuelveRenglon_SaleDelTotalDeLaFacturaAbiertaASuTasa(string clase, string devuelto1, string devuelto2)
+        public void RenglonesDevueltosDentroDeLaFactura(string clase, string devuelto1, string devuelto2)
         {
             using (var d = new DiarioDePrueba())
             {
                 Imp imp = Nueva(clase);
                 string antes = imp.UltimaFactura();
-                Assert.True(imp.EncabezadoFactura("Ana Perez", "V123456789", "", "", "7"));
-                Assert.True(imp.RenglonesFactura("16", 2.5m, 3.00m, "Jugo", "", 0, 0, SinAux));
-                Assert.True(imp.RenglonesFactura("8", 2, 4.00m, "Galleta", "", 0, 0, SinAux));
-                Assert.True(imp.DevuelveRenglon("16", 1.5m, 3.00m, "Jugo", "", 0));
-                Assert.True(imp.DevuelveRenglon("8", 1, 4.00m, "Galleta", "", 0));
-                Assert.True(imp.CierreFacturaParcial(0, 0, 0, 0));
-                Assert.Equal(1, imp.CierreFacturaFinal(1, "", "", "", "", "7", "1", "", "", "2", "0", 7.80m, new Dictionary<string, decimal> { { "02", 7.80m } }));
+                Assert.Equal(1, FacturaConDevueltos.Correr(imp, "7"));
                 Assert.NotEqual(antes, imp.UltimaFactura());
                 foreach (string enviado in new[] { devuelto1, devuelto2, " (total 7.80)" })
                     Assert.Contains(enviado, d.Texto);

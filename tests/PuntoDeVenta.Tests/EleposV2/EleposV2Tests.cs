@@ -70,13 +70,7 @@ namespace PuntoDeVenta.Tests.EleposV2
             using (var d = new DiarioDePrueba())
             {
                 var imp = Nueva(tipo);
-                Assert.True(imp.EncabezadoFactura("Ana Perez", "V123456789", "", "", "1"));
-                Assert.True(imp.RenglonesFactura("16", 2.5m, 3.00m, "Jugo", "", 0, 0, SinAux));
-                Assert.True(imp.RenglonesFactura("8", 2, 4.00m, "Galleta", "", 0, 0, SinAux));
-                Assert.True(imp.DevuelveRenglon("16", 1.5m, 3.00m, "Jugo", "", 0));
-                Assert.True(imp.DevuelveRenglon("8", 1, 4.00m, "Galleta", "", 0));
-                Assert.True(imp.CierreFacturaParcial(0, 0, 0, 0));
-                Assert.Equal(1, imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "2", "0", 7.80m, new Dictionary<string, decimal> { { "02", 7.80m } }));
+                Assert.Equal(1, FacturaConDevueltos.Correr(imp, "1"));
                 Assert.Equal(1, int.Parse(imp.UltimaFactura()));
                 EnOrden(d, "N|1|2,500xBs3,00        |0000000750|1", "N|1|2,000xBs4,00        |0000000800|2", "N|0|1,500xBs3,00        |0000000450|1",
                     "N|0|1,000xBs4,00        |0000000400|2", "P|1|Efectivo            |000000000780", "M");

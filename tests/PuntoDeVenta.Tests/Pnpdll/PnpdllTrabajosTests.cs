@@ -65,14 +65,7 @@ namespace PuntoDeVenta.Tests.Pnpdll
             using (var d = new DiarioDePrueba())
             {
                 var imp = Nueva(tipo);
-                Assert.True(imp.EncabezadoFactura("Ana Perez", "V123456789", "", "", "1"));
-                Assert.True(imp.RenglonesFactura("16", 2.5m, 3.00m, "Jugo", "", 0, 0, new Dictionary<string, string>()));
-                Assert.True(imp.RenglonesFactura("8", 2, 4.00m, "Galleta", "", 0, 0, new Dictionary<string, string>()));
-                Assert.True(imp.DevuelveRenglon("16", 1.5m, 3.00m, "Jugo", "", 0));
-                Assert.True(imp.DevuelveRenglon("8", 1, 4.00m, "Galleta", "", 0));
-                Assert.True(imp.CierreFacturaParcial(0, 0, 0, 0));
-                Assert.Equal(1, imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "2", "0", 7.80m,
-                    new Dictionary<string, decimal> { { "02", 7.80m } }));
+                Assert.Equal(1, FacturaConDevueltos.Correr(imp, "1"));
                 Enviado(d, "PFrenglon(\"Jugo\", \"2.500\", \"3.00\", \"1600\") = OK");
                 Enviado(d, "PFrenglon(\"Galleta\", \"2.000\", \"4.00\", \"0800\") = OK");
                 Assert.Contains("ImpresoraFiscalSS: Item_Fiscal m|Jugo|1600|1.500|3.00 = Item_Fiscal,1,200", d.Lineas);
