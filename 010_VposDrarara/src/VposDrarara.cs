@@ -115,8 +115,6 @@ namespace VposDrarara
                 // Whole cents, as in procesoVenta: 12.5 becomes 1250.
                 monto = decimal.Truncate(monto * 100);
                 string montoFinal = Convert.ToString(monto);
-                montoFinal = montoFinal.Replace(",", "");
-                montoFinal = montoFinal.Replace(".", "");
                 retorno = crediCard.ventad_("P", "P", "P", "P", montoFinal, "P");
                 return renombrarArchivo(retorno, numeroFactura);
 
@@ -134,8 +132,6 @@ namespace VposDrarara
                 string retorno = string.Empty;
                 monto = decimal.Truncate(monto * 100);
                 string montoFinal = Convert.ToString(monto);
-                montoFinal = montoFinal.Replace(",", "");
-                montoFinal = montoFinal.Replace(".", "");
                 retorno = crediCard.ventac_("P", "P", "P", "P", montoFinal, "P");
                 return renombrarArchivo(retorno, numeroFactura);
             }
@@ -152,8 +148,6 @@ namespace VposDrarara
                 string retorno = string.Empty;
                 monto = decimal.Truncate(monto * 100);
                 string montoFinal = Convert.ToString(monto);
-                montoFinal = montoFinal.Replace(",", "");
-                montoFinal = montoFinal.Replace(".", "");
                 retorno = crediCard.ventaa_("P", "P", "P", "P", montoFinal, "P");
                 return renombrarArchivo(retorno, numeroFactura);
             }

@@ -169,7 +169,7 @@ namespace Ejemplo
                     }
                     total = Math.Round(total, 2);
                     Paso("CierreFacturaParcial", () => imp.CierreFacturaParcial(0, 0, 0, 0));
-                    Paso("CierreFacturaFinal efectivo " + total.ToString(Inv), () => imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", resto.Length - 2 + "", "0", total,
+                    Paso("CierreFacturaFinal efectivo " + total.ToString(Inv), () => imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", renglones.Length + "", "0", total,
                         new Dictionary<string, decimal> { { "02", total } }));
                     break;
                 case "devolucion":
@@ -181,7 +181,7 @@ namespace Ejemplo
                     foreach (Renglon r in renglones)
                         Paso("RenglonesDevolucion " + r.Descripcion, () => imp.RenglonesDevolucion(r.TasaTexto, r.Cantidad, r.Precio, r.Descripcion, "", 0, sinAux));
                     Paso("CierreDevolucionParcial", () => imp.CierreDevolucionParcial(0, 0, 0, 0));
-                    Paso("CierreDevolucion", () => imp.CierreDevolucion(1, "", "", "", "", afectada, "1", "", "", resto.Length - 3 + "", "0"));
+                    Paso("CierreDevolucion", () => imp.CierreDevolucion(1, "", "", "", "", afectada, "1", "", "", renglones.Length + "", "0"));
                     break;
                 case "x": Paso("ReporteX", () => imp.ReporteX()); break;
                 case "z": Paso("ReporteZ", () => imp.ReporteZ()); break;
