@@ -165,22 +165,22 @@ namespace Impresora
             int ValorEntero = 0;
             int ValorDecimal = 0;
 
-            valor = Math.Round(valor, 2);
+            valor = Math.Round(valor, decimales == 3 ? 3 : 2);
 
             ValorEntero = (int)decimal.Truncate(valor);
-            // The fraction is cut, not rounded, after the two-decimal round above. Example: 12.345
-            // rounds to 12.34 (banker's rounding), giving 12 and 34, so "1234" for two decimals
-            // and "12340" for three.
-            ValorDecimal = (int)(decimal.Truncate((valor - ValorEntero) *(100)));
+            // The fraction is cut, not rounded, after the round above to two decimals (three when
+            // decimales is 3). Example: 12.345 rounds to 12.34 (banker's rounding), giving "1234"
+            // for two decimals, and stays 12.345, giving "12345", for three.
+            ValorDecimal = (int)(decimal.Truncate((valor - ValorEntero) *(decimales == 3 ? 1000 : 100)));
 
             string fValorStr = ValorEntero.ToString();
 
             if (decimales == 2)
                 fValorStr += string.Format("{0:00}", ValorDecimal);
-            // Three decimals are only ever two significant digits times ten, so 1.5 becomes "1500"
-            // and a quantity of 1.234 is sent as "1230".
+            // Three decimals keep the third digit, so 1.5 becomes "1500" and a quantity of 1.234
+            // is sent as "1234".
             if (decimales == 3)
-                fValorStr += string.Format("{0:000}", ValorDecimal * 10);
+                fValorStr += string.Format("{0:000}", ValorDecimal);
             return fValorStr;
         }
 
@@ -230,9 +230,9 @@ namespace Impresora
             if (descuento > 0)
             {
                 string desc = "Descuento " + descuento + "%";
-                // The discount amount sent is always this fixed string; the percentage only
+                // The discount amount sent is the caller's montoDescuento; the percentage only
                 // appears in the description text.
-                string mondesc = "1000";
+                string mondesc = devolverCatidadEnString(Math.Round(montoDescuento, 2, MidpointRounding.AwayFromZero), 2);
                 short anula = 0;
                 resp = objElepos.ItemDesc(ref desc, ref mondesc, ref ftasa, ref anula);
                 // The discount is subtracted from the same rate bucket as the item using the
@@ -307,7 +307,7 @@ namespace Impresora
             if (descuento > 0)
             {
                 string desc = "Descuento " + fDes + "%";
-                string mondesc = "1000";
+                string mondesc = devolverCatidadEnString(descuento, 2);
                 fImprime = 0;
                 resp = objElepos.ItemDesc(ref desc, ref mondesc, ref ftasa, ref fImprime);
                 sumaDeMontos(Math.Round(descuento, 2, MidpointRounding.AwayFromZero), tasa, "D");

@@ -49,7 +49,7 @@ namespace PuntoDeVenta.Tests.ActiveX
                 imp.RenglonesFactura("22", 1, 1, "C", "", 0, 0, SinAux);
                 imp.RenglonesFactura("16", 1, 1, "D", "", 0, 0, new Dictionary<string, string> { { "TASA", "\"" } });
                 imp.RenglonesFactura("16", 1, 1, "E", "", 0, 0, new Dictionary<string, string> { { "TASA", "x" } });
-                Assert.Equal(new[] { "vmax: Item A|1230|1234|G|1", "vmax: Item B|1000|100|R|1", "vmax: Item C|1000|100|A|1",
+                Assert.Equal(new[] { "vmax: Item A|1234|1234|G|1", "vmax: Item B|1000|100|R|1", "vmax: Item C|1000|100|A|1",
                     "vmax: Item D|1000|100|R|1", "vmax: Item E|1000|100|E|1" }, enviado());
             });
         }
