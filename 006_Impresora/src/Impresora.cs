@@ -182,7 +182,7 @@ namespace Impresora
             decimal resultado = 0;
             // Throws if the string is shorter than pEntera + pDecimal or holds non-digits.
             resultado = long.Parse(pStringDec.Substring(0, pEntera));
-            decimal parteDecimal = long.Parse(pStringDec.Substring(pEntera, pDecimal));
+            decimal parteDecimal = pDecimal > 0 ? long.Parse(pStringDec.Substring(pEntera, pDecimal)) : 0;
             parteDecimal /= (long)Math.Pow(10, pDecimal);
             resultado += parteDecimal;
             return resultado;
