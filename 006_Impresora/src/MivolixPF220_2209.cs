@@ -417,10 +417,10 @@ namespace Impresora
                 lcadena = PFrenglon(descripcion, devolverCatidadEnString(cantidad, 3), devolverCatidadEnString(decimal.Round(precio, 2), 2), devolverTasa(tasa));
             else
                 lcadena = PFrenglon(descripcion.Substring(0, nLongitudRenglones), devolverCatidadEnString(cantidad, 3), devolverCatidadEnString(decimal.Round(precio, 2), 2), devolverTasa(tasa));
-            // Here the discount line's price is the descuento argument itself, rounded to 2
-            // decimals.
+            // Here the discount line's price is the descuento percentage applied to the price,
+            // rounded to 2 decimals.
             if (descuento != 0)
-                lcadena = PFrenglon("Descuento", "-" + devolverCatidadEnString(cantidad, 3), devolverCatidadEnString(decimal.Round(descuento, 2), 2), devolverTasa(tasa));
+                lcadena = PFrenglon("Descuento", "-" + devolverCatidadEnString(cantidad, 3), devolverCatidadEnString(decimal.Round(precio * descuento / 100, 2), 2), devolverTasa(tasa));
             return true;
         }
 
