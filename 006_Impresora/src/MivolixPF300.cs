@@ -577,7 +577,8 @@ namespace Impresora
         }
 
         /// <summary>
-        /// Any exception from the cancel call is swallowed, and the method reports true either way.
+        /// An exception from the cancel call is caught and reported as false, as is any reply
+        /// other than "OK".
         /// </summary>
         public override bool AnularFactura()
         {
@@ -587,8 +588,9 @@ namespace Impresora
             }
             catch (Exception)
             {
+                return false;
             }
-            return true;
+            return lcadena == "OK";
         }
 
         public void otrometodo()
