@@ -429,7 +429,7 @@ namespace Impresora
                     this.devolverTasa(tasa));
             if (descuento != 0)
                 this.lcadena = PFrenglon(
-                    "Descuento", "-" + devolverCatidadEnString(cantidad, 3), devolverCatidadEnString(Math.Round(descuento,2), 2), this.devolverTasa(tasa));
+                    "Descuento", "-" + devolverCatidadEnString(cantidad, 3), devolverCatidadEnString(Math.Round((precio * descuento) / 100, 2), 2), this.devolverTasa(tasa));
 
             return true;
         }
@@ -774,14 +774,15 @@ namespace Impresora
         {
             try
             {
-                // Any exception is swallowed, and the method reports success in every case.
+                // Any exception counts as a failure, and success is reported only on an "OK" reply.
                 this.lcadena = PFCancelaDoc("C", "0");
             }
             catch (Exception)
             {
+                return false;
             }
 
-            return true;
+            return this.lcadena == "OK";
         }
 
         public override string Modelo2()
