@@ -19,6 +19,7 @@ namespace Impresora
         public string lcadena;
         public bool port_status;
         private bool resp;
+        private TxCommPort puerto = TxCommPort.DEVICE_COM1;
         #endregion
 
         /// <summary>
@@ -35,8 +36,8 @@ namespace Impresora
         /// <summary>
         /// Configures the port from the caller's name, compared case-insensitively with the enum
         /// names DEVICE_COM1 to DEVICE_COM3. A name that matches none leaves CommPort unchanged.
-        /// Every other method reconfigures the port to COM1 on its own, so this choice lasts only
-        /// until the next call.
+        /// Every other method reopens the port on the one chosen here, or on COM1 if none was
+        /// chosen.
         /// </summary>
         public MivolixT88TMFI(string puertoPasar)
         {
@@ -57,9 +58,9 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            if (puertoPasar.ToUpper() == TxCommPort.DEVICE_COM1.ToString().ToUpper()) objFiscal.CommPort = TxCommPort.DEVICE_COM1;
-            if (puertoPasar.ToUpper() == TxCommPort.DEVICE_COM2.ToString().ToUpper()) objFiscal.CommPort = TxCommPort.DEVICE_COM2;
-            if (puertoPasar.ToUpper() == TxCommPort.DEVICE_COM3.ToString().ToUpper()) objFiscal.CommPort = TxCommPort.DEVICE_COM3;
+            if (puertoPasar.ToUpper() == TxCommPort.DEVICE_COM1.ToString().ToUpper()) objFiscal.CommPort = puerto = TxCommPort.DEVICE_COM1;
+            if (puertoPasar.ToUpper() == TxCommPort.DEVICE_COM2.ToString().ToUpper()) objFiscal.CommPort = puerto = TxCommPort.DEVICE_COM2;
+            if (puertoPasar.ToUpper() == TxCommPort.DEVICE_COM3.ToString().ToUpper()) objFiscal.CommPort = puerto = TxCommPort.DEVICE_COM3;
             objFiscal.OpenPort();
         }
 
@@ -92,8 +93,8 @@ namespace Impresora
             {
                 System.Threading.Thread.Sleep(100);
             }
-            // The port is closed and reopened on COM1 before every command, so no earlier port
-            // state is relied upon.
+            // The port is closed and reopened on the configured port before every command, so no
+            // earlier port state is relied upon.
             objFiscal.ClosePort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -101,7 +102,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
 
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
@@ -167,7 +168,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
 
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
@@ -230,7 +231,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             // ProbarConexion reopens the port and sends its own command, so it must run before the
             // fields of this command are added.
@@ -306,15 +307,15 @@ namespace Impresora
 
         /// <summary>
         /// Reverse of the two-decimal format: the last two characters become the fraction. For
-        /// example "12345" becomes "123,45". Convert.ToDecimal uses the current culture, so the
-        /// comma is taken as the decimal separator only under cultures that use it. A string
+        /// example "12345" becomes "123.45". Convert.ToDecimal uses the invariant culture, so the
+        /// dot is taken as the decimal separator under any culture. A string
         /// shorter than two characters makes Substring throw, which is why callers check Length
         /// &gt; 1 first.
         /// </summary>
         public decimal devolverDecimalDeString(string valor)
         {
-            valor = valor.Substring(0, valor.Length - 2) + "," + valor.Substring(valor.Length - 2, 2);
-            return Convert.ToDecimal(valor);
+            valor = valor.Substring(0, valor.Length - 2) + "." + valor.Substring(valor.Length - 2, 2);
+            return Convert.ToDecimal(valor, System.Globalization.CultureInfo.InvariantCulture);
         }
 
         /// <summary>
@@ -421,7 +422,7 @@ namespace Impresora
                     {
                         System.Threading.Thread.Sleep(100);
                     }
-                    objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+                    objFiscal.CommPort = puerto;
                     while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
                     {
                         System.Threading.Thread.Sleep(100);
@@ -519,7 +520,7 @@ namespace Impresora
                     }
                     objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
                     objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-                    objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+                    objFiscal.CommPort = puerto;
                     objFiscal.OpenPort();
                     while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
                     {
@@ -593,7 +594,7 @@ namespace Impresora
                     }
                     objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
                     objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-                    objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+                    objFiscal.CommPort = puerto;
                     objFiscal.OpenPort();
                     while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
                     {
@@ -677,7 +678,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -708,28 +709,31 @@ namespace Impresora
             Decimal df2 = (objFiscal.GetExtraField(4).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(4)) * descuento / 100), 2, MidpointRounding.AwayFromZero) : 0);
             Decimal df3 = (objFiscal.GetExtraField(7).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(7)) * descuento / 100), 2, MidpointRounding.AwayFromZero) : 0);
             Decimal df4 = (objFiscal.GetExtraField(10).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(10)) * descuento / 100), 2, MidpointRounding.AwayFromZero) : 0);
+            Decimal rf1 = (objFiscal.GetExtraField(2).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(2)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
+            Decimal rf2 = (objFiscal.GetExtraField(4).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(4)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
+            Decimal rf3 = (objFiscal.GetExtraField(7).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(7)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
+            Decimal rf4 = (objFiscal.GetExtraField(10).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(10)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
 
             // A group gets a discount line only when its computed amount is positive, so a zero
             // percentage sends nothing.
-            resp = df1 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df1, 2), "0") : true;
-            resp = df2 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df2, 2), "1") : true;
-            resp = df3 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df3, 2), "2") : true;
-            resp = df4 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df4, 2), "3") : true;
+            resp = (df1 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df1, 2), "0") : true) && resp;
+            resp = (df2 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df2, 2), "1") : true) && resp;
+            resp = (df3 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df3, 2), "2") : true) && resp;
+            resp = (df4 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df4, 2), "3") : true) && resp;
 
-            // Surcharges are computed from the same extra fields. descuentoG and recargaG each
-            // reopen the port but send no query, so these fields still hold the response read
-            // above.
-            df1 = (objFiscal.GetExtraField(2).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(2)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
-            df2 = (objFiscal.GetExtraField(4).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(4)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
-            df3 = (objFiscal.GetExtraField(7).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(7)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
-            df4 = (objFiscal.GetExtraField(10).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(10)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
+            // Surcharges are computed from the same extra fields, read above before the discount
+            // lines were sent, because each send replaces them.
+            df1 = rf1;
+            df2 = rf2;
+            df3 = rf3;
+            df4 = rf4;
 
             // The group codes "0" to "3" passed here are in the same order as extra fields 2, 4, 7
             // and 10.
-            resp = df1 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df1, 2), "0") : true;
-            resp = df2 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df2, 2), "1") : true;
-            resp = df3 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df3, 2), "2") : true;
-            resp = df4 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df4, 2), "3") : true;
+            resp = (df1 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df1, 2), "0") : true) && resp;
+            resp = (df2 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df2, 2), "1") : true) && resp;
+            resp = (df3 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df3, 2), "2") : true) && resp;
+            resp = (df4 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df4, 2), "3") : true) && resp;
 
             return resp;
         }
@@ -761,7 +765,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -786,16 +790,20 @@ namespace Impresora
             Decimal df2 = (objFiscal.GetExtraField(4).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(4)) * descuento / 100), 2, MidpointRounding.AwayFromZero) : 0);
             Decimal df3 = (objFiscal.GetExtraField(7).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(7)) * descuento / 100), 2, MidpointRounding.AwayFromZero) : 0);
             Decimal df4 = (objFiscal.GetExtraField(10).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(10)) * descuento / 100), 2, MidpointRounding.AwayFromZero) : 0);
+            Decimal rf1 = (objFiscal.GetExtraField(2).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(2)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
+            Decimal rf2 = (objFiscal.GetExtraField(4).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(4)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
+            Decimal rf3 = (objFiscal.GetExtraField(7).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(7)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
+            Decimal rf4 = (objFiscal.GetExtraField(10).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(10)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
 
             resp = df1 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df1, 2), "0") : true;
             resp = df2 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df2, 2), "1") : true;
             resp = df3 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df3, 2), "2") : true;
             resp = df4 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df4, 2), "3") : true;
 
-            df1 = (objFiscal.GetExtraField(2).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(2)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
-            df2 = (objFiscal.GetExtraField(4).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(4)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
-            df3 = (objFiscal.GetExtraField(7).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(7)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
-            df4 = (objFiscal.GetExtraField(10).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(10)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
+            df1 = rf1;
+            df2 = rf2;
+            df3 = rf3;
+            df4 = rf4;
 
             resp = df1 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df1, 2), "0") : true;
             resp = df2 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df2, 2), "1") : true;
@@ -834,7 +842,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
 
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
@@ -942,7 +950,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1030,7 +1038,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1078,7 +1086,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1133,7 +1141,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1161,7 +1169,7 @@ namespace Impresora
         #region no implementados
 
         /// <summary>
-        /// Return line with two-decimal quantity and price and the raw tasa text. Unlike
+        /// Return line with four-decimal quantity and price and the raw tasa text. Unlike
         /// RenglonesDevolucion, the rate is not mapped through devolverTasa, so the caller must
         /// pass a group code.
         /// </summary>
@@ -1190,7 +1198,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1207,9 +1215,9 @@ namespace Impresora
             objFiscal.AddDataField(temporal);
             temporal = descripcion;
             objFiscal.AddDataField(temporal);
-            temporal = devolverCatidadEnString(cantidad, 2);
+            temporal = devolverCatidadEnString(cantidad, 4);
             objFiscal.AddDataField(temporal);
-            temporal = devolverCatidadEnString(precio, 2);
+            temporal = devolverCatidadEnString(precio, 4);
             objFiscal.AddDataField(temporal);
             temporal = tasa;
             objFiscal.AddDataField(temporal);
@@ -1255,7 +1263,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1305,7 +1313,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1355,7 +1363,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1418,7 +1426,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1539,7 +1547,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1590,7 +1598,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1636,7 +1644,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1682,7 +1690,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1735,7 +1743,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
@@ -1784,7 +1792,7 @@ namespace Impresora
             }
             objFiscal.BaudRate = TxBaudRate.COMM_BAUD_RATE_11520;
             objFiscal.ProtocolType = TxProtocolType.FISCAL_PRINTER_PROTOCOL_ORIGINAL_WITH_DLE_SO;
-            objFiscal.CommPort = TxCommPort.DEVICE_COM1;
+            objFiscal.CommPort = puerto;
             objFiscal.OpenPort();
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
