@@ -121,7 +121,7 @@ namespace Impresora
         public override bool RenglonesFactura(string tasa, decimal cantidad, decimal precio, string descripcion, string codigo, decimal descuento, decimal montoDescuento, Dictionary<string, string> ComandoAux)
         {
             int iCantidad = getCantidadE(cantidad);
-            int iPrecio = getPrecioE(precio);
+            int iPrecio = getPrecioE(precio * (100 - descuento) / 100);
             int iTasa = getTasaE(tasa);
             bool respuesta = ItemCF(0, descripcion, iCantidad, iPrecio, iTasa);
             return respuesta;

@@ -81,13 +81,13 @@ namespace PuntoDeVenta.Tests.QuorionOkiBmc
         }
 
         // Line discount, then global discount and surcharge: Quorion sends each, BMCCAMEL nets the
-        // global two into one "p-"/"p+", OKI pays the subtotal and sends none.
+        // global two into one "p-"/"p+", OKI takes the line one off the price and pays the subtotal.
         [Theory]
         [InlineData("Quorion", "10", "5", "2", "quorion: SendCommand F2 6;;1;Descuento % - ;1000;;46",
             "quorion: SendCommand F2 6;;1;Descuento Global % - ;500;;567", "quorion: SendCommand F2 6;;2;Recargo Global % - ;200;;2567")]
         [InlineData("BMCCAMEL", "12.345", "10", "3", "FPctrl: SendCmd p-1234", "FPctrl: SendCmd 3", "FPctrl: SendCmd p-0700")]
         [InlineData("BMCCAMEL", "0", "2", "5", "FPctrl: SendCmd 3", "FPctrl: SendCmd p+0300")]
-        [InlineData("OkiDominicana", "10", "10", "3", "vmaxfpi: SendSerialMessage 0a05 0000 \"001\" \"174\" \"\" \"\" \"\"")]
+        [InlineData("OkiDominicana", "10", "10", "3", "vmaxfpi: SendSerialMessage 0a05 0000 \"001\" \"157\" \"\" \"\" \"\"")]
         public void DescuentosYRecargos(string clase, string descuento, string descuentoGlobal, string recargoGlobal, params string[] esperado)
         {
             using (var d = new DiarioDePrueba())
