@@ -570,7 +570,7 @@ namespace Impresora
                   strPrecio +
                   "0" +
                   strCantidad +
-                  (descripcion.Length > 120 ? descripcion.Trim().Substring(0, 120) : descripcion.Trim());
+                  (descripcion.Trim().Length > 120 ? descripcion.Trim().Substring(0, 120) : descripcion.Trim());
         port_status = Mi_Enlace.SendCmd(lcadena);
         return port_status;
     }
