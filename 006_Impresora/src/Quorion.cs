@@ -239,14 +239,14 @@ namespace Impresora
                 // F2;6;;1;Descuento % - ;1000;;46.
                 comando = "F2;6;;" + 1 + ";" + "Descuento % - " + ";" + FormatearCadena(descuento, false) + ";" + 46;
                 cod = SendCommandStackalloc(comando, out respuesta);
-                if (cod == 0)
+                if (cod == 0 && resp)
                     resp = true;
                 else
                     resp = false;
             }
 
-            // Only the result of the last command sent decides the return value. When a discount
-            // is sent, its outcome replaces the outcome of the item command.
+            // The return value is true only when the item command and, if sent, the discount
+            // command both succeed.
             if (resp)
                 return true;
             else

@@ -141,10 +141,10 @@ namespace PuntoDeVenta.Tests.QuorionOkiBmc
         }
 
         [Fact]
-        public void QuorionDaElResultadoDelDescuentoTrasUnRenglonRechazado()
+        public void QuorionNoDaPorBuenoUnRenglonRechazadoConDescuento()
         {
             using (new DiarioDePrueba())
-                Assert.True(Abierta("Quorion").RenglonesFactura("16", 0, 1.50m, "Cafe", "", 10, 0, SinAux));
+                Assert.False(Abierta("Quorion").RenglonesFactura("16", 0, 1.50m, "Cafe", "", 10, 0, SinAux));
         }
 
         // With no document open the printer refuses subtotals and closes: Quorion reports it, OKI
