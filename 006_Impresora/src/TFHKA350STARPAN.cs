@@ -298,16 +298,16 @@ namespace Impresora
         public override int CierreFacturaFinal(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto, decimal totalPag, Dictionary<string, decimal> formPago)
         {
             // The total is split into 10 integer digits and the last two digits of the value times
-            // 100: 123.45 becomes "0000000123" + "45". A total under 0.10 makes the times-100
-            // string shorter than two characters and Substring throws.
+            // 100: 123.45 becomes "0000000123" + "45". A total under 0.10 has its times-100
+            // string padded to two characters.
             lcadena2 = Convert.ToString((int)totalPag).PadLeft(10, '0');
-            lcadena3 = Convert.ToString((int)(totalPag * 100));
+            lcadena3 = Convert.ToString((int)(totalPag * 100)).PadLeft(2, '0');
             lcadena3 = lcadena3.Substring(lcadena3.Length - 2, 2);
             this.lcadena = ("201" + lcadena2 + lcadena3);
 
             port_status = Mi_Enlace.SendCmd(this.lcadena);
-            // This always returns 1 whatever SendCmd reported.
-            return 1;
+            // This returns 1 when SendCmd reported success and 0 otherwise.
+            return port_status ? 1 : 0;
         }
 
         /// <summary>
@@ -319,11 +319,11 @@ namespace Impresora
             port_status = Mi_Enlace.SendCmd(this.lcadena);
 
             // The credit note is closed with an all-zero payment command, and true is returned
-            // whatever the printer answered.
+            // only if both commands succeeded.
             this.lcadena = "f" + "01" + "000000" + "000000";
-            port_status = Mi_Enlace.SendCmd(this.lcadena);
+            port_status = Mi_Enlace.SendCmd(this.lcadena) && port_status;
 
-            return true;
+            return port_status;
         }
         #endregion
         public string quita(string cadena)
