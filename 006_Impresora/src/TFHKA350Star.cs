@@ -224,6 +224,8 @@ namespace Impresora
             {
                 if (ComandoAux.ContainsKey("TASA"))
                     lcadena = ComandoAux["TASA"].ToString();
+                else
+                    lcadena = " ";
 
                 if (ComandoAux.ContainsKey("FLAG1"))
                     dec = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
@@ -504,7 +506,9 @@ namespace Impresora
                         pParteDecimalS.Append(pCantDecimal);
                         codFormaPagoS.Append(pParteEnteraS).Append(pParteDecimalS);
 
-                        Mi_Enlace.SendCmd("2" + forma_pago + codFormaPagoS);
+                        port_status = Mi_Enlace.SendCmd("2" + forma_pago + codFormaPagoS);
+                        if (!port_status)
+                            throw new Exception(this.ObtenerError());
                     }
 
                     // The builders are cleared after every code. Without this, the next payment's
@@ -521,8 +525,10 @@ namespace Impresora
             }
 
             // The closing command is sent even when no payment line was sent. The method returns 1
-            // whatever the printer answered.
+            // when the printer accepts it.
             port_status = Mi_Enlace.SendCmd("101");
+            if (!port_status)
+                throw new Exception(this.ObtenerError());
 
             return 1;
         }
@@ -651,6 +657,8 @@ namespace Impresora
             {
                 if (ComandoAux.ContainsKey("TASA"))
                     lcadena = ComandoAux["TASA"].ToString();
+                else
+                    lcadena = "d0";
 
                 if (ComandoAux.ContainsKey("FLAG1"))
                     dec = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
@@ -922,6 +930,8 @@ namespace Impresora
         public override string UltimoZ()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(this.ObtenerError());
 
             // Every status reader uses this same file in the current working directory, so calls
             // must not overlap. Only the first line is read, and an empty file makes ReadLine
