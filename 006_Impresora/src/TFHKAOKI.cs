@@ -792,9 +792,9 @@ namespace Impresora
 
 
                   IntegerPart = (int)Decimal.Truncate(cantidad);
-                  // Quantity here uses hundredths in a three-digit slot: 2.5 gives "00002" +
-                  // "050".
-                  DecimalPart = (int)Decimal.Truncate((cantidad - IntegerPart) * 100);
+                  // Quantity here uses thousandths in a three-digit slot: 2.5 gives "00002" +
+                  // "500".
+                  DecimalPart = (int)Decimal.Truncate((cantidad - IntegerPart) * 1000);
                   string symbolq = string.Format("{0:00000}", IntegerPart);
                   symbolq += string.Format("{0:000}", DecimalPart);
 
