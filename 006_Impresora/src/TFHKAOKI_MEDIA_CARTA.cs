@@ -524,9 +524,9 @@ namespace Impresora
             else lcadena += (char)Convert.ToInt32("A0", 16);
 
             enteros = (int)decimal.Truncate(cantidad);
-            // Only two decimal digits of the quantity are taken, but they are written into a
-            // three-digit field. For example, 1.25 gives "00001025".
-            decimales = (int)decimal.Truncate((cantidad - enteros) * 100);
+            // Three truncated decimal digits of the quantity are written into a three-digit
+            // field. For example, 1.25 gives "00001250".
+            decimales = (int)decimal.Truncate((cantidad - enteros) * 1000);
             cant = string.Format("{0:00000}", enteros);
             cant += string.Format("{0:000}", decimales);
 
@@ -545,7 +545,7 @@ namespace Impresora
             lcadena += price
                     + "0"
                     + cant
-                    + (descripcion.Length > 120 ? descripcion.Trim().Substring(0, 120) : descripcion.Trim());
+                    + (descripcion.Trim().Length > 120 ? descripcion.Trim().Substring(0, 120) : descripcion.Trim());
             port_status = Mi_Enlace.SendCmd(lcadena);
             
             return port_status;
