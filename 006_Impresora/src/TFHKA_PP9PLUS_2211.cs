@@ -537,9 +537,8 @@ namespace Impresora
                 if (Lineas.Count() == 0)
                     Lineas = encabezado.Element("custom").Descendants("I101").Descendants("linea");
 
-                // In custom mode the prefix worked out by the if/else is overwritten by the line
-                // that follows, so every line is sent as "i" plus its two digit number (line 1 as
-                // "i01").
+                // In custom mode the first line is sent as the client ("iS*"), the third as the
+                // RIF ("iR*"), and the others as "i" plus a two digit count of their own, from 01.
                 foreach (var item in Lineas)
                 {
                     if (numLineaS == 1)
@@ -552,8 +551,6 @@ namespace Impresora
                         numLineaI++;
                     }
 
-
-                    lcadena = "i" + numLineaS.ToString("0#") + item.Value; //Linea de encabezado cliente
 
                     port_status = Mi_Enlace.SendCmd(lcadena);
 
