@@ -213,6 +213,7 @@ namespace Impresora
             // picks the field layout. The tasa argument is then ignored.
             if (ComandoAux.Count > 0)
             {
+                lcadena = " ";
                 if (ComandoAux.ContainsKey("TASA"))
                     lcadena = ComandoAux["TASA"].ToString();
                 if (ComandoAux.ContainsKey("FLAG1"))
@@ -587,8 +588,9 @@ namespace Impresora
 
         /// <summary>
         /// Prints the credit-note header. Customer names longer than 30 characters continue on line
-        /// i01. Addresses longer than 34 characters have their remainder printed on i02, which
-        /// moves the later numbered lines down by one.
+        /// i01, which moves the later numbered lines down by one. Addresses longer than 34
+        /// characters have their remainder printed on the next numbered line, which moves the
+        /// later numbered lines down by one.
         /// </summary>
         public override bool EncabezadoDevolucion(string cliente, string rif, string direccion, string telefono, string Nfact_profit, string fechafact, string serial, string Ndevol)
         {
@@ -608,19 +610,19 @@ namespace Impresora
                         port_status = Mi_Enlace.SendCmd(lcadena);
                         lcadena = "iR*" + rif;
                         port_status = Mi_Enlace.SendCmd(lcadena);
-                        lcadena = "i01Dirc: " + direccion;
+                        lcadena = "i02Dirc: " + direccion;
                         port_status = Mi_Enlace.SendCmd(lcadena);
                         if (direccion.Length > 34)
                         {
-                            lcadena = "i02" + direccion.Substring(34, direccion.Length - 34);
+                            lcadena = "i03" + direccion.Substring(34, direccion.Length - 34);
                             port_status = Mi_Enlace.SendCmd(lcadena);
-                            lcadena = "i03Tlf: " + telefono;
+                            lcadena = "i04Tlf: " + telefono;
                             port_status = Mi_Enlace.SendCmd(lcadena);
                             lcadena = "iI*" + serial.Trim();
                             port_status = Mi_Enlace.SendCmd(lcadena);
                             lcadena = "iF*" + Nfact_profit.Trim();
                             port_status = Mi_Enlace.SendCmd(lcadena);
-                            lcadena = "i04Dev: " + Ndevol.Trim();
+                            lcadena = "i05Dev: " + Ndevol.Trim();
                             port_status = Mi_Enlace.SendCmd(lcadena);
                             // fechafact must have at least 10 characters. A space is inserted
                             // after the tenth one, and shorter text makes Substring throw.
@@ -629,13 +631,13 @@ namespace Impresora
                         }
                         else
                         {
-                            lcadena = "i02Tlf: " + telefono;
+                            lcadena = "i03Tlf: " + telefono;
                             port_status = Mi_Enlace.SendCmd(lcadena);
                             lcadena = "iI*" + serial.Trim();
                             port_status = Mi_Enlace.SendCmd(lcadena);
                             lcadena = "iF*" + Nfact_profit.Trim();
                             port_status = Mi_Enlace.SendCmd(lcadena);
-                            lcadena = "i03Dev: " + Ndevol.Trim();
+                            lcadena = "i04Dev: " + Ndevol.Trim();
                             port_status = Mi_Enlace.SendCmd(lcadena);
                             lcadena = "iD*" + fechafact.Substring(0, 10) + " " + fechafact.Substring(10, fechafact.Length - 10);
                             port_status = Mi_Enlace.SendCmd(lcadena);
@@ -703,7 +705,6 @@ namespace Impresora
                             lineaSinTitulo++;
                         }
 
-                        lcadena = "i" + lineaNro.ToString("0#") + item.Value.ToString();                        
                         port_status = Mi_Enlace.SendCmd(lcadena);
                         lineaNro++;
                     }
@@ -759,6 +760,7 @@ namespace Impresora
 
             if (ComandoAux.Count > 0)
             {
+                lcadena = "d0";
                 if (ComandoAux.ContainsKey("TASA"))
                     lcadena = ComandoAux["TASA"].ToString();
 
