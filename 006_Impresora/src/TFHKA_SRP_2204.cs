@@ -84,6 +84,8 @@ namespace Impresora
         public TFHKA_SRP_2204(string puerto)
         {
             PuertoImpresora = puerto;
+            if (Mi_Enlace != null)
+                Mi_Enlace.CloseFpCtrl();
             Mi_Enlace = new Tfhka();
             // Closing comes first so the following open always starts from a fresh connection.
             Mi_Enlace.CloseFpCtrl();
