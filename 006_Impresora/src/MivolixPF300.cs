@@ -437,7 +437,7 @@ namespace Impresora
             else
                 lcadena = PFrenglon(descripcion.Substring(0, 40), devolverCatidadEnString(cantidad, 3), devolverCatidadEnString(decimal.Round(precio,2),2), devolverTasa(tasa));
             if (descuento != 0)
-                lcadena = PFrenglon("Descuento","-"+ devolverCatidadEnString(cantidad, 3), devolverCatidadEnString(decimal.Round(descuento,2),2), devolverTasa(tasa));
+                lcadena = PFrenglon("Descuento","-"+ devolverCatidadEnString(cantidad, 3), devolverCatidadEnString(decimal.Round(precio * descuento / 100,2),2), devolverTasa(tasa));
             return true;
         }
 

@@ -48,7 +48,7 @@ namespace PuntoDeVenta.Tests.Pnpdll
         [Theory]
         [InlineData(typeof(MivolixPF220), "-1.000", "3.00")]
         [InlineData(typeof(MivolixPF220_2209), "-2.000", "1.50")]
-        [InlineData(typeof(MivolixPF300), "-2.000", "15.00")]
+        [InlineData(typeof(MivolixPF300), "-2.000", "1.50")]
         [InlineData(typeof(MivolixPF300_2204), "-2.000", "1.50")]
         public void DescuentoDeRenglonDevuelto(Type tipo, string cantidad, string monto)
         {
