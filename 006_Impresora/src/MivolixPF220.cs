@@ -427,7 +427,8 @@ namespace Impresora
             return true;
         }
         /// <summary>
-        /// Any exception from the cancel call is discarded, and true is returned in every case.
+        /// An exception from the cancel call is caught and reported as false, as is any reply
+        /// other than "OK".
         /// </summary>
         public override bool AnularFactura()
         {
@@ -437,8 +438,9 @@ namespace Impresora
             }
             catch (Exception)
             {
+                return false;
             }
-            return true;
+            return lcadena == "OK";
         }
         public void otrometodo()
         {

@@ -794,14 +794,13 @@ namespace Impresora
         /// </summary>
         public override bool AnularFactura()
         {
-            // Any exception from the cancel call is swallowed, and the method returns true
-            // whatever happened.
+            // Any exception counts as a failure, and success is reported only on an "OK" reply.
             try
             {
                 lcadena = PFCancelaDoc("C", "0");
             }
-            catch (Exception ex) { }
-            return true;
+            catch (Exception ex) { return false; }
+            return lcadena == "OK";
         }
 
         /// <summary>
