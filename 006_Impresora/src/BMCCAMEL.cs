@@ -162,10 +162,8 @@ namespace Impresora
             precioSec += pdouble.ToString();
 
 
-            // The descripcion length test uses the untrimmed length, but the cut is applied to the
-            // trimmed text. Text longer than 36 characters whose trimmed form is shorter than 36
-            // would throw in Substring.
-            lcadena += strporcDecuento + strTemp + (descripcion.Length > 36 ? descripcion.Trim().Substring(0, 36) : descripcion.Trim());
+            // The trimmed description is cut to 36 characters.
+            lcadena += strporcDecuento + strTemp + (descripcion.Trim().Length > 36 ? descripcion.Trim().Substring(0, 36) : descripcion.Trim());
             iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
 
             if (iRet == 1)
@@ -383,7 +381,7 @@ namespace Impresora
                 }
             }
 
-            lcadena += strTemp + strporcDecuento + (descripcion.Length > 36 ? descripcion.Trim().Substring(0, 36) : descripcion.Trim());
+            lcadena += strTemp + strporcDecuento + (descripcion.Trim().Length > 36 ? descripcion.Trim().Substring(0, 36) : descripcion.Trim());
             iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
             // A line discount is applied as a separate "p-" command after the item has been sent,
             // so it always follows its own item.
@@ -530,7 +528,7 @@ namespace Impresora
             }
 
 
-            lcadena += strporcDecuento + strTemp + (descripcion.Length > 36 ? descripcion.Trim().Substring(0, 36) : descripcion.Trim());
+            lcadena += strporcDecuento + strTemp + (descripcion.Trim().Length > 36 ? descripcion.Trim().Substring(0, 36) : descripcion.Trim());
             iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
 
 

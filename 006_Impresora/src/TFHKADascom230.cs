@@ -1220,9 +1220,9 @@ namespace Impresora
             total_cadena = total_cadena + total_pagar_dou.ToString();
 
             // A literal "0" sits between the price and the quantity. The description is trimmed,
-            // and it is cut to 120 characters only when its untrimmed length is over 120.
+            // and it is cut to 120 characters when it is longer.
             lcadena = lcadena + exponente + "0" + parte_desc +
-                (descripcion.Length > 120 ? descripcion.Trim().Substring(0, 120) : descripcion.Trim());
+                (descripcion.Trim().Length > 120 ? descripcion.Trim().Substring(0, 120) : descripcion.Trim());
             port_status = Mi_Enlace.SendCmd(lcadena);
 
             #endregion devolucion_tfhka

@@ -808,7 +808,7 @@ namespace Impresora
 
                   // Field order here is price, a fixed "0", then quantity, unlike the invoice
                   // line; the text is cut to 120 characters.
-                  lcadena = lcadena + symbolp + "0" + symbolq + (descripcion.Length > 120 ? descripcion.Trim().Substring(0, 120) : descripcion.Trim());
+                  lcadena = lcadena + symbolp + "0" + symbolq + (descripcion.Trim().Length > 120 ? descripcion.Trim().Substring(0, 120) : descripcion.Trim());
 
                   
 

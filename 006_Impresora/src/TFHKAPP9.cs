@@ -757,9 +757,8 @@ namespace Impresora
             Stotal = Stotal + entero.ToString();
             Stotal2 = Stotal2 + monto.ToString();
             // The layout is rate, then price, then a literal "0", then quantity, then the trimmed
-            // description. The description is capped at 120 characters only when its untrimmed
-            // length exceeds 120.
-            lcadena = lcadena + lcad2 + "0" + lcad + (descripcion.Length > 120 ? descripcion.Trim().Substring(0, 120) : descripcion.Trim());
+            // description, capped at 120 characters.
+            lcadena = lcadena + lcad2 + "0" + lcad + (descripcion.Trim().Length > 120 ? descripcion.Trim().Substring(0, 120) : descripcion.Trim());
             port_status = Mi_Enlace.SendCmd(lcadena);
             
             return this.port_status;
