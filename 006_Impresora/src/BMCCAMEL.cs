@@ -142,11 +142,10 @@ namespace Impresora
             // sale line.
             if (cantidad < 0) cantidad *= -1;
             pruebadec = cantidad * 1000;
-            // Quantity is encoded as five integer digits plus a three-digit field holding only
-            // hundredths. Example: 2.5 gives "00002" plus "050". Compare RenglonesDevolucion,
-            // which scales the fraction by 1000.
+            // Quantity is encoded as five integer digits plus a three-digit field holding
+            // thousandths, as in RenglonesDevolucion. Example: 2.5 gives "00002" plus "500".
             parteentera = (int)decimal.Truncate(cantidad);
-            cantdec = (int)decimal.Truncate((cantidad - parteentera) * 100);
+            cantdec = (int)decimal.Truncate((cantidad - parteentera) * 1000);
             strTemp = string.Format("{0:00000}", parteentera);
             strTemp += string.Format("{0:000}", cantdec);
 

@@ -1202,10 +1202,10 @@ namespace Impresora
             else
                 lcadena = lcadena + (char)System.Convert.ToInt32("A0", 16);
 
-            // The quantity is five integer digits followed by its hundredths in three digits: 2.5
-            // gives "00002050".
+            // The quantity is five integer digits followed by its thousandths in three digits: 2.5
+            // gives "00002500".
             entero_desc = (int)decimal.Truncate(cantidad);
-            decimales_d = (int)decimal.Truncate((cantidad - entero_desc) * 100);
+            decimales_d = (int)decimal.Truncate((cantidad - entero_desc) * 1000);
             parte_desc = string.Format("{0:00000}", entero_desc);
             parte_desc += string.Format("{0:000}", decimales_d);
 
