@@ -345,12 +345,14 @@ namespace Impresora
             cantidadDecimales += pruebadec.ToString();
             precioSec += "0";
 
-            // Any entry in ComandoAux bypasses the tasa mapping. If it has no "TASA" key, lcadena
-            // keeps whatever command was last built and that text prefixes the line.
+            // Any entry in ComandoAux bypasses the tasa mapping. If it has no "TASA" key, the line
+            // goes out exempt.
             if (ComandoAux.Count > 0)
             {
                 if (ComandoAux.ContainsKey("TASA"))
                     lcadena = ComandoAux["TASA"].ToString();
+                else
+                    lcadena = " ";
             }
             else
             {
@@ -499,6 +501,8 @@ namespace Impresora
             {
                 if (ComandoAux.ContainsKey("TASA"))
                     lcadena = ComandoAux["TASA"].ToString();
+                else
+                    lcadena = "d0";
             }
             else
             {

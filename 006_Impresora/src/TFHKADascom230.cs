@@ -507,10 +507,11 @@ namespace Impresora
             // command prefix and "FLAG1" sets the printer's decimal mode.
             if (ComandoAux.Count > 0)
             {
-                // If ComandoAux has entries but no "TASA", lcadena keeps whatever command the
-                // previous call left in it, and that text becomes the prefix of this item.
+                // If ComandoAux has entries but no "TASA", the item goes out exempt.
                 if (ComandoAux.ContainsKey("TASA"))
                     lcadena = ComandoAux["TASA"].ToString();
+                else
+                    lcadena = " ";
 
                 if (ComandoAux.ContainsKey("FLAG1"))
                     DecimalesCantidad = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
@@ -739,6 +740,8 @@ namespace Impresora
             {
                 if (ComandoAux.ContainsKey("TASA"))
                     lcadena = ComandoAux["TASA"].ToString();
+                else
+                    lcadena = "d0";
 
                 if (ComandoAux.ContainsKey("FLAG1"))
                     DecimalesCantidad = Convert.ToInt32(ComandoAux["FLAG1"].ToString());

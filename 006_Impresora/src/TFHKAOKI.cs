@@ -202,6 +202,8 @@ namespace Impresora
                   {
                       if (ComandoAux.ContainsKey("TASA"))
                           lcadena = ComandoAux["TASA"].ToString();
+                      else
+                          lcadena = " ";
 
                       if (ComandoAux.ContainsKey("FLAG1"))
                           flag1 = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
@@ -640,6 +642,8 @@ namespace Impresora
                   {
                       if (ComandoAux.ContainsKey("TASA"))
                           lcadena = ComandoAux["TASA"].ToString();
+                      else
+                          lcadena = "d0";
 
                       if (ComandoAux.ContainsKey("FLAG1"))
                           flag1 = Convert.ToInt32(ComandoAux["FLAG1"].ToString());

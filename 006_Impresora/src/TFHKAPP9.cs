@@ -404,6 +404,10 @@ namespace Impresora
                 {
                     lcadena = ComandoAux["TASA"].ToString();
                 }
+                else
+                {
+                    lcadena = " ";
+                }
                 if (ComandoAux.ContainsKey("FLAG1"))
                 {
                     FLAGa = System.Convert.ToInt32(ComandoAux["FLAG1"].ToString());
@@ -579,6 +583,10 @@ namespace Impresora
                 if (ComandoAux.ContainsKey("TASA"))
                 {
                     lcadena = ComandoAux["TASA"].ToString();
+                }
+                else
+                {
+                    lcadena = "d0";
                 }
                 if (ComandoAux.ContainsKey("FLAG1"))
                 {

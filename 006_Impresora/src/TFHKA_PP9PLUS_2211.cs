@@ -184,10 +184,11 @@ namespace Impresora
             // FLAG1 that is not numeric still throws here.
             if (ComandoAux.ContainsKey("FLAG1")) IndicadorImpuesto = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
             // When ComandoAux has entries, the TASA value is used as the marker. If TASA is
-            // missing, lcadena keeps whatever the previous command left in it.
+            // missing, the line goes out exempt.
             if (ComandoAux.Count > 0)
             {
                 if (ComandoAux.ContainsKey("TASA")) lcadena = ComandoAux["TASA"].ToString();
+                else lcadena = " ";
                 if (ComandoAux.ContainsKey("FLAG1")) IndicadorImpuesto = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
             }
             else if (tasa.Trim() == "!" || tasa.Trim() == "\"" || tasa.Trim() == "#")
@@ -574,11 +575,12 @@ namespace Impresora
             decimal valorAuxTasa;
             int IndicadorImpuesto = 2;
 
-            // ComandoAux takes priority over tasa. With no TASA key, lcadena keeps the previous
-            // command text, and IndicadorImpuesto is not used later in this method.
+            // ComandoAux takes priority over tasa. With no TASA key the line goes out exempt, and
+            // IndicadorImpuesto is not used later in this method.
             if (ComandoAux.Count > 0)
             {
                 if (ComandoAux.ContainsKey("TASA")) lcadena = ComandoAux["TASA"].ToString();
+                else lcadena = "d0";
                 if (ComandoAux.ContainsKey("FLAG1")) IndicadorImpuesto = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
             }
             else if (decimal.TryParse(tasa, out valorAuxTasa))

@@ -253,11 +253,13 @@ namespace Impresora
                 iimpuesto = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
 
             // A non-empty ComandoAux takes over the rate prefix through "TASA". If "TASA" is
-            // missing, lcadena keeps whatever the previous command left in it.
+            // missing, the line goes out exempt.
             if (ComandoAux.Count > 0)
             {
                 if (ComandoAux.ContainsKey("TASA"))
                     lcadena = ComandoAux["TASA"].ToString();
+                else
+                    lcadena = " ";
 
                 if (ComandoAux.ContainsKey("FLAG1"))
                     iimpuesto = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
@@ -658,6 +660,8 @@ namespace Impresora
             {
                 if (ComandoAux.ContainsKey("TASA"))
                     lcadena = ComandoAux["TASA"].ToString();
+                else
+                    lcadena = "d0";
 
                 if (ComandoAux.ContainsKey("FLAG1"))
                     iimpuesto = Convert.ToInt32(ComandoAux["FLAG1"].ToString());

@@ -223,11 +223,11 @@ namespace Impresora
             if (ComandoAux.ContainsKey("FLAG1")) flag = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
 
             // When ComandoAux is not empty, the prefix comes only from its "TASA" entry. Without
-            // that entry, lcadena still holds the previous command's text and that text becomes
-            // the prefix.
+            // that entry, the line goes out exempt.
             if (ComandoAux.Count > 0)
             {
                 if (ComandoAux.ContainsKey("TASA")) lcadena = ComandoAux["TASA"].ToString();
+                else lcadena = " ";
                 if (ComandoAux.ContainsKey("FLAG1")) flag = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
             }
             else
@@ -787,6 +787,7 @@ namespace Impresora
             if (ComandoAux.Count > 0)
             {
                 if (ComandoAux.ContainsKey("TASA")) lcadena = ComandoAux["TASA"].ToString();
+                else lcadena = "d0";
                 if (ComandoAux.ContainsKey("FLAG1")) flag = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
             }
             else if (decimal.TryParse(tasa, out tasaValor))

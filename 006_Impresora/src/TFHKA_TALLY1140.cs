@@ -228,6 +228,8 @@ namespace Impresora
             {
                 if (ComandoAux.ContainsKey("TASA"))
                     lcadena = ComandoAux["TASA"].ToString();
+                else
+                    lcadena = " ";
 
                 if (ComandoAux.ContainsKey("FLAG1"))
                     li_Flag1 = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
@@ -816,6 +818,8 @@ namespace Impresora
             {
                 if (ComandoAux.ContainsKey("TASA"))
                     lcadena = ComandoAux["TASA"].ToString();
+                else
+                    lcadena = "d0";
 
                 if (ComandoAux.ContainsKey("FLAG1"))
                     li_Flag1 = Convert.ToInt32(ComandoAux["FLAG1"].ToString());
