@@ -52,6 +52,8 @@ namespace Impresora
             PuertoImpresora = puerto;
             // The constructor opens the port right away; the result is kept in Respuesta and is
             // not checked here, so a failed open only shows up on the first command.
+            if (Mi_Enlace != null)
+                Mi_Enlace.CloseFpCtrl();
             Mi_Enlace = new TfhkaNet.IF.VE.Tfhka();
             Mi_Enlace.CloseFpCtrl();
             Respuesta = Mi_Enlace.OpenFpCtrl(puerto);

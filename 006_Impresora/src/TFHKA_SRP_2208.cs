@@ -43,6 +43,8 @@ namespace Impresora
             PuertoImpresora = puerto;
 
             //Instancio El Objeto
+            if (Mi_Enlace != null)
+                Mi_Enlace.CloseFpCtrl();
             Mi_Enlace = new Tfhka();
             
             // Closes any connection left open before opening the given port. Respuesta keeps
