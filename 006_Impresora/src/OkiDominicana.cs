@@ -130,7 +130,7 @@ namespace Impresora
         public override bool RenglonesDevolucion(string tasa, decimal cantidad, decimal precio, string descripcion, string codigo, decimal descuento, Dictionary<string, string> ComandoAux)
         {
             int iCantidad = getCantidadE(cantidad);
-            int iPrecio = getPrecioE(precio);
+            int iPrecio = getPrecioE(precio * (100 - descuento) / 100);
             int iTasa = getTasaE(tasa);
             // Returns are printed with item type 0, like sales; the document type was already set
             // to credit note when it was opened.
@@ -215,7 +215,7 @@ namespace Impresora
         public override bool DevuelveRenglon(string tasa, decimal cantidad, decimal precio, string descripcion, string codigo, decimal descuento)
         {
             int iCantidad = getCantidadE(cantidad);
-            int iPrecio = getPrecioE(precio);
+            int iPrecio = getPrecioE(precio * (100 - descuento) / 100);
             int iTasa = getTasaE(tasa);
             bool respuesta = ItemCF(1, descripcion, iCantidad, iPrecio, iTasa);
             return respuesta;
