@@ -227,7 +227,8 @@ namespace Impresora
                 int linea_desc = 1;
 
                 // Every "linea" element under custom/I105 becomes one header line, in document
-                // order.
+                // order: the first as the client ("iS*"), the third as the RIF ("iR*"), and the
+                // others as "i" plus a two digit count of their own, from 01.
                 var encabezado = from elements in XConfig.Element("custom").Descendants("I105").Descendants("linea")
                                  select elements;
 
@@ -243,9 +244,6 @@ namespace Impresora
                         linea_desc++;
                     }
                         
-                    // The command sent is "i" plus the element's 1-based position in two digits,
-                    // so the third "linea" goes out as "i03" followed by its text.
-                    lcadena =  "i" + linea.ToString("0#") + item.Value;
                     port_status = Mi_Enlace.SendCmd(lcadena);
                     linea++;
                 }
@@ -412,8 +410,7 @@ namespace Impresora
             }
             else
             {
-                // This is the same XML header handling as EncabezadoFactura: each "linea" under
-                // custom/I105 is sent with its two-digit position.
+                // This is the same XML header handling as EncabezadoFactura.
                 var XConfig = XDocument.Parse(direccion);
                 int linea = 1;
                 int linea_desc = 1;
@@ -433,7 +430,6 @@ namespace Impresora
                         linea_desc++;
                         }
                         
-                    lcadena =  "i" + linea.ToString("0#") + item.Value;
                     port_status = Mi_Enlace.SendCmd(lcadena);
                     linea++;
                 }
