@@ -236,13 +236,13 @@ namespace Impresora
                     
                     lcadena = "iR*" + rif;
                     port_status = Mi_Enlace.SendCmd(lcadena);
-                    lcadena = "i01Dirc: " + direccion;
+                    lcadena = "i02Dirc: " + direccion;
                     port_status = Mi_Enlace.SendCmd(lcadena);
                     if (direccion.Length > 34)
                     {
-                        lcadena = "i02" + direccion.Substring(34, direccion.Length - 34);
+                        lcadena = "i03" + direccion.Substring(34, direccion.Length - 34);
                         port_status = Mi_Enlace.SendCmd(lcadena);
-                        lcadena = "i03Tlf: " + telefono;
+                        lcadena = "i04Tlf: " + telefono;
                         port_status = Mi_Enlace.SendCmd(lcadena);
                         // The printer serial, the invoice number, the return number and the
                         // invoice date follow the phone, so the printer gets the data of the
@@ -251,7 +251,7 @@ namespace Impresora
                         port_status = Mi_Enlace.SendCmd(lcadena);
                         lcadena = "iF*" + Nfact_profit.Trim();
                         port_status = Mi_Enlace.SendCmd(lcadena);
-                        lcadena = "i04Dev: " + Ndevol.Trim();
+                        lcadena = "i05Dev: " + Ndevol.Trim();
                         port_status = Mi_Enlace.SendCmd(lcadena);
                         // fechafact must have at least 10 characters or Substring throws. A space
                         // is inserted after the tenth character. For example, "2024-01-3110:15"
@@ -262,13 +262,13 @@ namespace Impresora
                     }
                     else
                     {
-                        lcadena = "i02Tlf: " + telefono;
+                        lcadena = "i03Tlf: " + telefono;
                         port_status = Mi_Enlace.SendCmd(lcadena);
                         lcadena = "iI*" + serial.Trim();
                         port_status = Mi_Enlace.SendCmd(lcadena);
                         lcadena = "iF*" + Nfact_profit.Trim();
                         port_status = Mi_Enlace.SendCmd(lcadena);
-                        lcadena = "i03Dev: " + Ndevol.Trim();
+                        lcadena = "i04Dev: " + Ndevol.Trim();
                         port_status = Mi_Enlace.SendCmd(lcadena);
                         lcadena = "iD*" + fechafact.Substring(0, 10) + " " + fechafact.Substring(10, fechafact.Length - 10);
                         port_status = Mi_Enlace.SendCmd(lcadena);
