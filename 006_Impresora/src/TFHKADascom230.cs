@@ -302,16 +302,16 @@ namespace Impresora
                     lcadena = "iR*" + rif;
                     port_status = Mi_Enlace.SendCmd(lcadena);
 
-                    lcadena = "i01Dirc: " + direccion;
+                    lcadena = "i02Dirc: " + direccion;
                     port_status = Mi_Enlace.SendCmd(lcadena);
 
                     if(direccion.Length > 34)
                     {
-                        lcadena = "i02" + direccion.Substring(34, 
+                        lcadena = "i03" + direccion.Substring(34, 
                             direccion.Length - 34);
                         port_status = Mi_Enlace.SendCmd(lcadena);
 
-                        lcadena = "i03Tlf: " + telefono;
+                        lcadena = "i04Tlf: " + telefono;
                         port_status = Mi_Enlace.SendCmd(lcadena);
 
                         // The printer serial goes in "iI*", the affected invoice number in "iF*"
@@ -322,7 +322,7 @@ namespace Impresora
                         lcadena = "iF*" + Nfact_profit.Trim();
                         port_status = Mi_Enlace.SendCmd(lcadena);
 
-                        lcadena = "i04Dev: " + Ndevol.Trim();
+                        lcadena = "i05Dev: " + Ndevol.Trim();
                         port_status = Mi_Enlace.SendCmd(lcadena);
 
                         // fechafact must have at least 10 characters or Substring throws; a space
@@ -334,7 +334,7 @@ namespace Impresora
                     }
                     else
                     {
-                        lcadena = "i02Tlf: " + telefono;
+                        lcadena = "i03Tlf: " + telefono;
                         port_status = Mi_Enlace.SendCmd(lcadena);
 
                         lcadena = "iI*" + serial.Trim();
@@ -343,7 +343,7 @@ namespace Impresora
                         lcadena = "iF*" + Nfact_profit.Trim();
                         port_status = Mi_Enlace.SendCmd(lcadena);
 
-                        lcadena = "i03Dev: " + Ndevol.Trim();
+                        lcadena = "i04Dev: " + Ndevol.Trim();
                         port_status = Mi_Enlace.SendCmd(lcadena);
 
                         lcadena = "iD*" + fechafact.Substring(0, 10) + " " +

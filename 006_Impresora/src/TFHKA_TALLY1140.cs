@@ -622,9 +622,9 @@ namespace Impresora
 
         /// <summary>
         /// Opens a return header after reopening the link. A client name over 30 characters is
-        /// split: the first 30 characters go on the iS* line and the rest on i01. An address over
-        /// 34 characters has everything from character 34 on repeated on i02, and the later line
-        /// numbers move down by one.
+        /// split: the first 30 characters go on the iS* line and the rest on i01, and the later
+        /// line numbers move down by one. An address over 34 characters has everything from
+        /// character 34 on repeated on the next line, and the later line numbers move down by one.
         /// </summary>
         public override bool EncabezadoDevolucion(string cliente, string rif, string direccion, string telefono, string Nfact_profit, string fechafact, string serial, string Ndevol)
         {
@@ -645,14 +645,33 @@ namespace Impresora
                     port_status = Mi_Enlace.SendCmd(lcadena);
 
 
-                    lcadena = "i01Dirc: " + direccion;               
+                    lcadena = "i02Dirc: " + direccion;               
                     port_status = Mi_Enlace.SendCmd(lcadena);
                 
                     if (direccion.Length > 34)
                     {
-                        lcadena = "i02" + direccion.Substring(34, (direccion.Length - 34));
+                        lcadena = "i03" + direccion.Substring(34, (direccion.Length - 34));
                         port_status = Mi_Enlace.SendCmd(lcadena);
 
+                        lcadena = "i04Tlf: " + telefono;
+                        port_status = Mi_Enlace.SendCmd(lcadena);
+
+                        lcadena = "iI*" + serial.Trim();
+                        port_status = Mi_Enlace.SendCmd(lcadena);
+
+                        lcadena = "iF*" + Nfact_profit.Trim();
+                        port_status = Mi_Enlace.SendCmd(lcadena);
+
+                        lcadena = "i05Dev: " + Ndevol.Trim();
+                        port_status = Mi_Enlace.SendCmd(lcadena);
+
+                        // fechafact must have at least 10 characters, or Substring throws. A space
+                        // is inserted after the 10th character.
+                        lcadena = "iD*" + fechafact.Substring(0, 10) + " " + fechafact.Substring(10, (fechafact.Length - 10));
+                        port_status = Mi_Enlace.SendCmd(lcadena);
+                    }
+                    else
+                    {
                         lcadena = "i03Tlf: " + telefono;
                         port_status = Mi_Enlace.SendCmd(lcadena);
 
@@ -663,25 +682,6 @@ namespace Impresora
                         port_status = Mi_Enlace.SendCmd(lcadena);
 
                         lcadena = "i04Dev: " + Ndevol.Trim();
-                        port_status = Mi_Enlace.SendCmd(lcadena);
-
-                        // fechafact must have at least 10 characters, or Substring throws. A space
-                        // is inserted after the 10th character.
-                        lcadena = "iD*" + fechafact.Substring(0, 10) + " " + fechafact.Substring(10, (fechafact.Length - 10));
-                        port_status = Mi_Enlace.SendCmd(lcadena);
-                    }
-                    else
-                    {
-                        lcadena = "i02Tlf: " + telefono;
-                        port_status = Mi_Enlace.SendCmd(lcadena);
-
-                        lcadena = "iI*" + serial.Trim();
-                        port_status = Mi_Enlace.SendCmd(lcadena);
-
-                        lcadena = "iF*" + Nfact_profit.Trim();
-                        port_status = Mi_Enlace.SendCmd(lcadena);
-
-                        lcadena = "i03Dev: " + Ndevol.Trim();
                         port_status = Mi_Enlace.SendCmd(lcadena);
 
                         lcadena = "iD*" + fechafact.Substring(0, 10) + " " + fechafact.Substring(10, (fechafact.Length - 10));
