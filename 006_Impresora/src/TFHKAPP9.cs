@@ -183,9 +183,6 @@ namespace Impresora
                         lcadena = "i" + conti.ToString("0#") + elemento.Value;
                         conti++;
                     }
-                    // This is the string actually sent: "i" plus the two-digit position plus the
-                    // text. For example, the third element becomes "i03...".
-                    lcadena = "i" + cont.ToString("0#") + elemento.Value; //se imprimen lineas
                    port_status =  Mi_Enlace.SendCmd(lcadena);
                     cont++;
                 }
@@ -336,7 +333,6 @@ namespace Impresora
                         conti++;
                     }
 
-                    lcadena = "i" + cont.ToString("0#") + elemento.Value;
                    port_status =  Mi_Enlace.SendCmd(lcadena);
                     cont++;
                 }
