@@ -341,18 +341,22 @@ namespace Impresora
         }
 
         /// <summary>
-        /// Always returns 1, whatever the printer answered.
+        /// Returns 1 when the printer accepts the closing command; otherwise throws with the
+        /// printer's decoded state and error.
         /// </summary>
         public override int CierreFacturaFinal(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto, decimal totalPag, Dictionary<string, decimal> formPago)
         {
             lcadena = "101";
             port_status = Mi_Enlace.SendCmd(lcadena);
+            if (!port_status)
+                throw new Exception(ObtenerError());
 
             return 1;
         }
 
         /// <summary>
-        /// Always returns true. The port results of both commands are not checked.
+        /// Returns true when the printer accepts the closing command; otherwise throws with the
+        /// printer's decoded state and error.
         /// </summary>
         public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto)
         {
@@ -362,6 +366,8 @@ namespace Impresora
 
             lcadena = "f01000000000000";
             port_status = Mi_Enlace.SendCmd(lcadena);
+            if (!port_status)
+                throw new Exception(ObtenerError());
 
             
             return true;
@@ -676,6 +682,8 @@ namespace Impresora
         public override string UltimoZ()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(ObtenerError());
 
             using (StreamReader fr = new StreamReader("nombre.txt"))
             {
