@@ -428,7 +428,9 @@ namespace Impresora
                     Pago = String.Format("{0:0000000000}", Aux);
                     Pago += String.Format("{0:00}", aux);
 
-                    Mi_Enlace.SendCmd("201" + Pago);
+                    this.port_status = Mi_Enlace.SendCmd("201" + Pago);
+                    if (!this.port_status)
+                        throw new Exception(this.ObtenerError());
                 }
                 if (formPago.ContainsKey("02") && formPago["02"] != null && decimal.Parse(formPago["02"]) > 0)
                 {
@@ -437,7 +439,9 @@ namespace Impresora
                     Pago = String.Format("{0:0000000000}", Aux);
                     Pago += String.Format("{0:00}", aux);
 
-                    Mi_Enlace.SendCmd("202" + Pago);
+                    this.port_status = Mi_Enlace.SendCmd("202" + Pago);
+                    if (!this.port_status)
+                        throw new Exception(this.ObtenerError());
                 }
                 if (formPago.ContainsKey("03") && formPago["03"] != null && decimal.Parse(formPago["03"]) > 0)
                 {
@@ -446,7 +450,9 @@ namespace Impresora
                     Pago = String.Format("{0:0000000000}", Aux);
                     Pago += String.Format("{0:00}", aux);
 
-                    Mi_Enlace.SendCmd("203" + Pago);
+                    this.port_status = Mi_Enlace.SendCmd("203" + Pago);
+                    if (!this.port_status)
+                        throw new Exception(this.ObtenerError());
                 }
                 if (formPago.ContainsKey("05") && formPago["05"] != null && decimal.Parse(formPago["05"]) > 0)
                 {
@@ -455,7 +461,9 @@ namespace Impresora
                     Pago = String.Format("{0:0000000000}", Aux);
                     Pago += String.Format("{0:00}", aux);
 
-                    Mi_Enlace.SendCmd("205" + Pago);
+                    this.port_status = Mi_Enlace.SendCmd("205" + Pago);
+                    if (!this.port_status)
+                        throw new Exception(this.ObtenerError());
                 }
                 if (formPago.ContainsKey("08") && formPago["08"] != null && decimal.Parse(formPago["08"]) > 0)
                 {
@@ -464,7 +472,9 @@ namespace Impresora
                     Pago = String.Format("{0:0000000000}", Aux);
                     Pago += String.Format("{0:00}", aux);
 
-                    Mi_Enlace.SendCmd("208" + Pago);
+                    this.port_status = Mi_Enlace.SendCmd("208" + Pago);
+                    if (!this.port_status)
+                        throw new Exception(this.ObtenerError());
                 }
             }
 
@@ -473,8 +483,10 @@ namespace Impresora
 
             // Cierra el renglon, emite los Datos del Comprador
             this.port_status = Mi_Enlace.SendCmd("199");
+            if (!this.port_status)
+                throw new Exception(this.ObtenerError());
 
-            // This always returns 1, whatever the printer answered.
+            // This returns 1 when the printer accepted the payments and the closing command.
             return 1;
         }
 
@@ -498,6 +510,8 @@ namespace Impresora
         {
             this.lcadena = "199";
             this.port_status = Mi_Enlace.SendCmd(this.lcadena);
+            if (!this.port_status)
+                throw new Exception(this.ObtenerError());
             return true;
         }
 
@@ -822,6 +836,8 @@ namespace Impresora
             // Each counter method writes the S1 status reply to a file and reads a fixed-width
             // field from its first line. A reply that is missing or too short throws.
             this.port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!this.port_status)
+                throw new Exception(this.ObtenerError());
             using (System.IO.StreamReader Archivo = new System.IO.StreamReader("nombre.txt"))
             {
                 string Lectura = null;
