@@ -983,9 +983,9 @@ namespace Impresora
         }
 
         /// <summary>Esta función cierra la factura cuando los totales son a nivel total. 
-        /// Retorna 1.
+        /// Retorna 1 si la impresora aceptó los pagos y el cierre, 0 si no.
         /// </summary>
-        /// <returns>1</returns>
+        /// <returns>1 o 0</returns>
         public override int CierreFacturaFinal(int tipo, string telef, string direc, string vendedor,
             string turno, string num_fac, string caja, string sucursal,
             string cajero, string totalItems, string vuelto,
@@ -1003,9 +1003,9 @@ namespace Impresora
         }
 
         /// <summary>Esta función cierra la factura cuando los totales son a nivel total. 
-        /// Retorna 1.
+        /// Retorna 1 si la impresora aceptó los pagos y el cierre, 0 si no.
         /// </summary>
-        /// <returns>1</returns>
+        /// <returns>1 o 0</returns>
         private int CierreFacturaFinalS(int tipo, string telef, string direc, string vendedor,
             string turno, string num_fac, string caja, string sucursal,
             string cajero, string totalItems, string vuelto,
@@ -1020,6 +1020,7 @@ namespace Impresora
             int DecimalesCantidad_aux = 2; // decimales de los montos.
             string formaPago = "01";
             long montoLong = 0;
+            bool pagosOk = true;
 
             System.Text.StringBuilder sbMonto = new System.Text.StringBuilder("");
             System.Text.StringBuilder sbCantidad = new System.Text.StringBuilder("");
@@ -1100,7 +1101,7 @@ namespace Impresora
 
                         sbParte_entera.Append(parte_entera).Append(sbMonto).Append(sbCantidad);
 
-                        Mi_Enlace.SendCmd("2" + formaPago + sbParte_entera);
+                        pagosOk = pagosOk && Mi_Enlace.SendCmd("2" + formaPago + sbParte_entera);
                     }
 
                     // All builders are emptied on every pass, so an amount never carries over into
@@ -1117,15 +1118,16 @@ namespace Impresora
 
             }
 
-            port_status = Mi_Enlace.SendCmd("101");
+            // "101" is not sent after a rejected payment.
+            port_status = pagosOk && Mi_Enlace.SendCmd("101");
 
-            return 1;
+            return port_status ? 1 : 0;
         }
 
         /// <summary>Esta función cierra la factura cuando los devoluciones son 
-        /// en totales. Retorna True.
+        /// en totales. Retorna True si la impresora aceptó ambos comandos.
         /// </summary>
-        /// <returns>True</returns>
+        /// <returns>True o False</returns>
         public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor,
             string turno, string num_fac, string caja, string sucursal,
             string cajero, string totalItems, string vuelto)
@@ -1133,15 +1135,15 @@ namespace Impresora
             #region devolucion_tfhka
 
             // A credit note sends "3" and then closes with "101". No payments are sent, and the
-            // method returns true whatever the printer answered.
+            // method returns true only if both commands succeeded.
             lcadena = "3";
             port_status = Mi_Enlace.SendCmd(lcadena);
 
             lcadena = "101";
-            port_status = Mi_Enlace.SendCmd(lcadena);
+            port_status = Mi_Enlace.SendCmd(lcadena) && port_status;
 
             #endregion devolucion_tfhka
-            return true;
+            return port_status;
 
         }
 
