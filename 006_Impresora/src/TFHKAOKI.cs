@@ -429,6 +429,7 @@ namespace Impresora
               {
                   int flag1 = 2, div = 1, digent = 12, decent = 0, decdec = 2, i;
                   long valorent = 0;
+                  bool pagosOk = true;
                   // Only payment codes 02, 05 and 09 are sent, in that order; any other key in
                   // formPago, except FLAG1, is ignored.
                   string symbol = "01";
@@ -501,7 +502,7 @@ namespace Impresora
                               }
                               letra.Append(strc);
                               strd.Append(rep).Append(strb).Append(letra);
-                              Mi_Enlace.SendCmd("2" + symbol + strd);
+                              pagosOk = pagosOk && Mi_Enlace.SendCmd("2" + symbol + strd);
                           }
                           // The builders are cleared on every pass, including skipped ones, so no
                           // payment leaks into the next code.
@@ -516,23 +517,24 @@ namespace Impresora
                       }
                   }
 
-                  // "101" closes the receipt after the payments; the method returns 1 whatever the
-                  // printer answered.
-                  port_status = Mi_Enlace.SendCmd("101");
+                  // "101" closes the receipt after the payments, unless one was rejected; the method
+                  // returns 1 only when the printer accepted every command.
+                  port_status = pagosOk && Mi_Enlace.SendCmd("101");
 
-                  return 1;
+                  return port_status ? 1 : 0;
               }
 
               public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto)
               {
                   // A credit note is closed with "3" then a fixed "f01" payment of zero.
+                  // True is returned only if both commands succeeded.
                   lcadena = "3";
                   port_status = Mi_Enlace.SendCmd(lcadena);
 
                   lcadena = "f01000000000000";
-                  port_status = Mi_Enlace.SendCmd(lcadena);
+                  port_status = Mi_Enlace.SendCmd(lcadena) && port_status;
 
-                  return true;
+                  return port_status;
               }
 
               public override bool AnularFactura()
