@@ -342,6 +342,7 @@ namespace Impresora
         {
             int enteros = 0, decimales = 0;
             string g = string.Empty;
+            bool pagosOk = true;
 
             if (formPago != null)
             {
@@ -356,7 +357,7 @@ namespace Impresora
                     // "201000000015075".
                     g = string.Format("{0:0000000000}", enteros);
                     g += string.Format("{0:00}", decimales);
-                    port_status = Mi_Enlace.SendCmd("201" + g);
+                    pagosOk = pagosOk && Mi_Enlace.SendCmd("201" + g);
                 }
 
 
@@ -366,7 +367,7 @@ namespace Impresora
                     decimales = (int)decimal.Truncate((decimal.Parse(formPago["05"]) - enteros) * 100);
                     g = string.Format("{0:0000000000}", enteros);
                     g += string.Format("{0:00}", decimales);
-                    port_status = Mi_Enlace.SendCmd("205" + g);
+                    pagosOk = pagosOk && Mi_Enlace.SendCmd("205" + g);
                 }
 
 
@@ -376,30 +377,31 @@ namespace Impresora
                     decimales = (int)decimal.Truncate((decimal.Parse(formPago["09"]) - enteros) * 100);
                     g = string.Format("{0:0000000000}", enteros);
                     g += string.Format("{0:00}", decimales);
-                    port_status = Mi_Enlace.SendCmd("209" + g);
+                    pagosOk = pagosOk && Mi_Enlace.SendCmd("209" + g);
                 }
             }
 
 
-            // The closing command is sent whether or not any payment was sent. The method always
-            // returns 1, so a failed send is visible only through port_status.
-            port_status = Mi_Enlace.SendCmd("101");
+            // The closing command is sent whether or not any payment was sent, but not after a
+            // rejected payment. The method returns 1 only when the printer accepted every command.
+            port_status = pagosOk && Mi_Enlace.SendCmd("101");
 
 
-            return 1;
+            return port_status ? 1 : 0;
 
         }
 
         /// <summary>
-        /// Always returns true. The second command is sent with a fixed zero amount.
+        /// Returns true only if both commands succeeded. The second command is sent with a fixed
+        /// zero amount.
         /// </summary>
         public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto)
         {
             lcadena = "3";
             port_status = Mi_Enlace.SendCmd(lcadena);
             lcadena = "f01000000000000";
-            port_status = Mi_Enlace.SendCmd(lcadena);
-            return true;
+            port_status = Mi_Enlace.SendCmd(lcadena) && port_status;
+            return port_status;
         }
         public string quita(string cadena)
         {
