@@ -856,15 +856,15 @@ namespace Impresora
                                                string num_fac, string caja, string sucursal, string cajero,
                                                string totalItems, string vuelto, decimal totalPag, Dictionary<string, decimal> formPago)
         {
-            // Closing sends "w", then "3", then "101" in that order. The method always returns 1,
-            // whatever the printer answered.
+            // Closing sends "w", then "3", then "101" in that order. The method returns 1 only if
+            // "3" and "101" succeeded.
             lcadena = "w";
             port_status = Mi_Enlace.SendCmd(lcadena);
             lcadena = "3";
             port_status = Mi_Enlace.SendCmd(lcadena);
             lcadena = "101";
-            port_status = Mi_Enlace.SendCmd(lcadena);
-            return 1;
+            port_status = Mi_Enlace.SendCmd(lcadena) && port_status;
+            return port_status ? 1 : 0;
         }
 
         public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno,
@@ -872,12 +872,12 @@ namespace Impresora
                                               string totalItems, string vuelto)
         {
             // A return closes with "3" and then "101", without the "w" that CierreFacturaFinal
-            // sends first. It always reports true.
+            // sends first. It reports true only if both succeeded.
             lcadena = "3";
             port_status = Mi_Enlace.SendCmd(lcadena);
             lcadena = "101";
-            port_status = Mi_Enlace.SendCmd(lcadena);
-            return true;
+            port_status = Mi_Enlace.SendCmd(lcadena) && port_status;
+            return port_status;
         }
 
         public string quita(string cadena)
