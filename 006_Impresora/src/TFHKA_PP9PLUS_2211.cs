@@ -312,16 +312,21 @@ namespace Impresora
                         {
                             monto = DecimalToStringPrint(formPago[EntryFormasPago.Key], pEnteraFormPago, pDecimalFormPago);
 
-                            Mi_Enlace.SendCmd("2" + EntryFormasPago.Key + monto);
+                            port_status = Mi_Enlace.SendCmd("2" + EntryFormasPago.Key + monto);
+                            if (!port_status)
+                                throw new Exception(ObtenerError());
                         }
                     }
                 }
             }
 
-            // The results of the close commands are not checked; this overload always returns 1.
+            // This overload returns 1 when the printer accepts the payments and the closing "199";
+            // otherwise it throws.
             port_status = Mi_Enlace.SendCmd("3"); // Cierre y Pago
             port_status = Mi_Enlace.SendCmd("101");
             port_status = Mi_Enlace.SendCmd("199");
+            if (!port_status)
+                throw new Exception(ObtenerError());
             int Status = 1;
 
             return Status;
@@ -382,7 +387,9 @@ namespace Impresora
                         if (formPago[EntryFormasPago.Key] > 0)
                         {
                             monto = DecimalToStringPrint(formPago[EntryFormasPago.Key], pEnteraFormPago, pDecimalFormPago);
-                            Mi_Enlace.SendCmd("2" + EntryFormasPago.Key + monto);
+                            port_status = Mi_Enlace.SendCmd("2" + EntryFormasPago.Key + monto);
+                            if (!port_status)
+                                throw new Exception(ObtenerError());
                         }
                     }
                 }
@@ -392,9 +399,11 @@ namespace Impresora
                     monto = DecimalToStringPrint(montoIGTF, pEnteraFormPago, pDecimalFormPago);
 
                     if (Caso_22_24)
-                        Mi_Enlace.SendCmd("222" + monto);
+                        port_status = Mi_Enlace.SendCmd("222" + monto);
                     else
-                        Mi_Enlace.SendCmd("220" + monto);
+                        port_status = Mi_Enlace.SendCmd("220" + monto);
+                    if (!port_status)
+                        throw new Exception(ObtenerError());
                 }
             }
 
@@ -407,8 +416,11 @@ namespace Impresora
                 port_status = Mi_Enlace.SendCmd("101");
             }
 
-            // This overload always returns 1, whatever the printer answers.
+            // This overload returns 1 when the printer accepts the payments and the closing "199";
+            // otherwise it throws.
             port_status = Mi_Enlace.SendCmd("199");
+            if (!port_status)
+                throw new Exception(ObtenerError());
             int Status = 1;
 
             return Status;
@@ -432,13 +444,15 @@ namespace Impresora
         public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto)
         {
             // Closes a return by subtotal, full payment "101", then "199"; it returns true
-            // whatever the printer answers.
+            // when the printer accepts the closing "199", and throws otherwise.
             lcadena = "3";
             port_status = Mi_Enlace.SendCmd(lcadena);
             lcadena = "101";
             port_status = Mi_Enlace.SendCmd(lcadena);
 
             port_status = Mi_Enlace.SendCmd("199");
+            if (!port_status)
+                throw new Exception(ObtenerError());
 
             return true;
         }
@@ -454,7 +468,9 @@ namespace Impresora
             if (biIGTF > 0)
             {
                 string monto = DecimalToStringPrint(biIGTF, pEnteraFormPago, pDecimalFormPago);
-                Mi_Enlace.SendCmd("220" + monto);
+                port_status = Mi_Enlace.SendCmd("220" + monto);
+                if (!port_status)
+                    throw new Exception(ObtenerError());
             }
 
 
@@ -466,6 +482,8 @@ namespace Impresora
             }
 
             port_status = Mi_Enlace.SendCmd("199");
+            if (!port_status)
+                throw new Exception(ObtenerError());
 
             return true;
         }
@@ -746,6 +764,8 @@ namespace Impresora
         public override string UltimoZ()
         {
             port_status = Mi_Enlace.UploadStatusCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(ObtenerError());
             string linea = null;
             using (StreamReader leer = new StreamReader("nombre.txt"))
             {
