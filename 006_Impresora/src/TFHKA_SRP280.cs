@@ -452,7 +452,7 @@ namespace Impresora
 
         /// <summary>
         /// Sends one payment command for each of the codes 02, 05 and 09, in that order. It then
-        /// sends "101", and it always returns 1 whatever the printer answered.
+        /// sends "101", and it returns 1 when the printer accepts them all; otherwise it throws.
         /// </summary>
         private int CierreFacturaFinalS(int tipo, string telef, string direc, string vendedor, string turno, 
             string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto, decimal totalPag, Dictionary<String, String> formPago)
@@ -538,7 +538,9 @@ namespace Impresora
 
                             dec_builder.Append(totalcant_builder);
                             pago_builder.Append(decimales_pagos).Append(cant_builder).Append(dec_builder);
-                            Mi_Enlace.SendCmd("2" + Modo_pago + pago_builder.ToString());
+                            port_status = Mi_Enlace.SendCmd("2" + Modo_pago + pago_builder.ToString());
+                            if (!port_status)
+                                throw new Exception(ObtenerError());
                         }
                      // The builders are cleared on every pass, even when nothing was sent. This
                      // keeps one payment's digits from being carried into the next command.
@@ -553,11 +555,14 @@ namespace Impresora
                 }
             }
             port_status = Mi_Enlace.SendCmd("101");
+            if (!port_status)
+                throw new Exception(ObtenerError());
             return 1;
         }
 
         /// <summary>
-        /// Closes a credit note with "3" followed by "101", and always returns true.
+        /// Closes a credit note with "3" followed by "101", and returns true when the printer
+        /// accepts "101"; otherwise it throws.
         /// </summary>
         public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto)
         {
@@ -566,6 +571,8 @@ namespace Impresora
 
             lcadena = "101"; 
             port_status = Mi_Enlace.SendCmd(lcadena);
+            if (!port_status)
+                throw new Exception(ObtenerError());
        
             return true;
         }
@@ -1032,6 +1039,8 @@ namespace Impresora
         public override string UltimoZ()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(ObtenerError());
             using (StreamReader lector = new StreamReader("nombre.txt"))
             {
                 string s1 = null;
