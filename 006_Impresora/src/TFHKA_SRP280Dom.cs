@@ -347,14 +347,16 @@ namespace Impresora
                         // so 150.759 gives "2" + code + "000000015075".
                         montos = string.Format("{0:0000000000}", Entero);
                         montos += string.Format("{0:00}", Decimal);
-                        Mi_Enlace.SendCmd("2" + codigoPago + montos);
+                        port_status = Mi_Enlace.SendCmd("2" + codigoPago + montos);
+                        if (!port_status) throw new Exception(ObtenerError());
                     }
                 }
             }
-            // "101" is sent after the payments and then "199". This method always returns 1,
-            // whatever port_status ends as.
+            // "101" is sent after the payments and then "199". This method returns 1 when the
+            // printer accepts the payments and "199", and throws otherwise.
             Mi_Enlace.SendCmd("101");
             port_status = Mi_Enlace.SendCmd("199");
+            if (!port_status) throw new Exception(ObtenerError());
             return 1;
         }
 
@@ -365,6 +367,7 @@ namespace Impresora
         {
             lcadena = "199";
             port_status = Mi_Enlace.SendCmd(lcadena);
+            if (!port_status) throw new Exception(ObtenerError());
             return true;
         }
 
@@ -622,6 +625,7 @@ namespace Impresora
             //Leo el comando S1 y lo guardo en un archivo txt
 
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombreS1.txt");
+            if (!port_status) throw new Exception(ObtenerError());
 
             string str = null;
 
