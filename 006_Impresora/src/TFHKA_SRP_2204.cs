@@ -395,16 +395,21 @@ namespace Impresora
                             // A payment is sent as "2" plus the two-character method key plus the
                             // amount, using the payment widths (10 integer and 2 decimal digits by
                             // default).
-                            Mi_Enlace.SendCmd("2" + aux.Key + lcadena_Precio); 
+                            port_status = Mi_Enlace.SendCmd("2" + aux.Key + lcadena_Precio); 
+                            if (!port_status)
+                                throw (new Exception(ObtenerError()));
                         }
                     }
                 }
             }
             // The document is closed by subtotal "3", then "101" and "199", in that order. The
-            // method returns 1 whatever those sends report.
+            // method returns 1 when the printer accepts the payments and the closing "199", and
+            // throws otherwise.
             port_status = Mi_Enlace.SendCmd("3");
             port_status = Mi_Enlace.SendCmd("101");
             port_status = Mi_Enlace.SendCmd("199");
+            if (!port_status)
+                throw (new Exception(ObtenerError()));
             guardaNumero = 1;
 
             return guardaNumero;
@@ -449,7 +454,9 @@ namespace Impresora
                         {
                             lcadena_Precio = this.DecimalToStringPrint(formPago[aux.Key], pEnteraFormPago,
                                 pDecimalFormPago);
-                            Mi_Enlace.SendCmd("2" + aux.Key + lcadena_Precio);
+                            port_status = Mi_Enlace.SendCmd("2" + aux.Key + lcadena_Precio);
+                            if (!port_status)
+                                throw (new Exception(ObtenerError()));
                         }
                     }                    
                 }
@@ -459,13 +466,17 @@ namespace Impresora
                 {
                     lcadena_Precio = this.DecimalToStringPrint(BaseIGTF, pEnteraFormPago,
                         pDecimalFormPago);
-                    Mi_Enlace.SendCmd("220" + lcadena_Precio);
+                    port_status = Mi_Enlace.SendCmd("220" + lcadena_Precio);
+                    if (!port_status)
+                        throw (new Exception(ObtenerError()));
                 }
             }
 
             port_status = Mi_Enlace.SendCmd("3");
             port_status = Mi_Enlace.SendCmd("101");
             port_status = Mi_Enlace.SendCmd("199");
+            if (!port_status)
+                throw (new Exception(ObtenerError()));
             guardaNumero = 1;
 
             return guardaNumero;
@@ -491,18 +502,21 @@ namespace Impresora
         {
 
             // Credit notes close with the same "3", "101", "199" sequence as invoices. The method
-            // always returns true.
+            // returns true when the printer accepts the closing "199", and throws otherwise.
             lcadena = "3";
             port_status = Mi_Enlace.SendCmd(lcadena);
             lcadena = "101";
             port_status = Mi_Enlace.SendCmd(lcadena);
             port_status = Mi_Enlace.SendCmd("199");
+            if (!port_status)
+                throw (new Exception(ObtenerError()));
             return true;
         }
 
         /// <summary>
         /// Credit-note close that first sends the IGTF base, if positive, as a "220" payment, and
-        /// then closes with "3", "101" and "199". It returns true whatever the sends report.
+        /// then closes with "3", "101" and "199". It returns true when the printer accepts the
+        /// payment and the closing "199", and throws otherwise.
         /// </summary>
         public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, 
             string caja, string sucursal, string cajero, string totalItems, string vuelto, decimal biIGTF)
@@ -512,12 +526,16 @@ namespace Impresora
             {
                 lcadena_Precio = this.DecimalToStringPrint(biIGTF, pEnteraFormPago,
                     pDecimalFormPago);
-                Mi_Enlace.SendCmd("220" + lcadena_Precio);
+                port_status = Mi_Enlace.SendCmd("220" + lcadena_Precio);
+                if (!port_status)
+                    throw (new Exception(ObtenerError()));
             }
 
             port_status = Mi_Enlace.SendCmd("3");
             port_status = Mi_Enlace.SendCmd("101");
             port_status = Mi_Enlace.SendCmd("199");
+            if (!port_status)
+                throw (new Exception(ObtenerError()));
             return true;
         }
 
