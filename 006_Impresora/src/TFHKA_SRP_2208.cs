@@ -368,7 +368,8 @@ namespace Impresora
                                             , pDecimalFormPago);
                             // A payment line is "2", then the payment key, then the amount padded
                             // to pEnteraFormPago integer and pDecimalFormPago decimal digits.
-                            Mi_Enlace.SendCmd("2" + item.Key + ft);
+                            port_status = Mi_Enlace.SendCmd("2" + item.Key + ft);
+                            if (!port_status) throw new Exception(this.ObtenerError());
                         }
                     }
                 }
@@ -378,6 +379,7 @@ namespace Impresora
             port_status = Mi_Enlace.SendCmd("101");
 
             port_status = Mi_Enlace.SendCmd("199");
+            if (!port_status) throw new Exception(this.ObtenerError());
 
             int orden = 1;
 
@@ -447,7 +449,8 @@ namespace Impresora
                             ft = this.DecimalToStringPrint(formPago[item.Key]
                                             , pEnteraFormPago
                                             , pDecimalFormPago);
-                            Mi_Enlace.SendCmd("2" + item.Key + ft);
+                            port_status = Mi_Enlace.SendCmd("2" + item.Key + ft);
+                            if (!port_status) throw new Exception(this.ObtenerError());
                         }
                     }
                 }                                
@@ -459,9 +462,10 @@ namespace Impresora
                                                     , pDecimalFormPago);
 
                     if (manejaPagosEnOtraMoneda)
-                        Mi_Enlace.SendCmd("222" + ft);
+                        port_status = Mi_Enlace.SendCmd("222" + ft);
                     else
-                        Mi_Enlace.SendCmd("220" + ft);
+                        port_status = Mi_Enlace.SendCmd("220" + ft);
+                    if (!port_status) throw new Exception(this.ObtenerError());
                     
                 }
             }
@@ -477,6 +481,7 @@ namespace Impresora
 
             
             port_status = Mi_Enlace.SendCmd("199");
+            if (!port_status) throw new Exception(this.ObtenerError());
 
             int orden = 1;
 
@@ -503,6 +508,7 @@ namespace Impresora
 
 
             port_status = Mi_Enlace.SendCmd("199");
+            if (!port_status) throw new Exception(this.ObtenerError());
                         
             return true;
         }
@@ -530,7 +536,8 @@ namespace Impresora
             if (biIGTF > 0)
             {
                 string ft = this.DecimalToStringPrint(biIGTF, pEnteraFormPago, pDecimalFormPago);
-                Mi_Enlace.SendCmd("220" + ft);
+                port_status = Mi_Enlace.SendCmd("220" + ft);
+                if (!port_status) throw new Exception(this.ObtenerError());
             }
 
             EstatusS2 = Mi_Enlace.GetS2PrinterData();
@@ -539,6 +546,7 @@ namespace Impresora
 
 
             port_status = Mi_Enlace.SendCmd("199");
+            if (!port_status) throw new Exception(this.ObtenerError());
 
             return true;
         }
@@ -938,6 +946,7 @@ namespace Impresora
             RETORNA EL ULTIMO Z IMPRESO
             */
             port_status = Mi_Enlace.UploadStatusCmd("S1", "nombre.txt");
+            if (!port_status) throw new Exception(this.ObtenerError());
             // The printer's S1 status is written to nombre.txt in the working directory and read
             // line by line. Line index 11 (the twelfth line) holds the last Z, and null is
             // returned if the file is shorter.
