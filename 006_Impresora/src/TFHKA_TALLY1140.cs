@@ -477,8 +477,8 @@ namespace Impresora
 
         /// <summary>
         /// Sends one "2" + code + amount command for each payment code 02, 05 and 09, in that
-        /// order, then "101". Other dictionary keys are ignored apart from FLAG1. It always returns
-        /// 1, whatever the printer answers.
+        /// order, then "101". Other dictionary keys are ignored apart from FLAG1. It returns 1
+        /// when the printer accepts them all; otherwise it throws.
         /// </summary>
         private int CierreFacturaFinalS(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto, decimal totalPag, Dictionary<string, string> formPago)
         {
@@ -576,7 +576,9 @@ namespace Impresora
                         lsb_Cadena2.Append(lsb_Cadena2A);
                         lsb_Cadena3.Append(ls_Pre).Append(lsb_Cadena).Append(lsb_Cadena2);
 
-                        Mi_Enlace.SendCmd("2" + ls_Forma + lsb_Cadena3);
+                        port_status = Mi_Enlace.SendCmd("2" + ls_Forma + lsb_Cadena3);
+                        if (!port_status)
+                            throw new Exception(ObtenerError());
                     }
 
                     // All builders are cleared after every code, so an unused code leaves nothing
@@ -592,6 +594,8 @@ namespace Impresora
 
             // "101" is sent even when formPago is null and no payment was sent.
             port_status = Mi_Enlace.SendCmd("101");
+            if (!port_status)
+                throw new Exception(ObtenerError());
 
             return 1;
         }
@@ -603,6 +607,8 @@ namespace Impresora
 
             lcadena = "101";
             port_status = Mi_Enlace.SendCmd(lcadena);
+            if (!port_status)
+                throw new Exception(ObtenerError());
 
             return true;
         }
@@ -1112,6 +1118,8 @@ namespace Impresora
         public override string UltimoZ()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(ObtenerError());
             System.IO.StreamReader l_Lectura = new System.IO.StreamReader("nombre.txt");
             string line = null;
             // The "S" characters are removed before Substring, so the offset 76 counts positions
