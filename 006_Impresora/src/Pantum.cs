@@ -368,13 +368,13 @@ namespace Impresora
                                             decimal totalPag,
                                             Dictionary<string, decimal> formPago)
     {
-        // The close always reports 1, whatever the printer returned. The payment arguments are not
-        // used.
+        // The close reports 1 only if both commands succeeded, else 0. The payment arguments are
+        // not used.
         lcadena = "3";
         port_status = Mi_Enlace.SendCmd(lcadena);
         lcadena = "f01000000000000";
-        port_status = Mi_Enlace.SendCmd(lcadena);
-        return 1;
+        port_status = Mi_Enlace.SendCmd(lcadena) && port_status;
+        return port_status ? 1 : 0;
     }
 
     public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto)
@@ -382,8 +382,8 @@ namespace Impresora
         lcadena = "3";
         port_status = Mi_Enlace.SendCmd(lcadena);
         lcadena = "f01000000000000";
-        port_status = Mi_Enlace.SendCmd(lcadena);
-        return true;
+        port_status = Mi_Enlace.SendCmd(lcadena) && port_status;
+        return port_status;
     }
 
     public string quita(string cadena)
