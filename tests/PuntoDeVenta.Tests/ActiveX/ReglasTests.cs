@@ -72,6 +72,20 @@ namespace PuntoDeVenta.Tests.ActiveX
             });
         }
 
+        /// <summary>A line discount goes out as its amount: the caller's on a sale line, the
+        /// percentage of the line on a returned one.</summary>
+        [Fact]
+        public void EleposImpreDescuentoDeRenglonLlevaSuMonto()
+        {
+            Probar("EleposImpre", (imp, enviado) =>
+            {
+                imp.RenglonesFactura("16", 1, 20, "Cafe", "", 15, 3, SinAux);
+                imp.RenglonesDevolucion("16", 2, 10, "Pan", "", 15, SinAux);
+                Assert.Equal(new[] { "vmax: ItemDesc Descuento 15%|300|G|0", "vmax: ItemDesc Descuento 15%|300|G|0" },
+                    new[] { enviado()[1], enviado()[3] });
+            });
+        }
+
         [Fact]
         public void EleposImpreCierraLaNotaDeCreditoConDireccionYTelefono()
         {

@@ -100,6 +100,27 @@ namespace PuntoDeVenta.Tests.QuorionOkiBmc
             }
         }
 
+        // BMCCAMEL: a line returned inside the invoice keeps its quantity's thousandths and a
+        // description long only by its trailing spaces is cut after trimming; auxiliary commands
+        // without TASA send the line exempt. OKI takes a returned line's discount off its price.
+        [Fact]
+        public void RenglonesDevueltosYAuxiliaresSinTasa()
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                var aux = new System.Collections.Generic.Dictionary<string, string> { { "FLAG1", "2" } };
+                var imp = Abierta("BMCCAMEL");
+                imp.DevuelveRenglon("16", 1.25m, 2, "Cafe" + new string(' ', 40), "", 0);
+                Assert.EndsWith("00001250Cafe", d.Lineas.Last());
+                imp.RenglonesFactura("16", 1, 1, "Cafe", "", 0, 0, aux);
+                imp.RenglonesDevolucion("16", 1, 1, "Pan", "", 0, aux);
+                Assert.StartsWith("FPctrl: SendCmd  0", d.Lineas[d.Lineas.Length - 2]);
+                Assert.StartsWith("FPctrl: SendCmd d00", d.Lineas.Last());
+                Abierta("OkiDominicana").RenglonesDevolucion("16", 1, 10, "Pan", "", 15, SinAux);
+                Assert.Contains("\"Pan\" \"1000\" \"850\" \"16\"", d.Lineas.Last());
+            }
+        }
+
         [Fact]
         public void PieDelDecreto3085DeBmcSoloSinAjustes()
         {

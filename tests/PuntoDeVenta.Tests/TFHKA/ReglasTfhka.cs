@@ -119,6 +119,73 @@ namespace PuntoDeVenta.Tests.TFHKA
             }
         }
 
+        // A line returned inside the invoice keeps its quantity's thousandths, and a description
+        // long only by its trailing spaces is cut after trimming.
+        [Theory]
+        [InlineData("TFHKADascom230")]
+        [InlineData("TFHKAOKI")]
+        [InlineData("TFHKAOKI_MEDIA_CARTA")]
+        [InlineData("TFHKAPP9")]
+        [InlineData("Pantum")]
+        public void RenglonDevueltoConFraccionYEspaciosAlFinal(string clase)
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                Crear(clase).DevuelveRenglon("16", 1.25m, 2, "Cafe" + new string(' ', 130), "", 0);
+                Assert.EndsWith("00001250Cafe", Enviados(d).Last());
+            }
+        }
+
+        // Auxiliary commands without TASA: the line goes out exempt, not under the text of the
+        // command sent before it.
+        [Theory]
+        [InlineData("TFHKA350Star")]
+        [InlineData("TFHKADascom230")]
+        [InlineData("TFHKAOKI")]
+        [InlineData("TFHKAPP9")]
+        [InlineData("TFHKA_SRP280")]
+        [InlineData("TFHKA_TALLY1140")]
+        public void AuxiliaresSinTasaVanExentos(string clase)
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                var imp = Crear(clase);
+                var aux = new Dictionary<string, string> { { "FLAG1", "2" } };
+                imp.RenglonesFactura("16", 1, 1, "Cafe", "", 0, 0, aux);
+                imp.RenglonesDevolucion("16", 1, 1, "Pan", "", 0, aux);
+                Assert.StartsWith(" 0", Enviados(d)[0]);
+                Assert.StartsWith("d00", Enviados(d)[1]);
+            }
+        }
+
+        // A credit note for a name over 30 characters: its rest on line 01, the address below it;
+        // from a custom block, the first line is the client and the third the RIF.
+        [Theory]
+        [InlineData("TFHKADascom230")]
+        [InlineData("TFHKAPP9")]
+        [InlineData("TFHKA_SRP280")]
+        [InlineData("TFHKA_TALLY1140")]
+        public void EncabezadoDeNotaDeCredito(string clase)
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                var imp = Crear(clase);
+                imp.EncabezadoDevolucion(new string('N', 32), "V1", "Av 1", "555", "F1", "2026-12-1510:00", "Z1", "7");
+                Assert.Equal(new[] { "iS*" + new string('N', 30), "i01NN", "iR*V1", "i02Dirc: Av 1" }, Enviados(d).Take(4));
+            }
+            if (clase == "TFHKA_TALLY1140")
+                return;
+            using (var d = new DiarioDePrueba())
+            {
+                string[] lineas = new[] { "I100", "I105", "I109" }.Select(e => "<" + e + "><linea>Ana</linea><linea>Caracas</linea><linea>V1</linea></" + e + ">").ToArray();
+                var imp = Crear(clase);
+                imp.EncabezadoDevolucion("", "", "<custom>" + string.Concat(lineas) + "</custom>", "", "", "", "", "");
+                if (clase != "TFHKA_SRP280")
+                    imp.EncabezadoFactura("", "", "<custom>" + string.Concat(lineas) + "</custom>", "", "");
+                Assert.Equal(new[] { "iS*Ana", "i01Caracas", "iR*V1" }, Enviados(d).Distinct());
+            }
+        }
+
         [Fact]
         public void ModoSeLeeDeS3()
         {

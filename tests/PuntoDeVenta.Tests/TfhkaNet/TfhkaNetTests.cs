@@ -324,6 +324,33 @@ namespace PuntoDeVenta.Tests.TfhkaNetDrivers
                 }
         }
 
+        // Auxiliary commands without TASA: the line goes out exempt, not under the text of the
+        // command sent before it.
+        [Fact]
+        public void AuxiliaresSinTasaVanExentos()
+        {
+            var aux = new Dictionary<string, string> { { "FLAG1", "2" } };
+            foreach (string clase in Ve)
+                using (var d = new DiarioDePrueba())
+                {
+                    var imp = Crear(clase);
+                    imp.RenglonesFactura("16", 1, 1, "Pan", "", 0, 0, aux);
+                    imp.RenglonesDevolucion("16", 1, 1, "Pan", "", 0, aux);
+                    Assert.StartsWith(" 0", Enviados(d)[0]);
+                    Assert.StartsWith("d00", Enviados(d)[1]);
+                }
+        }
+
+        [Fact]
+        public void NotaDeCreditoPersonalizadaDelPp9()
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                Crear(Pp9).EncabezadoDevolucion("", "", "<custom><I100><linea>Ana</linea><linea>Caracas</linea><linea>V1</linea></I100></custom>", "", "", "", "", "");
+                Assert.Equal(new[] { "iS*Ana", "i01Caracas", "iR*V1" }, Enviados(d));
+            }
+        }
+
         [Fact]
         public void DescuentoDeRenglon()
         {
