@@ -796,19 +796,19 @@ namespace Impresora
             Decimal rf4 = (objFiscal.GetExtraField(10).Length > 1 ? Math.Round((this.devolverDecimalDeString(objFiscal.GetExtraField(10)) * recargo / 100), 2, MidpointRounding.AwayFromZero) : 0);
 
             resp = df1 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df1, 2), "0") : true;
-            resp = df2 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df2, 2), "1") : true;
-            resp = df3 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df3, 2), "2") : true;
-            resp = df4 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df4, 2), "3") : true;
+            resp = (df2 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df2, 2), "1") : true) && resp;
+            resp = (df3 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df3, 2), "2") : true) && resp;
+            resp = (df4 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df4, 2), "3") : true) && resp;
 
             df1 = rf1;
             df2 = rf2;
             df3 = rf3;
             df4 = rf4;
 
-            resp = df1 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df1, 2), "0") : true;
-            resp = df2 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df2, 2), "1") : true;
-            resp = df3 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df3, 2), "2") : true;
-            resp = df4 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df4, 2), "3") : true;
+            resp = (df1 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df1, 2), "0") : true) && resp;
+            resp = (df2 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df2, 2), "1") : true) && resp;
+            resp = (df3 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df3, 2), "2") : true) && resp;
+            resp = (df4 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df4, 2), "3") : true) && resp;
 
             return resp;
         }
