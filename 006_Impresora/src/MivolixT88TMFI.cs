@@ -723,17 +723,12 @@ namespace Impresora
 
             // Surcharges are computed from the same extra fields, read above before the discount
             // lines were sent, because each send replaces them.
-            df1 = rf1;
-            df2 = rf2;
-            df3 = rf3;
-            df4 = rf4;
-
             // The group codes "0" to "3" passed here are in the same order as extra fields 2, 4, 7
             // and 10.
-            resp = (df1 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df1, 2), "0") : true) && resp;
-            resp = (df2 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df2, 2), "1") : true) && resp;
-            resp = (df3 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df3, 2), "2") : true) && resp;
-            resp = (df4 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df4, 2), "3") : true) && resp;
+            resp = (rf1 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(rf1, 2), "0") : true) && resp;
+            resp = (rf2 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(rf2, 2), "1") : true) && resp;
+            resp = (rf3 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(rf3, 2), "2") : true) && resp;
+            resp = (rf4 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(rf4, 2), "3") : true) && resp;
 
             return resp;
         }
@@ -800,15 +795,10 @@ namespace Impresora
             resp = (df3 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df3, 2), "2") : true) && resp;
             resp = (df4 > 0 ? descuentoG("Descuento Global", devolverCatidadEnString(df4, 2), "3") : true) && resp;
 
-            df1 = rf1;
-            df2 = rf2;
-            df3 = rf3;
-            df4 = rf4;
-
-            resp = (df1 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df1, 2), "0") : true) && resp;
-            resp = (df2 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df2, 2), "1") : true) && resp;
-            resp = (df3 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df3, 2), "2") : true) && resp;
-            resp = (df4 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(df4, 2), "3") : true) && resp;
+            resp = (rf1 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(rf1, 2), "0") : true) && resp;
+            resp = (rf2 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(rf2, 2), "1") : true) && resp;
+            resp = (rf3 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(rf3, 2), "2") : true) && resp;
+            resp = (rf4 > 0 ? recargaG("Recargo Global", devolverCatidadEnString(rf4, 2), "3") : true) && resp;
 
             return resp;
         }
