@@ -13,18 +13,19 @@ namespace Impresora{
         public bool port_status;
         private static readonly string STATUS_OK = "OK";
         public FrmImpresoraOCX Formaocx = new FrmImpresoraOCX();
+        private short nPuerto = 1;
 #endregion
         #region Constructores
         public MivolixPF220ocx(){
         }
 
         /// <summary>
-        /// The puerto argument is ignored; port 1 is always set.
+        /// The port is the number in the puerto argument, so "COM2" gives port 2.
         /// </summary>
         public MivolixPF220ocx(string puerto) {
             AxTM200 axTM2001 = Formaocx.axTM2001;
 
-            axTM2001.NPuerto = 1;
+            axTM2001.NPuerto = nPuerto = (short)Convert.ToInt32(puerto.Replace("COM", ""));
         
         }
         #endregion
@@ -123,7 +124,7 @@ namespace Impresora{
             AxTM200 axTM2001 = Formaocx.axTM2001;
             string sFACTURA = "FACT";
             var OCXState = axTM2001.OcxState;
-            axTM2001.NPuerto = 1;
+            axTM2001.NPuerto = nPuerto;
 
             bool prueba = axTM2001.ObtenerSerial();
             // Nfact_profit is passed twice by ref, so whatever the control writes back to either
