@@ -403,7 +403,7 @@ namespace Impresora
             // called first.
             string cancelDesc = "D" + lcar + "Comprobante cancelado" + lcar + "0,000" + lcar + "C" + lcar + "0000";
             retorno = MandaPaqueteFiscal(lhandler, cancelDesc);
-            return true;
+            return (retorno != 0) ? false : true;
         }
 
         public override bool PermiteDescRenglon()
