@@ -254,7 +254,6 @@ namespace Impresora
             int resp = Bematech_FI_VerificaImpresoraPrendida();
             if (resp == 1)
             {
-                resp = Bematech_FI_ReduccionZ("", "");
                 return "BEMATECH";
             }
             else
@@ -602,10 +601,9 @@ namespace Impresora
             tasa = tasa.Length > 2 ? tasa.Substring(0, 2) : tasa;
 
             string codigo2 = string.Empty;
-            // The length test uses the raw code, but the cut uses the compacted one. A
-            // 13-character code with spaces can therefore be compacted to fewer than 12 characters
-            // before Substring(0, 12) is applied.
-            if (codigo.Length > 12) codigo2 = codigo.Trim().Replace(" ", "").Substring(0, 12); else codigo2 = codigo.Trim();
+            // Spaces are removed before the length test, so the cut to 12 characters applies to
+            // the compacted code.
+            if (codigo.Trim().Replace(" ", "").Length > 12) codigo2 = codigo.Trim().Replace(" ", "").Substring(0, 12); else codigo2 = codigo.Trim();
             result = Bematech_FI_DevolucionArticulo(codigo2, (descripcion.Length > 29 ? descripcion.Substring(0, 29) : descripcion), tasa.Length == 2 ? tasa.Trim() + "00" : "0" + tasa.Trim() + "00", "F", entString, 2, decString, "%", descString);
 
             result = Bematech_FI_CierraPuertaSerial();
