@@ -243,6 +243,7 @@ namespace Impresora
             string sucursal, string cajero, string totalItems, string vuelto, decimal totalPag, Dictionary<string, string> formPago)
         {
             short iPago = 1;
+            uint pagos = 0;
 
             //El campo vuelto puede ser vacio.
             if (vuelto == "")
@@ -284,20 +285,20 @@ namespace Impresora
                     if (formPago.ContainsKey(iTipoPago) && (formPago[iTipoPago] != null) && decimal.Parse(formPago[iTipoPago]) > 0)
                     {
                         Smonto = devolverCantidadEnString(Convert.ToDecimal(formPago[iTipoPago]), 2);
-                        retorno = objElepos.PagoCF(Smonto, tipo_pago, iPago);
+                        pagos |= objElepos.PagoCF(Smonto, tipo_pago, iPago);
                     }
                 }
             }
             else
             {
-                retorno = objElepos.PagoCF(Smonto, tipo_pago, iPago);
+                pagos |= objElepos.PagoCF(Smonto, tipo_pago, iPago);
             }
 
             retorno = objElepos.TextoNoFiscal(num_fac);
             retorno = objElepos.TextoNoFiscal(direc);
             retorno = objElepos.Cerrar();
-            // Always returns 1, whatever the printer returned for the payment or for closing.
-            return (1);
+            // Returns 1 only when the printer took every payment and the close, else 0.
+            return ((pagos | retorno) == 0 ? 1 : 0);
         }
 
         public override bool EncabezadoDevolucion(string cliente, string rif, string direccion, string telefono, string Nfact_profit, string fechafact, string serial, string Ndevol)
@@ -411,7 +412,7 @@ namespace Impresora
             retorno = objElepos.TextoNoFiscal(num_fac);
 
             retorno = objElepos.Cerrar();
-            return true;
+            return (retorno == 0 ? true : false);
         }
 
         private string devolverTasa(string tasa)
@@ -453,15 +454,15 @@ namespace Impresora
             long vals = 0;
             int val2 = 0;
 
-            //Se redondea el valor a dos decimales, esto es porque a pesar de enviarse decimal,
+            //Se redondea el valor a dos decimales (tres si así se indica), esto es porque a pesar de enviarse decimal,
             //al ser comparado con la parte entera, el resultado es muy especifico a pesar de redondear antes de aqui.
-             valor = Math.Round(valor, 2);
+             valor = Math.Round(valor, decimales == 3 ? 3 : 2);
              vals =(long)decimal.Truncate(valor); //Se envía la parte entera de la variable entrante
              int multiplicador = decimales == 2 ? 100 : 1000;
-             // Only the first two fractional digits are kept, because the value was rounded to 2
-             // places above; for 3 decimals they are scaled by 1000, so 1.25 becomes "1250" and
-             // 2.5 becomes "2500". The sign is carried only by the integer part, so a value
-             // between -1 and 0 loses its minus sign: -0.5 gives "0" plus a negative field.
+             // The fractional digits kept are those of the round above, two or three, scaled by 100
+             // or 1000: for 3 decimals 1.25 becomes "1250" and 1.234 becomes "1234". The sign is
+             // carried only by the integer part, so a value between -1 and 0 loses its minus sign:
+             // -0.5 gives "0" plus a negative field.
              val2 = (int)decimal.Truncate((valor - vals) * multiplicador);//Se envía la parte decimal en Entero
             string resultadoFinal;
             resultadoFinal = vals.ToString();
