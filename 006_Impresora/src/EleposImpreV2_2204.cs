@@ -287,6 +287,7 @@ namespace Impresora
         {
             
             short VerifVuelto = 1;
+            uint pagos = 0;
 
             // An empty change value counts as zero so Convert.ToDecimal does not throw.
             if (string.IsNullOrEmpty(vuelto)) vuelto = "0";
@@ -311,7 +312,7 @@ namespace Impresora
                         if (formPago[data.Key] > 0)
                         {
                             totalPaga = DecimalToStringPrint(formPago[data.Key], pEnteraPrecio, pDecimalPrecio);
-                            retorno = objElepos.PagoCF(totalPaga, data.Value, VerifVuelto);
+                            pagos |= objElepos.PagoCF(totalPaga, data.Value, VerifVuelto);
                             //Referido al IGTF por pago en moneda extranjera
                             if(data.Key.Equals("20") || data.Key.Equals("21") || data.Key.Equals("22") || data.Key.Equals("23") || data.Key.Equals("24"))
                                 montoDivisas += formPago[data.Key];
@@ -320,7 +321,7 @@ namespace Impresora
                 }
             }
             else
-                retorno = objElepos.PagoCF(totalPaga, formaPago, VerifVuelto);
+                pagos |= objElepos.PagoCF(totalPaga, formaPago, VerifVuelto);
             
             // In this overload the foreign-currency base goes after the payments, with fixed
             // widths of 12 integer and 2 decimal digits.
@@ -332,13 +333,14 @@ namespace Impresora
 
             retorno = objElepos.Cerrar(); ;
 
-            // The result is always 1, whatever the printer returned.
-            return 1;
+            // The result is 1 only when the printer took every payment and the close, else 0.
+            return (pagos | retorno) == 0 ? 1 : 0;
         }
 
         public override int CierreFacturaFinal(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto, decimal totalPag, Dictionary<string, decimal> formPago, decimal pBaseIGTF)
         {
             short VerifVuelto = 1;
+            uint pagos = 0;
 
             if (string.IsNullOrEmpty(vuelto)) vuelto = "0";
             
@@ -358,13 +360,13 @@ namespace Impresora
                         if (formPago[data.Key] > 0)
                         {
                             totalPaga = DecimalToStringPrint(formPago[data.Key], pEnteraPrecio, pDecimalPrecio);
-                            retorno = objElepos.PagoCF(totalPaga, data.Value, VerifVuelto);
+                            pagos |= objElepos.PagoCF(totalPaga, data.Value, VerifVuelto);
                         }
                     }
                 }
             }
             else
-                retorno = objElepos.PagoCF(totalPaga, formaPago, VerifVuelto);
+                pagos |= objElepos.PagoCF(totalPaga, formaPago, VerifVuelto);
 
             if (pBaseIGTF > 0)
             {
@@ -380,7 +382,7 @@ namespace Impresora
 
             retorno = objElepos.Cerrar(); ;
 
-            return 1;
+            return (pagos | retorno) == 0 ? 1 : 0;
         }
 
         public override bool EncabezadoDevolucion(string cliente, string rif, string direccion, string telefono, string Nfact_profit, string fechafact, string serial, string Ndevol)
@@ -494,7 +496,7 @@ namespace Impresora
             retorno = objElepos.TextoNoFiscal(num_fac);
 
             retorno = objElepos.Cerrar(); ;
-            return true;
+            return retorno == 0;
 
         }
 
@@ -522,7 +524,7 @@ namespace Impresora
 
             retorno = objElepos.Cerrar(); ;
 
-            return true;
+            return retorno == 0;
         }
 
         /// <summary>

@@ -374,6 +374,7 @@ namespace Impresora
         public override int CierreFacturaFinal(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto, decimal totalPag, Dictionary<string, decimal> formPago)
         {
             short indicador = 1;
+            uint pagos = 0;
 
             if (String.IsNullOrEmpty(vuelto))
                 vuelto = "0";
@@ -397,7 +398,7 @@ namespace Impresora
                         if (formPago[formPagos.Key] > 0) //Mayor a cero pues existe forma de pago
                         {
                             montoEfecFormat = this.DecimalToStringPrint((formPago[formPagos.Key]), EleposImpreV2_2303.pEnteraPrecio, EleposImpreV2_2303.pDecimalPrecio); //Formatea Pago para Cierre de factura
-                            this.retorno = this.objElepos.PagoCF(montoEfecFormat, formPagos.Value, indicador); //Se envia comando para cierre con totalPago
+                            pagos |= this.objElepos.PagoCF(montoEfecFormat, formPagos.Value, indicador); //Se envia comando para cierre con totalPago
                             // Only payment keys "20" through "24" count toward the
                             // foreign-currency total printed by SubtotalT.
                             if (formPagos.Key.Equals("20") || formPagos.Key.Equals("21") || formPagos.Key.Equals("22") || formPagos.Key.Equals("23") || formPagos.Key.Equals("24")) //Recorremos los formPAgo que son de divisas
@@ -408,16 +409,15 @@ namespace Impresora
             }
             else //En caso que no hallan formas de Pago escojo Efectivo por defecto 2603
             {
-                this.retorno = this.objElepos.PagoCF(montoEfecFormat, formPago2603, indicador);
+                pagos |= this.objElepos.PagoCF(montoEfecFormat, formPago2603, indicador);
             }
             this.retorno = this.objElepos.SubtotalT(DecimalToStringPrint(totalDivisas, 12, 2)); //Imprime el Total Pagado en Divisas
             this.retorno = this.objElepos.TextoNoFiscal(num_fac); //Imprimo Numero de Factura Al final
             this.retorno = this.objElepos.TextoNoFiscal(direc);
             this.retorno = this.objElepos.Cerrar(); //Cerramos El Cierre de la Factura en si
 
-            // Always returns 1, even if any printer command failed, because retorno is never
-            // checked here.
-            return 1;
+            // Returns 1 only when the printer took every payment and the close, else 0.
+            return (pagos | this.retorno) == 0 ? 1 : 0;
         }
 
         /// <summary>
@@ -442,6 +442,7 @@ namespace Impresora
         public override int CierreFacturaFinal(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto, decimal totalPag, Dictionary<string, decimal> formPago, decimal pBaseIGTF)
         {
             short indicador = 1;
+            uint pagos = 0;
             decimal vueltoFac = 0;
             decimal totalDivisas = 0; //Acumulador de Pago que son en Divisas
             
@@ -466,7 +467,7 @@ namespace Impresora
                         if (formPago[formPagos.Key] > 0) //Mayor a cero pues existe forma de pago
                         {
                             montoEfecFormat = this.DecimalToStringPrint((formPago[formPagos.Key]), EleposImpreV2_2303.pEnteraPrecio, EleposImpreV2_2303.pDecimalPrecio); //Formatea Pago para Cierre de factura
-                            this.retorno = this.objElepos.PagoCF(montoEfecFormat, formPagos.Value, indicador); //Se envia comando para cierre con totalPago
+                            pagos |= this.objElepos.PagoCF(montoEfecFormat, formPagos.Value, indicador); //Se envia comando para cierre con totalPago
                             // Unlike the overload without pBaseIGTF, every payment method is added
                             // here, not only the foreign-currency keys.
                             totalDivisas += formPago[formPagos.Key];
@@ -483,7 +484,7 @@ namespace Impresora
                 // Cash is sent only when totalPag is positive. A zero total relies on the
                 // remainder step below.
                 if (totalPag > 0)
-                    this.retorno = this.objElepos.PagoCF(montoEfecFormat, formPago2603, indicador);
+                    pagos |= this.objElepos.PagoCF(montoEfecFormat, formPago2603, indicador);
                 vueltoFac = retornoIGTF - (Convert.ToDecimal(vuelto) + totalPag);
             }
 
@@ -492,7 +493,7 @@ namespace Impresora
                 montoEfecFormat = this.DecimalToStringPrint(vueltoFac, EleposImpreV2_2303.pEnteraPrecio, EleposImpreV2_2303.pDecimalPrecio); //Formatea Pago para Cierre de factura
                 // The literal "Efectivo" is passed as the payment method here, instead of a value
                 // from dicformasDePago.
-                this.retorno = this.objElepos.PagoCF(montoEfecFormat, "Efectivo", indicador); // Esto es necesario
+                pagos |= this.objElepos.PagoCF(montoEfecFormat, "Efectivo", indicador); // Esto es necesario
             }
 
             if (pBaseIGTF > 0) //IGTF Aplico Base imponible
@@ -508,7 +509,7 @@ namespace Impresora
             this.retorno = this.objElepos.TextoNoFiscal(direc);
             this.retorno = this.objElepos.Cerrar(); //Cerramos El Cierre de la Factura en si
 
-            return 1;
+            return (pagos | this.retorno) == 0 ? 1 : 0;
         }
 
         /// <summary>
@@ -687,8 +688,8 @@ namespace Impresora
             this.retorno = this.objElepos.TextoNoFiscal(num_fac);
             this.retorno = this.objElepos.Cerrar();
 
-            // Always returns true, regardless of the result of the closing commands.
-            return true;
+            // Returns true only when the printer took the close.
+            return this.retorno == 0 ? true : false;
         }
 
         public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto, decimal biIGTF)
@@ -713,7 +714,7 @@ namespace Impresora
             this.retorno = this.objElepos.TextoNoFiscal(num_fac);
             this.retorno = this.objElepos.Cerrar();
 
-            return true;
+            return this.retorno == 0 ? true : false;
         }
 
         /// <summary>
