@@ -193,12 +193,22 @@ namespace Impresora{
             return true;
         }
         public override bool ReporteZ() {
+            if (Formaocx.InvokeRequired) {
+
+                return (bool)Formaocx.Invoke((Func<bool>)(() => ReporteZ()));
+            }
+
             AxTM200 axTM2001 = Formaocx.axTM2001;
             string strReporte = "Z";
             return resp = axTM2001.CierreDiario(ref strReporte);
         }
         
         public override bool ReporteX() {
+            if (Formaocx.InvokeRequired) {
+
+                return (bool)Formaocx.Invoke((Func<bool>)(() => ReporteX()));
+            }
+
             AxTM200 axTM2001 = Formaocx.axTM2001;
             string strReporte = "X";
             return resp = axTM2001.CierreDiario(ref strReporte);
@@ -287,12 +297,11 @@ namespace Impresora{
             }
 
             AxTM200 axTM2001 = Formaocx.axTM2001;
-            // The close result is stored in resp, but the method always reports 1 whatever the
-            // printer answers.
+            // The close reports 1 when the printer closed the receipt, else 0.
             resp = axTM2001.CerrarCF();
 
 
-            return 1;
+            return resp ? 1 : 0;
         }
 
         public override bool CierreDevolucion(int tipo,string telef,string direc,string vendedor,string turno,string num_fac,string caja,string sucursal,string cajero,string totalItems,string vuelto) {
