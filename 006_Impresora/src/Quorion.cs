@@ -220,10 +220,10 @@ namespace Impresora
             int cod;
 
             // The price text already ends in ";", so the tax slot follows it directly and the
-            // quantity is cut to its integer part. For example, "Cafe" at 1.50, rate "16" and
-            // quantity 2.7 gives F2;3;"Cafe";150;1;2. Descriptions longer than 25 characters are
-            // cut to 25.
-            comando = "F2;3;" + FormatearCadena((descripcion.Length > 25 ? descripcion.Substring(0, 25) : descripcion), false) + FormatearCadena(precio, false).ToString() + devolverTasa(tasa) + ";" + decimal.Truncate(cantidad).ToString();
+            // quantity goes with up to two decimals and a dot. For example, "Cafe" at 1.50, rate
+            // "16" and quantity 2.7 gives F2;3;"Cafe";150;1;2.7. Descriptions longer than 25
+            // characters are cut to 25.
+            comando = "F2;3;" + FormatearCadena((descripcion.Length > 25 ? descripcion.Substring(0, 25) : descripcion), false) + FormatearCadena(precio, false).ToString() + devolverTasa(tasa) + ";" + cantidad.ToString("0.##", System.Globalization.CultureInfo.InvariantCulture);
 
             cod = SendCommandStackalloc(comando, out respuesta); // Respuesta del comando.
             if (cod == 0)
@@ -389,8 +389,8 @@ namespace Impresora
             int cod;
 
             // Refund lines use the same F2;3 command and field layout as invoice lines, with price
-            // in hundredths and quantity truncated to an integer.
-            comando = "F2;3;" + FormatearCadena((descripcion.Length > 25 ? descripcion.Substring(0, 25) : descripcion), false) + FormatearCadena(precio, false).ToString() + devolverTasa(tasa)   + ";" + decimal.Truncate(cantidad).ToString();
+            // in hundredths and quantity with up to two decimals.
+            comando = "F2;3;" + FormatearCadena((descripcion.Length > 25 ? descripcion.Substring(0, 25) : descripcion), false) + FormatearCadena(precio, false).ToString() + devolverTasa(tasa)   + ";" + cantidad.ToString("0.##", System.Globalization.CultureInfo.InvariantCulture);
 
             cod = SendCommandStackalloc(comando, out respuesta); // Respuesta del comando.
             if (cod == 0)
@@ -783,7 +783,7 @@ namespace Impresora
         //Controla la exactitud del valor máximo de exactitud de cantidad
         public override int DecimalesCantidad()
         {
-            // This reports two decimals, while line quantities are sent as whole numbers.
+            // Line quantities are sent with up to two decimals.
             return 2;
         }
 
