@@ -625,8 +625,9 @@ namespace Impresora
                 if (lineasFactura.Count() == 0)
                     lineasFactura = xmlFactura.Element("custom").Descendants("I101").Descendants("linea");
 
-                // In the XML branch the line counter moves forward once per "linea" element and is
-                // formatted as two digits, starting at "i01".
+                // In the XML branch the first "linea" element goes out as the client ("iS*"), the
+                // third as the RIF ("iR*"), and the others as "i" plus a two digit count of their
+                // own, from "i01".
                 foreach (var unalinea in lineasFactura)
                 {
                     if (linea == 1)
@@ -639,7 +640,6 @@ namespace Impresora
                             lineaNDev++;
                         }
 
-                    lcadena = "i" + linea.ToString("0#") + unalinea.Value;
                     port_status = Mi_Enlace.SendCmd(lcadena);
                     linea++;
                 }

@@ -654,8 +654,6 @@ namespace Impresora
 
                 foreach (XElement itm in query)
                 {
-                    // The value built in this if/else is overwritten below. What actually goes out
-                    // is always "i" plus the running line number and the text.
                     if (icount == 1)
                         lcadena = "iS*" + itm.Value;
                     else if (icount == 3)
@@ -666,7 +664,6 @@ namespace Impresora
                         icount2 += 1;
                     }
 
-                    lcadena = "i" + icount.ToString("0#") + itm.Value;
                     port_status = Mi_Enlace.SendCmd(lcadena);
                     icount += 1;
                 }
@@ -768,7 +765,6 @@ namespace Impresora
                         icount2 += 1;
                     }
 
-                    lcadena = "i" + icount.ToString("0#") + itm.Value;
                     port_status = Mi_Enlace.SendCmd(lcadena);
                     icount += 1;
                 }

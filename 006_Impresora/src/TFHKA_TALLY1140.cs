@@ -747,8 +747,9 @@ namespace Impresora
             }
             else
             {
-                // Custom XML lines are taken from I100, or from I101 when I100 is empty, and each
-                // is sent numbered by its position: i01, i02 and so on.
+                // Custom XML lines are taken from I100, or from I101 when I100 is empty: the first
+                // is sent as the client ("iS*"), the third as the RIF ("iR*"), and the others
+                // numbered by their own count: i01, i02 and so on.
                 XDocument documento = XDocument.Parse(direccion);
                 int i = 1;
                 int j = 1;
@@ -766,7 +767,6 @@ namespace Impresora
                         lcadena = "i" + j.ToString("0#") + dato.Value;
                         j++;
                     }
-                    lcadena = "i" + i.ToString("0#") + dato.Value;
                     port_status = Mi_Enlace.SendCmd(lcadena);
                     i++;
                 }
