@@ -129,10 +129,8 @@ namespace Impresora
                 if (!direccion.ToLower().Contains("<custom>"))
                 {
 
-                    // The length test uses the untrimmed address, but the slices use the trimmed
-                    // one. An address whose trimmed length is 40 or less but whose raw length is
-                    // over 40 makes Substring(40, ...) throw.
-                    if (direccion.Length > 40)
+                    // The length test and the slices both use the trimmed address.
+                    if (direccion.Trim().Length > 40)
                     {
                         this.lcadena = "i01" + direccion.Trim().Substring(0, 40);
                         this.port_status = Mi_Enlace.SendCmd(this.lcadena);
@@ -584,7 +582,7 @@ namespace Impresora
 
                 if (!direccion.ToLower().Contains("<custom>"))
                 {
-                    if (direccion.Length > 40)
+                    if (direccion.Trim().Length > 40)
                     {
                         this.lcadena = "i01" + direccion.Trim().Substring(0, 40);
                         this.port_status = Mi_Enlace.SendCmd(this.lcadena);

@@ -91,11 +91,8 @@ namespace Impresora
                 // root element named "custom", otherwise Element returns null and the call throws.
                 if (!direccion.ToLower().Contains("<custom>"))
                 {
-                    // The length check uses the untrimmed direccion, but the Substring calls use
-                    // the trimmed one. An address with surrounding spaces can therefore pass the
-                    // check at over 40 characters and still be 40 or shorter after trimming, which
-                    // makes Substring(40, ...) throw.
-                    if (direccion.Length > 40)
+                    // The length check and the Substring calls both use the trimmed direccion.
+                    if (direccion.Trim().Length > 40)
                     {
                         lcadena = "i01" + direccion.Trim().Substring(0, 40);
                         port_status = Mi_Enlace.SendCmd(lcadena);
@@ -422,7 +419,7 @@ namespace Impresora
                 relleno = "".PadRight(10 - Nfact_profit.Length, '0');
                 if (!direccion.ToLower().Contains("<custom>"))
                 {
-                    if (direccion.Length > 40)
+                    if (direccion.Trim().Length > 40)
                     {
                         lcadena = "i01" + direccion.Trim().Substring(0, 40);
                         port_status = Mi_Enlace.SendCmd(lcadena);
