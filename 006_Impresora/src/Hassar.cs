@@ -42,9 +42,9 @@ namespace Impresora
             lcar2 = '\x7f';
 
             int x = SetModoMivolix();
-            // The port number is taken from the last character of puerto, so "COM3" opens port 3.
-            // A port of 10 or more would be read as its final digit.
-            lhandler = OpenComFiscal(Convert.ToInt16(puerto.Substring(puerto.Length - 1, 1)), 0);
+            // The port number is what follows "COM" in puerto, so "COM3" opens port 3 and "COM12"
+            // port 12.
+            lhandler = OpenComFiscal(Convert.ToInt16(puerto.Replace("COM", "")), 0);
         }
 
         public override bool EncabezadoFactura(string cliente, string rif, string direccion, string telefono, string Nfact_profit)

@@ -47,9 +47,9 @@ namespace Impresora
             lcar = '\x1C';
             lcar2 = '\x7F';
             int x = SetModoMivolix();
-            // Only the last character of the port name is used as the port number. "COM3" gives 3,
-            // but a two-digit port such as "COM12" would give 2.
-            lhandler = OpenComFiscal(Convert.ToInt16(puerto.Substring(puerto.Length-1,1)), 0);
+            // The port number is what follows "COM" in the port name: "COM3" gives 3 and "COM12"
+            // gives 12.
+            lhandler = OpenComFiscal(Convert.ToInt16(puerto.Replace("COM", "")), 0);
 
 
         }
