@@ -135,6 +135,41 @@ namespace PuntoDeVenta.Tests.BemaHassar
         }
 
         [Fact]
+        public void BemaFI32_ModeloNoHaceUnReporteZ()
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                Assert.Equal("BEMATECH", Nueva("BemaFI32").Modelo());
+                Assert.DoesNotContain("ReduccionZ", d.Texto);
+            }
+        }
+
+        // A code over 12 characters only by its spaces is not cut on the returned line.
+        [Fact]
+        public void BemaFI32_CodigoLargoSoloPorSusEspaciosEnRenglonDevuelto()
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                Imp imp = Nueva("BemaFI32");
+                imp.EncabezadoFactura("Ana Perez", "V123456789", "", "", "7");
+                Assert.True(imp.DevuelveRenglon("16", 1, 2m, "Jugo", "AB CD EF GH I", 0));
+                Assert.Contains("Bematech_FI_DevolucionArticulo(\"AB CD EF GH I\", \"Jugo\"", d.Texto);
+            }
+        }
+
+        [Theory]
+        [InlineData("Hassar")]
+        [InlineData("HassarPanama")]
+        public void PuertoDeDosCifras(string clase)
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                Activator.CreateInstance(typeof(Imp).Assembly.GetType("Impresora." + clase), "COM12");
+                Assert.Contains("OpenComFiscal(12, 0)", d.Texto);
+            }
+        }
+
+        [Fact]
         public void ValidarTasas_ComparaConLasAlicuotasDeLaImpresora()
         {
             using (new DiarioDePrueba())

@@ -216,6 +216,7 @@ namespace PuntoDeVenta.Tests.EleposV2
         [InlineData(typeof(EleposImpreV2), "0.5", "1234.567", "X", true, "V|X", "N|1|0,500xBs1234,57     |0000061728|1")]
         [InlineData(typeof(EleposImpreV2_2204), "0.5", "1234.567", "X", true, "V|X", "N|1|0,500xBs1234,56     |0000061728|1")]
         [InlineData(typeof(EleposImpreV2_2303), "0.5", "1234.567", "X", true, "V|X", "N|1|0,500xBs1234,56     |0000061728|1")]
+        [InlineData(typeof(EleposImpreV2), "1.234", "2", "X", true, "V|X", "N|1|1,234xBs2,00        |0000000246|1")]
         [InlineData(typeof(EleposImpreV2_2204), "1", "2", "Descripcion de mas de veinte", true, "V|Descripcion de mas ", "N|1|1,000xBs2,00        |0000000200|1")]
         [InlineData(typeof(EleposImpreV2), "0", "1.5", "", false, "V|", "N|1|0,000xBs1,50        |0000000000|1 (NAK)")]
         [InlineData(typeof(EleposImpreV2_2303), "1", "0", "Regalo", false, "V|Regalo", "N|1|1,000xBs0,00        |0000000000|1 (NAK)")]
@@ -254,6 +255,18 @@ namespace PuntoDeVenta.Tests.EleposV2
                 imp.EncabezadoDevolucion("Ana", "V1", "", "", "7", "01/12/2026 10:30", "", "1");
                 Assert.True(imp.RenglonesDevolucion("16", 2, 10m, "Te", "", 15, SinAux));
                 EnOrden(d, "R|1|2,000xBs10,00       |0000002000|1", "V|Descuento 15%", "[|0|1,000xBs3,00        |0000000300|1");
+            }
+        }
+
+        // With no document open the printer refuses the payment and the close, and the model says so.
+        [Theory, MemberData(nameof(Modelos))]
+        public void CierreRechazadoNoSeDaPorBueno(Type tipo)
+        {
+            using (new DiarioDePrueba())
+            {
+                var imp = Nueva(tipo);
+                Assert.Equal(0, imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "2", "0", 6.73m, new Dictionary<string, decimal> { { "02", 6.73m } }));
+                Assert.False(imp.CierreDevolucion(1, "", "", "", "", "1", "1", "", "", "1", "0"));
             }
         }
 

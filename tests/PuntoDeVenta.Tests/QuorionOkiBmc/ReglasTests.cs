@@ -22,10 +22,10 @@ namespace PuntoDeVenta.Tests.QuorionOkiBmc
         }
 
         // Prices and quantities as each printer takes them: Quorion cuts the price to hundredths and
-        // the quantity to units, OKI rounds to hundredths and thousandths, BMCCAMEL cuts to 8+2 and
+        // sends the quantity with its decimals, OKI rounds to hundredths and thousandths, BMCCAMEL cuts to 8+2 and
         // 5+3 digits; long descriptions are cut to 25 (Quorion) or 36 (BMCCAMEL) characters.
         [Theory]
-        [InlineData("Quorion", "2.7", "12.345", "Cafe con leche y canela en taza", "quorion: SendCommand F2 3;\"Cafe con leche y canela e\";1234;1;2")]
+        [InlineData("Quorion", "2.7", "12.345", "Cafe con leche y canela en taza", "quorion: SendCommand F2 3;\"Cafe con leche y canela e\";1234;1;2.7")]
         [InlineData("OkiDominicana", "2.5", "12.345", "Cafe", "\"Cafe\" \"2500\" \"1234\" \"16\"")]
         [InlineData("BMCCAMEL", "1.25", "15.678", "Cafe con leche y canela en taza grande y fria", "FPctrl: SendCmd !000000156700001250Cafe con leche y canela en taza gran")]
         public void FormatoDePrecioCantidadYDescripcion(string clase, string cantidad, string precio, string descripcion, string enviado)
@@ -158,6 +158,19 @@ namespace PuntoDeVenta.Tests.QuorionOkiBmc
                 var imp = Abierta(clase);
                 Assert.False(imp.RenglonesFactura("16", 0, 1.50m, "Cafe", "", 0, 0, SinAux));
                 Assert.True(imp.RenglonesFactura("16", 1, 1.50m, "", "", 0, 0, SinAux));
+            }
+        }
+
+        // A refund line keeps its quantity's decimals, as a sale line does.
+        [Fact]
+        public void QuorionDevuelveCantidadesConDecimales()
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                var imp = Crear("Quorion");
+                Assert.True(imp.EncabezadoDevolucion("Ana Perez", "V123456789", "", "", "00000007", "01/12/2026", "", "3"));
+                Assert.True(imp.RenglonesDevolucion("16", 0.5m, 1.50m, "Cafe", "", 0, SinAux));
+                Assert.Contains("quorion: SendCommand F2 3;\"Cafe\";150;1;0.5", d.Lineas);
             }
         }
 

@@ -173,16 +173,31 @@ namespace PuntoDeVenta.Tests.TFHKA
                 imp.EncabezadoDevolucion(new string('N', 32), "V1", "Av 1", "555", "F1", "2026-12-1510:00", "Z1", "7");
                 Assert.Equal(new[] { "iS*" + new string('N', 30), "i01NN", "iR*V1", "i02Dirc: Av 1" }, Enviados(d).Take(4));
             }
-            if (clase == "TFHKA_TALLY1140")
-                return;
             using (var d = new DiarioDePrueba())
             {
                 string[] lineas = new[] { "I100", "I105", "I109" }.Select(e => "<" + e + "><linea>Ana</linea><linea>Caracas</linea><linea>V1</linea></" + e + ">").ToArray();
                 var imp = Crear(clase);
                 imp.EncabezadoDevolucion("", "", "<custom>" + string.Concat(lineas) + "</custom>", "", "", "", "", "");
-                if (clase != "TFHKA_SRP280")
+                if (clase != "TFHKA_SRP280" && clase != "TFHKA_TALLY1140")
                     imp.EncabezadoFactura("", "", "<custom>" + string.Concat(lineas) + "</custom>", "", "");
                 Assert.Equal(new[] { "iS*Ana", "i01Caracas", "iR*V1" }, Enviados(d).Distinct());
+            }
+        }
+
+        // An address long only by its surrounding spaces goes whole on line 01, on the invoice and
+        // on the credit note of the Dominican models.
+        [Theory]
+        [InlineData("TFHKA350StarDom")]
+        [InlineData("TFHKA_SRP280Dom")]
+        public void DireccionLargaSoloPorSusEspacios(string clase)
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                var imp = Crear(clase);
+                string direccion = "Av 1" + new string(' ', 40);
+                Assert.True(imp.EncabezadoFactura("Ana", "V1", direccion, "555", "1", "01", "B0100000001", ""));
+                Assert.True(imp.EncabezadoDevolucion("Ana", "V1", direccion, "555", "A1", "15/12/2026 10:00", "Z1", "1", "3", "B0400000001", "B0100000001", "", "A1"));
+                Assert.Equal(2, Enviados(d).Count(l => l == "i01Av 1"));
             }
         }
 

@@ -341,14 +341,21 @@ namespace PuntoDeVenta.Tests.TfhkaNetDrivers
                 }
         }
 
+        /// <summary>A credit note from a custom block: the first line is the client and the third the
+        /// RIF, in each overload that prints it.</summary>
         [Fact]
-        public void NotaDeCreditoPersonalizadaDelPp9()
+        public void NotaDeCreditoPersonalizada()
         {
-            using (var d = new DiarioDePrueba())
-            {
-                Crear(Pp9).EncabezadoDevolucion("", "", "<custom><I100><linea>Ana</linea><linea>Caracas</linea><linea>V1</linea></I100></custom>", "", "", "", "", "");
-                Assert.Equal(new[] { "iS*Ana", "i01Caracas", "iR*V1" }, Enviados(d));
-            }
+            const string custom = "<custom><I100><linea>Ana</linea><linea>Caracas</linea><linea>V1</linea></I100></custom>";
+            foreach (string clase in Ve)
+                using (var d = new DiarioDePrueba())
+                {
+                    Imp imp = Crear(clase);
+                    imp.EncabezadoDevolucion("", "", custom, "", "", "", "", "");
+                    if (clase == Srp2208)
+                        imp.EncabezadoDevolucion("", "", custom, "", "", "", "");
+                    Assert.Equal(new[] { "iS*Ana", "i01Caracas", "iR*V1" }, Enviados(d).Distinct());
+                }
         }
 
         [Fact]
