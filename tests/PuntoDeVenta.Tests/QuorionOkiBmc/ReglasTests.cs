@@ -22,8 +22,9 @@ namespace PuntoDeVenta.Tests.QuorionOkiBmc
         }
 
         // Prices and quantities as each printer takes them: Quorion cuts the price to hundredths and
-        // sends the quantity with its decimals, OKI rounds to hundredths and thousandths, BMCCAMEL cuts to 8+2 and
-        // 5+3 digits; long descriptions are cut to 25 (Quorion) or 36 (BMCCAMEL) characters.
+        // sends the quantity with its decimals, OKI rounds to hundredths and thousandths, BMCCAMEL
+        // cuts to 8+2 and 5+3 digits; long descriptions are cut to 25 (Quorion) or 36 (BMCCAMEL)
+        // characters.
         [Theory]
         [InlineData("Quorion", "2.7", "12.345", "Cafe con leche y canela en taza", "quorion: SendCommand F2 3;\"Cafe con leche y canela e\";1234;1;2.7")]
         [InlineData("OkiDominicana", "2.5", "12.345", "Cafe", "\"Cafe\" \"2500\" \"1234\" \"16\"")]
