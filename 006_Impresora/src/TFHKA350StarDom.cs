@@ -114,9 +114,9 @@ namespace Impresora
                     this.lcadena = "iR0" + rif.Trim();
                 this.port_status = Mi_Enlace.SendCmd(this.lcadena);
 
-                if (cliente.Trim().Length > 40)
+                if (cliente.Trim().Length > 30)
                     {
-                    this.lcadena = "i00" + cliente.Trim().Substring(40, cliente.Trim().Length - 40);
+                    this.lcadena = "i00" + cliente.Trim().Substring(30, cliente.Trim().Length - 30);
                     this.port_status = Mi_Enlace.SendCmd(this.lcadena);
                 }
                 this.lcadena = "F" + ncf.Trim();
@@ -563,9 +563,9 @@ namespace Impresora
                     this.lcadena = "iR0" + rif.Trim();
                 this.port_status = Mi_Enlace.SendCmd(this.lcadena);
 
-                if (cliente.Trim().Length > 40)
+                if (cliente.Trim().Length > 30)
                     {
-                    this.lcadena = "i00" + cliente.Trim().Substring(40, cliente.Trim().Length - 40);
+                    this.lcadena = "i00" + cliente.Trim().Substring(30, cliente.Trim().Length - 30);
                     this.port_status = Mi_Enlace.SendCmd(this.lcadena);
                 }
                 this.lcadena = "F" + ncf.Trim();
