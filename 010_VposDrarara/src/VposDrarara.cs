@@ -62,8 +62,7 @@ namespace VposDrarara
             // File.Move.
             a = b + "_" + numeroFactura + '_' + rnd.Next().ToString() + ".txt";
 
-            // When the file is absent, the bare new name is returned in place of the full
-            // response, so callers receive a different shape than on success.
+            // When the file is absent, the response is returned as the terminal sent it.
             if (System.IO.File.Exists(cadena.Split(',')[2]))
             {
                 string[] array = aver.Split('.');
@@ -76,7 +75,7 @@ namespace VposDrarara
             }
             else
             {
-                return a;
+                return cadena;
             }
         }
 
