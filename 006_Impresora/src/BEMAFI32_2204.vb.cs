@@ -193,8 +193,8 @@ namespace Impresora
             // The document number is printed as part of the address field, after three spaces and
             // "Numero:".
             valor = Bematech_FI_AbreComprobanteDeVentaEx(rif, cliente, direccion + "   Numero: " + Nfact_profit);
-            valor = Bematech_FI_CierraPuertaSerial();
-            return true;
+            valor = Bematech_FI_CierraPuertaSerial() == 1 ? valor : 0;
+            return (valor == 1);
         }
         public override bool EncabezadoFactura(string cliente, string rif, string direccion, string telefono, string Nfact_profit, string tipo, string ncf, string exonerado)
         {
@@ -233,7 +233,7 @@ namespace Impresora
             if (valor == 1)
             {
                 valor = Bematech_FI_ReduccionZ("","");
-                return true;
+                return valor == 1;
             }
             else
                 return false;
@@ -244,7 +244,7 @@ namespace Impresora
             if (valor == 1)
             {
                 valor = Bematech_FI_LecturaX();
-                return true;
+                return valor == 1;
             }
             else
                 return false;
@@ -286,7 +286,7 @@ namespace Impresora
             // characters, the quantity type is "F" with 2 decimal places, and the line discount is
             // always a percentage.
             valor = Bematech_FI_VendeArticulo(codigoFinal, (descripcion.Length > 29 ? descripcion.Substring(0, 29) : descripcion), (decimal.Parse(tasa) != 0 ? tasa : "II"), "F", sCantidad, 2, sPrecio, "%", sDescuento);
-            valor = Bematech_FI_CierraPuertaSerial();
+            valor = Bematech_FI_CierraPuertaSerial() == 1 ? valor : 0;
             return (valor == 1);
         }
 
@@ -333,7 +333,7 @@ namespace Impresora
             // This overload always closes as a single cash payment with a zero percentage
             // discount. The totals and payment breakdown it receives are not used.
             valor = Bematech_FI_CierraCupon("Efectivo", "D", "%", "0000", "00,00", "Gracias, vuelva siempre !!!");
-            valor = Bematech_FI_CierraPuertaSerial();
+            valor = Bematech_FI_CierraPuertaSerial() == 1 ? valor : 0;
             return (valor);
         }
 
@@ -369,10 +369,10 @@ namespace Impresora
             else
                 valor = Bematech_FI_EfectuaFormaPago(pagoDefault, sTotal2);
             // The receipt is closed with a fixed closing message whatever the payments returned.
-            // Only the port-close result is returned.
+            // The closing result is returned, or 0 when the port does not close.
             valor = Bematech_FI_FinalizarCierreCupon("Gracias , vuelva siempre !!! ");
 
-            valor = Bematech_FI_CierraPuertaSerial();
+            valor = Bematech_FI_CierraPuertaSerial() == 1 ? valor : 0;
             return (valor);
         }
         public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto)
@@ -380,7 +380,7 @@ namespace Impresora
             int valor = Bematech_FI_AbrePuertaSerial();
             // The document number is printed in the closing message of the credit note.
             valor = Bematech_FI_FinalizarCierreCupon("N° Documento: " + num_fac);
-            valor = Bematech_FI_CierraPuertaSerial();
+            valor = Bematech_FI_CierraPuertaSerial() == 1 ? valor : 0;
             return (valor == 1);
         }
         public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto, decimal pBaseIGTF)
@@ -389,7 +389,7 @@ namespace Impresora
             // The IGTF base must be started before the closing message, as in the invoice close.
             valor = Bematech_FI_IniciaCierreCuponIGTF(DecimalToStringPrint(pBaseIGTF, 12, 2));
             valor = Bematech_FI_FinalizarCierreCupon("N° Documento: " + num_fac);
-            valor = Bematech_FI_CierraPuertaSerial();
+            valor = Bematech_FI_CierraPuertaSerial() == 1 ? valor : 0;
             return (valor == 1);
         }
         public override bool EncabezadoDevolucion(
@@ -459,7 +459,7 @@ namespace Impresora
             else
                 codigoFinal = codigo.Trim();
             valor = Bematech_FI_VendeArticulo(codigoFinal, (descripcion.Length > 29 ? descripcion.Substring(0, 29) : descripcion), (decimal.Parse(tasa) != 0 ? tasa : "II"), "F", sCantidad, 2, sPrecio, "%", sDescuento);
-            valor = Bematech_FI_CierraPuertaSerial();
+            valor = Bematech_FI_CierraPuertaSerial() == 1 ? valor : 0;
             return (valor == 1);
         }
 
@@ -488,7 +488,7 @@ namespace Impresora
             // The rate is sent as two digits followed by "00". For example, "16.00" becomes
             // "1600".
             valor = Bematech_FI_DevolucionArticulo(coDigoFinal, (descripcion.Length > 29 ? descripcion.Substring(0, 29) : descripcion), (tasa.Length == 2 ? tasa.Trim() + "00" : "0" + tasa.Trim() + "00"), "F", canti, 2, prec, "%", desc2);
-            valor = Bematech_FI_CierraPuertaSerial();
+            valor = Bematech_FI_CierraPuertaSerial() == 1 ? valor : 0;
 
             return valor == 1;
         }

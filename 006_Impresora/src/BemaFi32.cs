@@ -236,9 +236,9 @@ namespace Impresora
             // The invoice number is appended to the address, because this call has no field of its
             // own for it.
             resp = Bematech_FI_AbreComprobanteDeVentaEx(rif, cliente, direccion + "   Numero: " + Nfact_profit);
-            resp = Bematech_FI_CierraPuertaSerial();
+            resp = Bematech_FI_CierraPuertaSerial() == 1 ? resp : 0;
 
-            return true;
+            return resp == 1;
         }
 
         public override bool EncabezadoFactura(string cliente, string rif, string direccion, string telefono, string Nfact_profit, string tipo, string ncf, string exonerado)
@@ -269,13 +269,12 @@ namespace Impresora
         /*Reporte Z de cierre de caja-Retorna un true si fue exitosa la operacion y false en caso contrario*/
         public override bool ReporteZ()
         {
-            // True means only that the printer answered the power check. The result of the Z
-            // report call itself is not checked.
+            // True means that the printer answered the power check and took the Z report.
             int resp = Bematech_FI_VerificaImpresoraPrendida();
             if (resp == 1)
             {
                 resp = Bematech_FI_ReduccionZ("", "");
-                return true;
+                return resp == 1;
             }
             else
                 return false;
@@ -287,12 +286,12 @@ namespace Impresora
         /*Reporte X-Retorna un true si fue exitosa la operacion y false en caso contrario*/
         public override bool ReporteX()
         {
-            // As with ReporteZ, true reflects only the power check, not the X report result.
+            // As with ReporteZ, true reflects the power check and the X report result.
             int resp = Bematech_FI_VerificaImpresoraPrendida();
             if (resp == 1)
             {
                 resp = Bematech_FI_LecturaX();
-                return true;
+                return resp == 1;
             }
             else
                 return false;
@@ -365,9 +364,8 @@ namespace Impresora
                 resp = Bematech_FI_VendeArticulo(codigo.Trim(), (descripcion.Length > 29 ? descripcion.Substring(0, 29) : descripcion), (decimal.Parse(tasa) != 0 ? tasa : "II"), "F", cantidadString, 2, precioString, "%", descuentoString);
             }
 
-            resp = Bematech_FI_CierraPuertaSerial();
-            // Only the result of closing the port decides the return value. The outcome of the
-            // sale call is not checked.
+            // The line counts as sold only when the printer took it and the port closed.
+            resp = Bematech_FI_CierraPuertaSerial() == 1 ? resp : 0;
             if (resp == 1)
             {
                 return true;
@@ -435,9 +433,9 @@ namespace Impresora
             var resp = Bematech_FI_AbrePuertaSerial();
             // The receipt is closed as a cash payment with no further discount. The fixed closing
             // message is printed at the foot. The return value is the raw DLL code from closing
-            // the port, not a bool.
+            // the receipt, not a bool, or 0 when the port does not close.
             resp = Bematech_FI_CierraCupon("Efectivo", "D", "%", "0000", "00,00", "Gracias, vuelva siempre !!!");
-            resp = Bematech_FI_CierraPuertaSerial();
+            resp = Bematech_FI_CierraPuertaSerial() == 1 ? resp : 0;
             return resp;
         }
 
@@ -553,7 +551,7 @@ namespace Impresora
             resp = Bematech_FI_VendeArticulo(codigo, (descripcion.Length > 29 ? descripcion.Substring(0, 29) : descripcion), (decimal.Parse(tasa) != 0 ? tasa : "II"), "F", cantidadString, 2, precioString, "%", descuentoString);
 
 
-            resp = Bematech_FI_CierraPuertaSerial();
+            resp = Bematech_FI_CierraPuertaSerial() == 1 ? resp : 0;
             if (resp == 1)
             {
                 return true;
@@ -606,7 +604,7 @@ namespace Impresora
             if (codigo.Trim().Replace(" ", "").Length > 12) codigo2 = codigo.Trim().Replace(" ", "").Substring(0, 12); else codigo2 = codigo.Trim();
             result = Bematech_FI_DevolucionArticulo(codigo2, (descripcion.Length > 29 ? descripcion.Substring(0, 29) : descripcion), tasa.Length == 2 ? tasa.Trim() + "00" : "0" + tasa.Trim() + "00", "F", entString, 2, decString, "%", descString);
 
-            result = Bematech_FI_CierraPuertaSerial();
+            result = Bematech_FI_CierraPuertaSerial() == 1 ? result : 0;
 
             if (result == 1)
             {
