@@ -8,7 +8,8 @@ namespace Impresora
 {
    /// <summary>
    /// Driver that sends field-separated command strings to the fiscal printer through winfis32.dll.
-   /// Return codes from the library are mostly ignored, and most methods report success regardless.
+   /// A document, line, discount or report that the printer refuses is reported as a failure; the
+   /// return codes of comment and footer lines are not checked.
    /// </summary>
    public class HassarPanama:Impresora
     {
@@ -96,7 +97,7 @@ namespace Impresora
 
             ret = MandaPaqueteFiscal(lhandler, factura);
 
-            return true;
+            return (ret != 0) ? false : true;
         }
 
         public override bool EncabezadoFactura(string cliente, string rif, string direccion, string telefono, string Nfact_profit, string tipo, string ncf, string exonerado)
@@ -125,7 +126,7 @@ namespace Impresora
             string cadena = "9" + lcar + "Z" + lcar + "S";
 
             retorno = MandaPaqueteFiscal(lhandler, cadena);
-            return true;
+            return (retorno != 0) ? false : true;
         }
 
         public override bool ReporteX()
@@ -136,7 +137,7 @@ namespace Impresora
 
             retorno = MandaPaqueteFiscal(lhandler, cadena);
 
-            return true;
+            return (retorno != 0) ? false : true;
         }
 
         public override bool RenglonesFactura(string tasa, decimal cantidad, decimal precio, string descripcion, string codigo, decimal descuento, decimal montoDescuento, Dictionary<string, string> ComandoAux)
@@ -185,7 +186,7 @@ namespace Impresora
             abrir_puerto();
             retorno = MandaPaqueteFiscal(lhandler, renglon);
 
-            return true;
+            return (retorno != 0) ? false : true;
         }
 
         public override bool CierreFacturaParcial3085(decimal descuento, decimal recargo, decimal montoDdescuento, decimal montoRecargo)
@@ -215,6 +216,8 @@ namespace Impresora
                 descGlobal = "D" + lcar +  totalAPagar.ToString("0.00") + "%" + lcar + totalAPagar.ToString("0.00", valDecNumberFormat) + lcar + "D" + lcar + "1";
                 abrir_puerto();
                 resultado = MandaPaqueteFiscal(lhandler, descGlobal);
+                if (resultado != 0)
+                    return false;
             }
 
             return true;
@@ -245,7 +248,7 @@ namespace Impresora
             cadena = "E" + lcar + "E";
             ret = MandaPaqueteFiscal(lhandler, cadena);
 
-            return 1;
+            return (ret != 0) ? 0 : 1;
         }
  
         public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto)
@@ -271,7 +274,7 @@ namespace Impresora
             ret = MandaPaqueteFiscal(lhandler, cadena);
             cadena = "E" + lcar + "E";
             ret = MandaPaqueteFiscal(lhandler, cadena);
-            return true;
+            return (ret != 0) ? false : true;
         }
 
         public override bool EncabezadoDevolucion(string cliente, string rif, string direccion, string telefono, string Nfact_profit, string fechafact, string serial, string Ndevol)
@@ -302,7 +305,7 @@ namespace Impresora
             // the next 5 as another; a shorter value throws.
             string factura = "@" + lcar + cliente + lcar + rif + lcar + Nfact_profit + lcar + serial + lcar + fechafact.Substring(0,10) + lcar + fechafact.Substring(10,5) + lcar + "D";
             int ret = MandaPaqueteFiscal(lhandler, factura); 
-            return true;
+            return (ret != 0) ? false : true;
         }
 
         public override bool EncabezadoDevolucion(string cliente, string rif, string direccion, string telefono, string Nfact_profit, string fechafact, string serial, string Ndevol, string tipo, string ncf, string ncf_afec, string exonerado, string Nfac_afec)
@@ -345,7 +348,7 @@ namespace Impresora
             abrir_puerto();
             retorno = MandaPaqueteFiscal(lhandler, renglon);
 
-            return true;
+            return (retorno != 0) ? false : true;
         }
 
         public override bool DevuelveRenglon(string tasa, decimal cantidad, decimal precio, string descripcion, string codigo, decimal descuento)
@@ -388,7 +391,7 @@ namespace Impresora
             abrir_puerto();
             retorno = MandaPaqueteFiscal(lhandler, renglon);
 
-            return true;
+            return (retorno != 0) ? false : true;
         }
 
         public override bool LimpiaBuffer()
@@ -647,6 +650,8 @@ namespace Impresora
                 descGlobal = "D" + lcar + totalAPagar.ToString("0.00") + "%" + lcar + totalAPagar.ToString("0.00", valDecNumberFormat) + lcar + "D" + lcar + "1";
                 abrir_puerto();
                 resultado = MandaPaqueteFiscal(lhandler, descGlobal);
+                if (resultado != 0)
+                    return false;
             }
             return true;
         }
