@@ -36,8 +36,8 @@ namespace Impresora{
         }
         /// <summary>
         /// Reformats a numeric rate as at least two integer digits with no decimals, e.g. "12"
-        /// stays "12", "8" becomes "08", "12.5" rounds to "12". If parsing fails, lcadena keeps
-        /// whatever the previous call left in it.
+        /// stays "12", "8" becomes "08", "12.5" rounds to "12". A rate that does not parse is sent
+        /// as exempt, "00".
         /// </summary>
         public string devolverTasa(string tasa) {
             decimal tasaDecimal;
@@ -45,6 +45,7 @@ namespace Impresora{
             if (decimal.TryParse(tasa, out tasaDecimal)) {
                 lcadena = tasaDecimal.ToString("00");
             }
+            else lcadena = "00";
             return lcadena;
         }
         /// <summary>
@@ -287,7 +288,7 @@ namespace Impresora{
             //' descuento al subtotal
             bool respDescuento = axTM2001.DescuentoCF(ref Oper2);
             //' Cierra factura
-            return resp = axTM2001.CerrarCF_Parcial();
+            return resp = respDescuento & axTM2001.CerrarCF_Parcial();
         }
         public override int CierreFacturaFinal(int tipo,string telef,string direc,string vendedor,string turno,string num_fac,string caja,string sucursal,string cajero,string totalItems,string vuelto,decimal totalPag,Dictionary<String,decimal> formPago) {
 
