@@ -343,6 +343,7 @@ namespace Impresora
             decimal montogG = Math.Round(((montoG * descuento) / 100), 2, MidpointRounding.AwayFromZero);
             decimal montogR = Math.Round(((montoR * descuento) / 100), 2, MidpointRounding.AwayFromZero);
             decimal montogA = Math.Round(((montoA * descuento) / 100), 2, MidpointRounding.AwayFromZero);
+            bool descuentoCF = true;
 
 
             if (descuento > 0)
@@ -353,11 +354,11 @@ namespace Impresora
                 string mondescR = devolverCatidadEnString(montogR, 2);
                 string mondescA = devolverCatidadEnString(montogA, 2);
 
-                resp = objElepos.DescuentoCF(ref desc, ref mondescE, ref mondescG, ref mondescR, ref mondescA);
+                descuentoCF = objElepos.DescuentoCF(ref desc, ref mondescE, ref mondescG, ref mondescR, ref mondescA);
             }
-            // SubTotal is sent whether or not a discount was printed, and its result overrides the
-            // DescuentoCF result.
-            resp = objElepos.SubTotal();
+            // SubTotal is sent whether or not a discount was printed; a refused discount fails the
+            // close as a refused SubTotal does.
+            resp = objElepos.SubTotal() && descuentoCF;
 
             return resp;
         }
@@ -370,6 +371,7 @@ namespace Impresora
             decimal montogG = Math.Round(((montoG * descuento) / 100), 2, MidpointRounding.AwayFromZero);
             decimal montogR = Math.Round(((montoR * descuento) / 100), 2, MidpointRounding.AwayFromZero);
             decimal montogA = Math.Round(((montoA * descuento) / 100), 2, MidpointRounding.AwayFromZero);
+            bool descuentoCF = true;
 
 
             if (descuento > 0)
@@ -380,9 +382,9 @@ namespace Impresora
                 string mondescR = devolverCatidadEnString(montogR, 2);
                 string mondescA = devolverCatidadEnString(montogA, 2);
 
-                resp = objElepos.DescuentoCF(ref desc, ref mondescE, ref mondescG, ref mondescR, ref mondescA);
+                descuentoCF = objElepos.DescuentoCF(ref desc, ref mondescE, ref mondescG, ref mondescR, ref mondescA);
             }
-            resp = objElepos.SubTotal();
+            resp = objElepos.SubTotal() && descuentoCF;
             
             return resp;
         }

@@ -189,6 +189,7 @@ namespace Impresora
 
         public override bool CierreFacturaParcialInterno(decimal descuento, decimal recargo, decimal montoDdescuento, decimal montoRecargo, string MensajeFooter)
         {
+            uint globales = 0;
             if (descuento > 0)
             {
                 //Calculo del descuento en cada tasa segun porcentaje ingresado
@@ -203,7 +204,7 @@ namespace Impresora
                 string SmontoR_descuento = devolverCantidadEnString(descuentoR, 2);
                 string SmontoA_descuento = devolverCantidadEnString(descuentoA, 2);
                 string SmontoP_descuento = devolverCantidadEnString(descuentoP, 2);
-                retorno = objElepos.DescuentoCF(descrip_descuento, SmontoE_descuento, SmontoG_descuento, SmontoR_descuento, SmontoA_descuento, SmontoP_descuento);
+                globales |= objElepos.DescuentoCF(descrip_descuento, SmontoE_descuento, SmontoG_descuento, SmontoR_descuento, SmontoA_descuento, SmontoP_descuento);
             }
 
             if (recargo > 0)
@@ -221,12 +222,12 @@ namespace Impresora
                 string SmontoR_recargo = devolverCantidadEnString(recargoR, 2);
                 string SmontoA_recargo = devolverCantidadEnString(recargoA, 2);
                 string SmontoP_recargo = devolverCantidadEnString(recargoP, 2);
-                retorno = objElepos.RecargoCF(descrip_recargo, SmontoE_recargo, SmontoG_recargo, SmontoR_recargo, SmontoA_recargo, SmontoP_recargo);
+                globales |= objElepos.RecargoCF(descrip_recargo, SmontoE_recargo, SmontoG_recargo, SmontoR_recargo, SmontoA_recargo, SmontoP_recargo);
             }
-            // Only the result of Subtotal decides the return value. Failures from DescuentoCF or
-            // RecargoCF are overwritten and never reported.
+            // A global discount or surcharge that the printer refused fails the close, as a refused
+            // Subtotal does.
             retorno = objElepos.Subtotal();
-            return (retorno == 0 ? true : false);//retorno igual a cero la operación se realizó con éxito
+            return ((globales | retorno) == 0 ? true : false);//retorno igual a cero la operación se realizó con éxito
 
         }
 
@@ -362,6 +363,7 @@ namespace Impresora
 
         public override bool CierreDevolucionParcial(decimal descuento, decimal recargo, decimal montoDescuento, decimal montoRecargo)
         {
+            uint globales = 0;
             if (descuento > 0)
             {
                 //Calculo del descuento en cada tasa segun porcentaje ingresado
@@ -376,7 +378,7 @@ namespace Impresora
                 string SmontoR_descuento = devolverCantidadEnString(descuentoR, 2);
                 string SmontoA_descuento = devolverCantidadEnString(descuentoA, 2);
                 string SmontoP_descuento = devolverCantidadEnString(descuentoP, 2);
-                retorno = objElepos.DescuentoCF(descrip_descuento, SmontoE_descuento, SmontoG_descuento, SmontoR_descuento, SmontoA_descuento, SmontoP_descuento);
+                globales |= objElepos.DescuentoCF(descrip_descuento, SmontoE_descuento, SmontoG_descuento, SmontoR_descuento, SmontoA_descuento, SmontoP_descuento);
             }
 
             if (recargo > 0)
@@ -394,10 +396,10 @@ namespace Impresora
                 string SmontoR_recargo = devolverCantidadEnString(recargoR, 2);
                 string SmontoA_recargo = devolverCantidadEnString(recargoA, 2);
                 string SmontoP_recargo = devolverCantidadEnString(recargoP, 2);
-                retorno = objElepos.RecargoCF(descrip_recargo, SmontoE_recargo, SmontoG_recargo, SmontoR_recargo, SmontoA_recargo, SmontoP_recargo);
+                globales |= objElepos.RecargoCF(descrip_recargo, SmontoE_recargo, SmontoG_recargo, SmontoR_recargo, SmontoA_recargo, SmontoP_recargo);
             }
             retorno = objElepos.Subtotal();
-            return (retorno == 0 ? true : false);//retorno igual a cero la operación se realizó con éxito
+            return ((globales | retorno) == 0 ? true : false);//retorno igual a cero la operación se realizó con éxito
 
         }
 
