@@ -699,6 +699,8 @@ namespace Impresora
         public override string UltimaFactura()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(ObtenerError());
 
             using (StreamReader fr = new StreamReader("nombre.txt"))
             {
@@ -712,6 +714,8 @@ namespace Impresora
         public override string UltimaNC()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(ObtenerError());
 
             using (StreamReader fr = new StreamReader("nombre.txt"))
             {
@@ -728,6 +732,8 @@ namespace Impresora
         public override string SerialImpre()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(ObtenerError());
             
             using (StreamReader fr = new StreamReader("nombre.txt"))
             {

@@ -550,12 +550,14 @@ namespace Impresora
         /// <returns>True o False</returns>
         public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto)
         {
-            // Always returns true. The results of both commands go to port_status but are not
-            // checked.
+            // Returns true when the printer accepts the closing payment; otherwise throws with the
+            // printer's decoded state and error.
             lcadena = "3";
             port_status = Mi_Enlace.SendCmd(lcadena);
             lcadena = "f01000000000000";
             port_status = Mi_Enlace.SendCmd(lcadena);
+            if (!port_status)
+                throw new Exception(this.ObtenerError());
 
             return true;
         }
@@ -953,6 +955,8 @@ namespace Impresora
         public override string UltimaFactura()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(this.ObtenerError());
 
             StreamReader vi_Sr = new StreamReader("nombre.txt");
             string vl_Cadena = null;
@@ -970,6 +974,8 @@ namespace Impresora
         public override string UltimaNC()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(this.ObtenerError());
 
             StreamReader vi_Sr = new StreamReader("nombre.txt");
             string vl_Cadena = null;
@@ -988,6 +994,8 @@ namespace Impresora
         public override string SerialImpre()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(this.ObtenerError());
 
             StreamReader vi_Sr = new StreamReader("nombre.txt");
             string vl_Cadena = null;

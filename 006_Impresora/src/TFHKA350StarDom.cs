@@ -857,6 +857,8 @@ namespace Impresora
         public override string UltimaFactura()
         {
             this.port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!this.port_status)
+                throw new Exception(this.ObtenerError());
             using (System.IO.StreamReader Archivo = new System.IO.StreamReader("nombre.txt"))
             {
                 string Lectura = null;
@@ -872,6 +874,8 @@ namespace Impresora
         public override string UltimaNC()
         {
             this.port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!this.port_status)
+                throw new Exception(this.ObtenerError());
             using (System.IO.StreamReader Archivo = new System.IO.StreamReader("nombre.txt"))
             {
                 string Lectura = null;
@@ -889,6 +893,8 @@ namespace Impresora
         public override string SerialImpre()
         {
             this.port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!this.port_status)
+                throw new Exception(this.ObtenerError());
             using (System.IO.StreamReader Archivo = new System.IO.StreamReader("nombre.txt"))
             {
                 string Lectura = null;
@@ -904,6 +910,8 @@ namespace Impresora
         public override string ModoImpre()
         {
             this.port_status = Mi_Enlace.UploadReportCmd("S3", "nombre.txt");
+            if (!this.port_status)
+                throw new Exception(this.ObtenerError());
             using (System.IO.StreamReader Archivo = new System.IO.StreamReader("nombre.txt"))
             {
                 string Lectura = null;
@@ -921,6 +929,8 @@ namespace Impresora
         public override string TotalFactEnCurso()
         {
             this.port_status = Mi_Enlace.UploadReportCmd("S2", "nombre.txt");
+            if (!this.port_status)
+                throw new Exception(this.ObtenerError());
             using (System.IO.StreamReader Archivo = new System.IO.StreamReader("nombre.txt"))
             {
                 string Lectura = null;

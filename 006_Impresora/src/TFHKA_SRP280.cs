@@ -1054,6 +1054,8 @@ namespace Impresora
         public override string UltimaFactura()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(ObtenerError());
             using (StreamReader lector = new StreamReader("nombre.txt"))
             {
                 string s1 = null;
@@ -1065,6 +1067,8 @@ namespace Impresora
         public override string UltimaNC()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(ObtenerError());
             using (StreamReader lector = new StreamReader("nombre.txt"))
             {
                 string s1 = null;
@@ -1079,6 +1083,8 @@ namespace Impresora
         public override string SerialImpre()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(ObtenerError());
 
             using (StreamReader lector = new StreamReader("nombre.txt"))
             {

@@ -645,6 +645,7 @@ namespace Impresora
         public override string UltimaFactura()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombreS1.txt");
+            if (!port_status) throw new Exception(ObtenerError());
 
             string str = null;
             using (StreamReader sr = new StreamReader("nombreS1.txt"))
@@ -662,6 +663,7 @@ namespace Impresora
         public override string UltimaNC()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombreS1.txt");
+            if (!port_status) throw new Exception(ObtenerError());
 
             string str = null;
             using (StreamReader sr = new StreamReader("nombreS1.txt"))
@@ -678,6 +680,7 @@ namespace Impresora
         public override string SerialImpre()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombreS1.txt");
+            if (!port_status) throw new Exception(ObtenerError());
 
             string str = null;
             using (StreamReader sr = new StreamReader("nombreS1.txt"))
@@ -695,6 +698,7 @@ namespace Impresora
         public override string ModoImpre()
         {
             port_status = Mi_Enlace.UploadReportCmd("S3", "nombreS3.txt");
+            if (!port_status) throw new Exception(ObtenerError());
 
             string str = null;
             using (StreamReader sr = new StreamReader("nombreS3.txt"))
@@ -713,6 +717,7 @@ namespace Impresora
         public override string TotalFactEnCurso()
         {
             port_status = Mi_Enlace.UploadReportCmd("S2", "nombreS2.txt");
+            if (!port_status) throw new Exception(ObtenerError());
 
             string str = null;
             using (StreamReader sr = new StreamReader("nombreS2.txt"))

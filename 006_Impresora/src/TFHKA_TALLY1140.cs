@@ -1133,6 +1133,8 @@ namespace Impresora
         public override string UltimaFactura()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(ObtenerError());
             System.IO.StreamReader l_Lectura = new System.IO.StreamReader("nombre.txt");
             string line = null;
             line = l_Lectura.ReadLine().Replace("S", "");
@@ -1143,6 +1145,8 @@ namespace Impresora
         public override string UltimaNC()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(ObtenerError());
             System.IO.StreamReader l_Lectura = new System.IO.StreamReader("nombre.txt");
             string line = null;
             line = l_Lectura.ReadLine();
@@ -1155,6 +1159,8 @@ namespace Impresora
         public override string SerialImpre()
         {
             port_status = Mi_Enlace.UploadReportCmd("S1", "nombre.txt");
+            if (!port_status)
+                throw new Exception(ObtenerError());
             System.IO.StreamReader l_Lectura = new System.IO.StreamReader("nombre.txt");
             string line = null;
             line = l_Lectura.ReadLine().Replace("S", "");
