@@ -20,7 +20,7 @@ namespace PuntoDeVenta.Tests.ActiveX
             var imp = new MivolixPF220ocx();
             Assert.Equal("08", imp.devolverTasa("8"));
             Assert.Equal("16", imp.devolverTasa("16"));
-            Assert.Equal("16", imp.devolverTasa("x"));
+            Assert.Equal("00", imp.devolverTasa("x"));
             Assert.Equal("87500000", imp.devolverDescuentoString(12.5m));
             Assert.Equal(".50", MivolixPF220ocx.devolverCatidadEnString(0.5m, 2));
             Assert.Equal("1.01", MivolixPF220ocx.devolverCatidadEnString(1.005m, 2));

@@ -104,33 +104,51 @@ namespace PuntoDeVenta.Tests.BemaHassar
         }
 
         [Theory]
-        [InlineData("Hassar", "Cafe", 0, false)]
-        [InlineData("Hassar", "", 1, false)]
-        [InlineData("HassarPanama", "", 1, true)]
-        [InlineData("BemaFI32", "Cafe", 0, true)]
-        public void RenglonRechazado_SoloHassarLoDevuelve(string clase, string descripcion, int cantidad, bool esperado)
+        [InlineData("Hassar", "Cafe", 0)]
+        [InlineData("Hassar", "", 1)]
+        [InlineData("HassarPanama", "", 1)]
+        [InlineData("BemaFI32", "Cafe", 0)]
+        [InlineData("BEMAFI32_2204", "Cafe", 0)]
+        public void RenglonRechazado_NoSeDaPorBueno(string clase, string descripcion, int cantidad)
         {
             using (var d = new DiarioDePrueba())
             {
                 Imp imp = Nueva(clase);
                 imp.EncabezadoFactura("Ana Perez", "V123456789", "", "", "7");
-                Assert.Equal(esperado, imp.RenglonesFactura("16", cantidad, 1.5m, descripcion, "", 0, 0, SinAux));
-                Assert.Contains(clase.StartsWith("Bema") ? "Bematech_FI_VendeArticulo(\"\", \"Cafe\", \"16.00\", \"F\", \"00000\"" : "\"B|" + descripcion + "|000", d.Texto);
+                Assert.False(imp.RenglonesFactura("16", cantidad, 1.5m, descripcion, "", 0, 0, SinAux));
+                Assert.Contains(clase.StartsWith("Bema", StringComparison.OrdinalIgnoreCase) ? "Bematech_FI_VendeArticulo(\"\", \"Cafe\", " : "\"B|" + descripcion + "|000", d.Texto);
             }
         }
 
-        [Fact]
-        public void Hassar_ConUnaFacturaAbiertaRechazaOtroEncabezadoYElZ()
+        [Theory]
+        [InlineData("Hassar")]
+        [InlineData("HassarPanama")]
+        public void ConUnaFacturaAbiertaRechazaOtroEncabezadoYElZ(string clase)
         {
             using (new DiarioDePrueba())
             {
-                Imp imp = Nueva("Hassar");
+                Imp imp = Nueva(clase);
                 Assert.True(imp.EncabezadoFactura("Ana Perez", "V123456789", "", "", "7"));
                 Assert.False(imp.EncabezadoFactura("Luis Gil", "V987654321", "", "", "8"));
                 Assert.False(imp.ReporteZ());
                 Assert.True(imp.AnularFactura());
                 Assert.True(imp.ReporteZ());
                 Assert.Equal("0001", imp.UltimoZ());
+            }
+        }
+
+        // With no document open the printer refuses the close, and the model says so.
+        [Theory]
+        [InlineData("BemaFI32")]
+        [InlineData("BEMAFI32_2204")]
+        [InlineData("HassarPanama")]
+        public void CierreRechazadoNoSeDaPorBueno(string clase)
+        {
+            using (new DiarioDePrueba())
+            {
+                Imp imp = Nueva(clase);
+                Assert.Equal(0, imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "1", "0", 1m, null));
+                Assert.False(imp.CierreDevolucion(1, "", "", "", "", "1", "1", "", "", "1", "0"));
             }
         }
 

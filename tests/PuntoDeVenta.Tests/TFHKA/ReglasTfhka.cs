@@ -201,6 +201,21 @@ namespace PuntoDeVenta.Tests.TFHKA
             }
         }
 
+        // A name over 30 characters goes on on line 00 from its 31st character, on the invoice and
+        // on the credit note.
+        [Fact]
+        public void NombreLargoSigueEnLaLineaCeroDesdeSuCaracter31()
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                var imp = Crear("TFHKA350StarDom");
+                string cliente = "Maria Fernanda Gonzalez Rodriguez de la Torre";
+                Assert.True(imp.EncabezadoFactura(cliente, "V1", "Av 1", "555", "1", "01", "B0100000001", ""));
+                Assert.True(imp.EncabezadoDevolucion(cliente, "V1", "Av 1", "555", "A1", "15/12/2026 10:00", "Z1", "1", "3", "B0400000001", "B0100000001", "", "A1"));
+                Assert.Equal(2, Enviados(d).Count(l => l == "i00uez de la Torre"));
+            }
+        }
+
         [Fact]
         public void ModoSeLeeDeS3()
         {

@@ -46,6 +46,18 @@ namespace PuntoDeVenta.Tests.Vpos
             }
         }
 
+        // When the terminal's receipt file is not on disk, the sale's response comes back whole.
+        [Fact]
+        public void SinComprobanteEnDiscoLaRespuestaQuedaEntera()
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                // A folder in its place keeps the terminal from writing the receipt file.
+                Directory.CreateDirectory("voucher000001.txt");
+                Assert.Equal("00,APROBADA,voucher000001.txt,000001,12.34,venta", new VposDrarara.VposDrarara().procesoVenta(12.34m, "F0001"));
+            }
+        }
+
         [Theory]
         [InlineData("anulacion", "anulacion P,P,P")]
         [InlineData("resumenCredito", "emiterescr")]
