@@ -64,14 +64,15 @@ namespace Impresora
             bRet = FPtest.FPctrl.CloseFpctrl();
 
             bRet = FPtest.FPctrl.OpenFpctrl(this.PuertoImpresora);
-            // Any tipo other than 2 sends "101". iRet is ignored, and the method always returns 1.
+            // Any tipo other than 2 sends "101". The method returns 1 when the printer took it and 0
+            // otherwise.
             if (tipo == 2)
                 lcadena = "f01000000000000";
             else
                 lcadena = "101";
             iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
             bRet = FPtest.FPctrl.CloseFpctrl();
-            return 1;
+            return iRet == 1 ? 1 : 0;
         }
 
         public override bool CierreDevolucion(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal, string cajero, string totalItems, string vuelto)
@@ -79,16 +80,16 @@ namespace Impresora
             bRet = FPtest.FPctrl.CloseFpctrl();
 
             bRet = FPtest.FPctrl.OpenFpctrl(this.PuertoImpresora);
-            // The close command "3" comes before "f01000000000000". Both results are ignored, and
-            // true is always returned.
+            // The close command "3" comes before "f01000000000000". True is returned only if the
+            // printer took both.
             lcadena = "3";//Cierra venta de Notas de Crédito
             iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
 
             lcadena = "f01000000000000";
-            iRet = FPtest.FPctrl.SendCmd(ref status, ref error, lcadena);
+            iRet = (FPtest.FPctrl.SendCmd(ref status, ref error, lcadena) == 1 && iRet == 1) ? 1 : 0;
 
 
-            return true;
+            return iRet == 1;
         }
 
         public override bool DevuelveRenglon(string tasa, decimal cantidad, decimal precio, string descripcion, string codigo, decimal descuento)

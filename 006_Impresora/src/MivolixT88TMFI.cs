@@ -804,8 +804,8 @@ namespace Impresora
         }
 
         /// <summary>
-        /// Registers a single cash payment and then closes the document. It always returns 1,
-        /// whatever the two sends report. tipo, the customer and staff strings, and formPago are
+        /// Registers a single cash payment and then closes the document. It returns 1 when both
+        /// sends succeed and 0 otherwise. tipo, the customer and staff strings, and formPago are
         /// not sent.
         /// </summary>
         public override int CierreFacturaFinal(int tipo, string telef, string direc, string vendedor, string turno, string num_fac, string caja, string sucursal,
@@ -885,14 +885,14 @@ namespace Impresora
             {
                 System.Threading.Thread.Sleep(100);
             }
-            objFiscal.SendCommand();
+            resp = objFiscal.SendCommand() && resp;
 
             while (objFiscal.CtlState == TxFiscalState.OPOS_FPTR_CS_BUSY)
             {
                 System.Threading.Thread.Sleep(100);
             }
  
-            return 1;
+            return resp ? 1 : 0;
         }
 
         /// <summary>
