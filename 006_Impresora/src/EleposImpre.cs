@@ -133,7 +133,7 @@ namespace Impresora
         /// </summary>
         private void sumaDeMontos(decimal monto, string tasa, string tipo)
         {
-            string pTasa = devolverTasa(tasa);
+            string pTasa = tasa;
 
             switch (pTasa)
             {
@@ -197,9 +197,8 @@ namespace Impresora
             short fImprime = 1; // si imprime=1, No imprime=0.
             string fTasa = string.Empty;
 
-            // Custom codes take precedence over the numeric rate for the printer letter, but the
-            // running totals below still use devolverTasa(tasa), so both must agree for the global
-            // discount split to match.
+            // Custom codes take precedence over the numeric rate for the printer letter, and the
+            // running totals below use the same letter, so the global discount is split as printed.
             if (ComandoAux.Count > 0)
             {   //Si tasa viene con parametros personalizados se toma la tasa corrcta
                 // Throws KeyNotFoundException if ComandoAux has entries but no "TASA" key.
@@ -225,7 +224,7 @@ namespace Impresora
             resp = objElepos.Item(ref descripcion, ref fCantidad, ref fPrecio, ref ftasa, ref fImprime);
             // Totals are rounded away from zero to two decimals to match the amount printed per
             // line.
-            sumaDeMontos(Math.Round((cantidad * precio), 2, MidpointRounding.AwayFromZero), tasa, "F");
+            sumaDeMontos(Math.Round((cantidad * precio), 2, MidpointRounding.AwayFromZero), ftasa, "F");
 
             if (descuento > 0)
             {
@@ -237,7 +236,7 @@ namespace Impresora
                 resp = objElepos.ItemDesc(ref desc, ref mondesc, ref ftasa, ref anula);
                 // The discount is subtracted from the same rate bucket as the item using the
                 // caller's montoDescuento, not a value computed here.
-                sumaDeMontos(Math.Round(montoDescuento, 2, MidpointRounding.AwayFromZero), tasa, "D");
+                sumaDeMontos(Math.Round(montoDescuento, 2, MidpointRounding.AwayFromZero), ftasa, "D");
             }
 
 
@@ -302,7 +301,7 @@ namespace Impresora
             resp = objElepos.ItemDev(ref descripcion, ref fCantidad, ref fPrecio, ref ftasa, ref fImprime);
             // Return lines add to the totals like sale lines, so a later global discount on the
             // return is based on the returned amounts.
-            sumaDeMontos(Math.Round((cantidad * precio), 2, MidpointRounding.AwayFromZero), tasa, "F");
+            sumaDeMontos(Math.Round((cantidad * precio), 2, MidpointRounding.AwayFromZero), ftasa, "F");
 
             if (descuento > 0)
             {
@@ -310,7 +309,7 @@ namespace Impresora
                 string mondesc = devolverCatidadEnString(descuento, 2);
                 fImprime = 0;
                 resp = objElepos.ItemDesc(ref desc, ref mondesc, ref ftasa, ref fImprime);
-                sumaDeMontos(Math.Round(descuento, 2, MidpointRounding.AwayFromZero), tasa, "D");
+                sumaDeMontos(Math.Round(descuento, 2, MidpointRounding.AwayFromZero), ftasa, "D");
             }
 
             return resp;

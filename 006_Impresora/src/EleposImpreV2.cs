@@ -97,7 +97,7 @@ namespace Impresora
             {
                 // When any auxiliary command is present, the "TASA" key must exist or the
                 // dictionary lookup throws. Its value picks the printer rate directly, and the
-                // totals below are still bucketed by the tasa parameter, so the two can disagree.
+                // totals below are bucketed by that same rate.
                 if (ComandoAux["TASA"].ToString() == "!") tasaS = "1";//tasa1
                 else if (ComandoAux["TASA"].ToString() == "\"") tasaS = "2";//tasa2
                 else if (ComandoAux["TASA"].ToString() == "#") tasaS = "3";//tasa3
@@ -108,7 +108,7 @@ namespace Impresora
             // sent to the printer.
             retorno = objElepos.Item(descripcion.Length >= 20 ? descripcion.Substring(0, 19) : descripcion, Scantidad, Sprecio, s_tasa, tipo, 40);
             //Aqui se realiza una suma de los montos que es necesario para el descuento que se realiza luego
-            sumaDeMontos(Math.Round(cantidad * precio, 2, MidpointRounding.AwayFromZero), tasa, "F");
+            sumaDeMontos(Math.Round(cantidad * precio, 2, MidpointRounding.AwayFromZero), s_tasa, "F");
 
             if (descuento > 0)
             {
@@ -120,7 +120,7 @@ namespace Impresora
                 // this one.
                 retorno = objElepos.ItemDesc(descripcion_descuento, precio_descuento, SmontoSingo, s_tasa, tipo_2, 40);
                 //Aqui se realiza una suma de los descuentos que es necesario para el descuento que se realiza luego
-                sumaDeMontos(Math.Round(montoDescuento, 2, MidpointRounding.AwayFromZero), tasa, "D");
+                sumaDeMontos(Math.Round(montoDescuento, 2, MidpointRounding.AwayFromZero), s_tasa, "D");
             }
 
             return (retorno == 0 ? true : false); //retorno igual a cero la operación se realizó con éxito
@@ -162,7 +162,7 @@ namespace Impresora
 
             retorno = objElepos.ItemDev(descripcion.Length >= 20 ? descripcion.Substring(0, 19) : descripcion, Scantidad, Sprecio, s_tasa, Stipo1, 40);
             //Aqui se realiza una suma de los montos que es necesario para el descuento que se realiza luego
-            sumaDeMontos(Math.Round(cantidad * precio, 2, MidpointRounding.AwayFromZero), tasa, "F");
+            sumaDeMontos(Math.Round(cantidad * precio, 2, MidpointRounding.AwayFromZero), s_tasa, "F");
 
             if (descuento > 0)
             {
@@ -171,7 +171,7 @@ namespace Impresora
                 Stipo1 = "0";
                 retorno = objElepos.ItemDesc(descripcion_descuento, precio_descuento, Smonto_descuento, s_tasa, Stipo1, 40);
                 //Aqui se realiza una suma de los descuentos que es necesario para el descuento que se realiza luego
-                sumaDeMontos(Math.Round(descuento, 2, MidpointRounding.AwayFromZero), tasa, "D");
+                sumaDeMontos(Math.Round(descuento, 2, MidpointRounding.AwayFromZero), s_tasa, "D");
             }
 
             return (retorno == 0 ? true : false);
@@ -434,12 +434,13 @@ namespace Impresora
         }
         private void sumaDeMontos(decimal monto, string tasa, string tipo)
         {
-            string tasaS = devolverTasa(tasa);
+            string tasaS = tasa;
 
-            // Keeps one running total per rate slot, which the global discount and surcharge are
-            // later split across. Slot "4" is never produced by devolverTasa, so montoP only
-            // changes if code outside this method sets it. A tipo of "F" adds the amount and any
-            // other value subtracts it.
+            // Keeps one running total per rate slot (tasa is the slot the line was printed with),
+            // which the global discount and surcharge are later split across. Slot "4" is never
+            // produced by devolverTasa or by the TASA command, so montoP only changes if code
+            // outside this method sets it. A tipo of "F" adds the amount and any other value
+            // subtracts it.
             switch (tasaS)
             {
                 case "0": this.montoE = (tipo == "F") ? this.montoE + monto : this.montoE - monto; break;

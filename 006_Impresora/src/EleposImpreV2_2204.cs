@@ -142,14 +142,14 @@ namespace Impresora
             }
 
             // The printed rate comes from the marker when one is given. The group totals below
-            // still follow the numeric tasa through devolverTasa.
+            // follow the same printed rate.
             string tasa1 = ComandoAux.Count>0 ? tasaVenta : devolverTasa(tasa);
 
             // Descriptions of 20 characters or more are cut to their first 19 before printing.
             retorno = objElepos.Item(descripcion.Length >= 20 ? descripcion.Substring(0, 19) : descripcion, pCantidad, pPrecio, tasa1, caracterRenglon, 40);
             // The line total is rounded half away from zero before it is added to its group. For
             // example, 3 x 1.005 = 3.015 becomes 3.02.
-            sumaDeMontos(System.Math.Round(((cantidad * precio)), 2, MidpointRounding.AwayFromZero), tasa, "F");
+            sumaDeMontos(System.Math.Round(((cantidad * precio)), 2, MidpointRounding.AwayFromZero), tasa1, "F");
 
             // The line discount is sent right after its item and subtracted from the same group,
             // so the base used for the global discount is net.
@@ -161,7 +161,7 @@ namespace Impresora
                 // The message shows the percentage, while the printer receives the pre-computed
                 // amount montoDescuento.
                 retorno = objElepos.ItemDesc(msgDesc, signo, pMontoDesc, tasa1, tipoDesc, 40);
-                sumaDeMontos(System.Math.Round((montoDescuento), 2, MidpointRounding.AwayFromZero), tasa, "D");
+                sumaDeMontos(System.Math.Round((montoDescuento), 2, MidpointRounding.AwayFromZero), tasa1, "D");
             }
             return retorno == 0;
         }
@@ -214,7 +214,7 @@ namespace Impresora
             retorno = objElepos.ItemDev(descripcion.Length >= 20 ? descripcion.Substring(0, 19) : descripcion, pCantidad, pPrecio, tasa1, caracterRenglon, 40);
             // Returned amounts are added, not subtracted, because this document's totals were
             // reset in its own header.
-            sumaDeMontos(System.Math.Round((cantidad * precio), 2, MidpointRounding.AwayFromZero), tasa, "F");
+            sumaDeMontos(System.Math.Round((cantidad * precio), 2, MidpointRounding.AwayFromZero), tasa1, "F");
 
             if (descuento > 0)
             {
@@ -222,7 +222,7 @@ namespace Impresora
                 string signo = "1000"; //Los descuentos/recargos se restan inmediatamente al monto del item inmediatamente superior
                 caracterRenglon = "0";
                 retorno = objElepos.ItemDesc(msgDesc, signo, pMontoDesc, tasa1, caracterRenglon, 40);
-                sumaDeMontos(System.Math.Round((descuento), 2, MidpointRounding.AwayFromZero), tasa, "D");
+                sumaDeMontos(System.Math.Round((descuento), 2, MidpointRounding.AwayFromZero), tasa1, "D");
             }
             
             return retorno == 0;
@@ -557,7 +557,7 @@ namespace Impresora
         /// </summary>
         private void sumaDeMontos(decimal monto, string tasa, string tipo)
         {
-            string tasaa = devolverTasa(tasa);
+            string tasaa = tasa;
             
             switch (tasaa)  //Calcular el total de bases imponibles 
             {

@@ -166,8 +166,7 @@ namespace Impresora
             }
 
             // When ComandoAux has entries, the rate sent to the printer comes from its "TASA"
-            // symbol. The totals in sumaDeMontos are still keyed by devolverTasa(tasa), so the two
-            // can disagree if tasa and "TASA" do not match.
+            // symbol. The totals in sumaDeMontos are keyed by the same indicator.
             string tasaComando = ComandoAux.Count > 0 ? indicadorTasa : devolverTasa(tasa);
             // Descriptions of 20 or more characters are cut to their first 19 characters. Shorter
             // descriptions are sent unchanged.
@@ -177,7 +176,7 @@ namespace Impresora
             // discount. The discount is subtracted afterwards as type "D", so the base for the
             // rate ends up net of the line discount. For example, 3 × 2.505 gives 7.515, which
             // rounds to 7.52.
-            this.sumaDeMontos(Math.Round(((cantidad * precio)), 2, MidpointRounding.AwayFromZero), tasa, "F");
+            this.sumaDeMontos(Math.Round(((cantidad * precio)), 2, MidpointRounding.AwayFromZero), tasaComando, "F");
 
             if (descuento > 0)
             {
@@ -187,7 +186,7 @@ namespace Impresora
 
                 this.retorno = this.objElepos.ItemDesc(textoDesc, maxLongDescripcion, precioDescFormat, tasaComando, descFiscal, 40);
 
-                this.sumaDeMontos(Math.Round(montoDescuento, 2, MidpointRounding.AwayFromZero), tasa, "D");
+                this.sumaDeMontos(Math.Round(montoDescuento, 2, MidpointRounding.AwayFromZero), tasaComando, "D");
             }
 
             return this.retorno == 0 ? true : false;
@@ -250,7 +249,7 @@ namespace Impresora
 
             this.retorno = this.objElepos.ItemDev(descripcion.Length >= 20 ? descripcion.Substring(0, 19) : descripcion, cantidadFormat, precioFormat, tasaComando, tipoVenta, 40);
 
-            this.sumaDeMontos(Math.Round((cantidad * precio), 2, MidpointRounding.AwayFromZero), tasa, "F"); //Acumulador Base Imponible del Renglon
+            this.sumaDeMontos(Math.Round((cantidad * precio), 2, MidpointRounding.AwayFromZero), tasaComando, "F"); //Acumulador Base Imponible del Renglon
 
             if (descuento > 0) //Hay Descuento en el Renglon de la Devolucion
             {
@@ -262,7 +261,7 @@ namespace Impresora
 
                 this.retorno = this.objElepos.ItemDesc(textoDesc, maxLongDescripcion, descuentoFormat, tasaComando, tipoVenta, 40);
 
-                this.sumaDeMontos(Math.Round(descuento, 2, MidpointRounding.AwayFromZero), tasa, "D");
+                this.sumaDeMontos(Math.Round(descuento, 2, MidpointRounding.AwayFromZero), tasaComando, "D");
             }
 
             return this.retorno == 0 ? true : false;
@@ -754,8 +753,8 @@ namespace Impresora
         /// </summary>
         private void sumaDeMontos(decimal monto, string tasa, string tipo)
         {
-            string indicadorTasa = devolverTasa(tasa);
-            // devolverTasa never returns null, so this check always passes. Empty indicators are
+            string indicadorTasa = tasa;
+            // The indicator is never null, so this check always passes. Empty indicators are
             // handled by the switch falling through.
             if (indicadorTasa != null)
             {
