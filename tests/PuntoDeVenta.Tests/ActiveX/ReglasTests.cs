@@ -72,6 +72,20 @@ namespace PuntoDeVenta.Tests.ActiveX
             });
         }
 
+        /// <summary>A line whose TASA command names another rate than its percentage goes into the
+        /// global discount at the rate it was printed with.</summary>
+        [Fact]
+        public void EleposImpreDescuentoGlobalSobreLaTasaDelComando()
+        {
+            Probar("EleposImpre", (imp, enviado) =>
+            {
+                imp.RenglonesFactura("16", 1, 100, "Cafe", "", 0, 0, new Dictionary<string, string> { { "TASA", "\"" } });
+                imp.CierreFacturaParcial(10, 0, 0, 0);
+                Assert.Equal(new[] { "vmax: Item Cafe|1000|10000|R|1", "vmax: DescuentoCF Descuento Global|000|000|1000|000" },
+                    new ArraySegment<string>(enviado(), 0, 2));
+            });
+        }
+
         /// <summary>A line discount goes out as its amount: the caller's on a sale line, the
         /// percentage of the line on a returned one.</summary>
         [Fact]

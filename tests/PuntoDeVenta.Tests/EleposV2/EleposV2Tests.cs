@@ -246,6 +246,21 @@ namespace PuntoDeVenta.Tests.EleposV2
             }
         }
 
+        // A line whose TASA command names another rate than its percentage is printed at the
+        // command's rate, and the global discount falls on that rate.
+        [Theory, MemberData(nameof(Modelos))]
+        public void DescuentoGlobalSobreLaTasaDelComandoTasa(Type tipo)
+        {
+            using (var d = new DiarioDePrueba())
+            {
+                var imp = Nueva(tipo);
+                imp.EncabezadoFactura("Ana", "V1", "", "", "1");
+                Assert.True(imp.RenglonesFactura("16", 1, 3m, "Te", "", 0, 0, new Dictionary<string, string> { { "TASA", "\"" } }));
+                Assert.True(imp.CierreFacturaParcial(10, 0, 0, 0));
+                EnOrden(d, "N|1|1,000xBs3,00        |0000000300|2", "\\|Descuento Global    |000000000000|000000000000|000000000030|000000000000|000000000000");
+            }
+        }
+
         [Theory, MemberData(nameof(Modelos))]
         public void DescuentoDeRenglonEnLaNotaDeCredito(Type tipo)
         {

@@ -183,12 +183,13 @@ namespace PuntoDeVenta.Tests.QuorionOkiBmc
         }
 
         // With no document open the printer refuses subtotals and closes: Quorion reports it, OKI
-        // gives the printer's error code, BMCCAMEL reports success whatever the printer said. It
-        // refuses lines too, but on BMCCAMEL's printer the first line opens the invoice.
+        // gives the printer's error code, BMCCAMEL reports the refused closes but not the
+        // subtotal. It refuses lines too, but on BMCCAMEL's printer the first line opens the
+        // invoice.
         [Theory]
         [InlineData("Quorion", false, 0, false)]
         [InlineData("OkiDominicana", false, 1, false)]
-        [InlineData("BMCCAMEL", true, 1, true)]
+        [InlineData("BMCCAMEL", true, 0, true)]
         public void SinDocumentoAbierto(string clase, bool parcial, int cierre, bool renglon)
         {
             using (new DiarioDePrueba())
@@ -196,6 +197,7 @@ namespace PuntoDeVenta.Tests.QuorionOkiBmc
                 var imp = Crear(clase);
                 Assert.Equal(parcial, imp.CierreFacturaParcial(0, 0, 0, 0));
                 Assert.Equal(cierre, imp.CierreFacturaFinal(1, "", "", "", "", "1", "1", "", "", "1", "0", 1.74m, null));
+                Assert.False(imp.CierreDevolucion(1, "", "", "", "", "1", "1", "", "", "1", "0"));
                 Assert.Equal("00000000", imp.UltimaFactura());
                 Assert.Equal(renglon, imp.RenglonesFactura("16", 1, 1.50m, "Cafe", "", 0, 0, SinAux));
             }
