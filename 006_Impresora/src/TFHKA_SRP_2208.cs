@@ -968,6 +968,7 @@ namespace Impresora
             */
             EstatusS1 = Mi_Enlace.GetS1PrinterData();
             port_status = Mi_Enlace.UploadStatusCmd("S1", "nombre.txt");
+            if (!port_status) throw new Exception(this.ObtenerError());
 
             StreamReader sr = new StreamReader("nombre.txt");
             string line;
@@ -991,6 +992,7 @@ namespace Impresora
             RETORNA LA ULTIMA NOTA DE CREDITO IMPRESA
             */
             port_status = Mi_Enlace.UploadStatusCmd("S1", "nombre.txt");
+            if (!port_status) throw new Exception(this.ObtenerError());
 
             StreamReader sr = new StreamReader("nombre.txt");
             string line;
@@ -1014,6 +1016,7 @@ namespace Impresora
             RETORNA LA ULTIMA NOTA DE DEBITO IMPRESA
             */
             port_status = Mi_Enlace.UploadStatusCmd("S1", "nombre.txt");
+            if (!port_status) throw new Exception(this.ObtenerError());
 
             StreamReader sr = new StreamReader("nombre.txt");
             string line;
@@ -1035,6 +1038,7 @@ namespace Impresora
         {
             
             port_status = Mi_Enlace.UploadStatusCmd("S1", "nombre.txt");
+            if (!port_status) throw new Exception(this.ObtenerError());
 
             StreamReader sr = new StreamReader("nombre.txt");
             string line;
